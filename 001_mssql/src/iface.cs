@@ -1,0 +1,453 @@
+#region Usings
+using System;
+using System.Text;
+using System.Collections.Generic;
+using System.Linq;
+using System.Data;
+using Microsoft.VisualBasic;
+using Microsoft.VisualBasic.CompilerServices;
+using System.Data.SqlClient;
+using System.ComponentModel;
+using Newtonsoft.Json;
+#endregion
+namespace mssql
+{
+	public class iface // trieda pre komunikaciu s GUI
+	{
+	    private ixrefen.guixt guixt;
+		
+		public iface()
+		{
+	        guixt = new ixrefen.guixt();
+		}
+		// kontrola, ci dokaze program nadviazat spojenie k databazovemu serveru, pouziva sa pri definovani prihlasovacich udajov
+		public string CheckConnection(string ConnectionString)
+		{
+            string res;
+            try
+            {
+                SqlConnection cnn = new SqlConnection(ConnectionString);
+                cnn.Open();
+                cnn.Close();
+				
+                res = "";
+            }
+            catch (Exception ex)
+            {
+                res = ex.Message;
+            }			
+			
+			return res;
+		}
+		// select -nacita riadky podla dotazu (cmdText) do objektu (data) vo forme JSON
+		public string SelectRow(string ConnectionString, string cmdText, string data)
+		{
+            string res;
+		    try
+		    {
+	            SqlConnection cnn = new SqlConnection(ConnectionString);
+				cnn.Open();
+				
+		        SqlCommand objComm = new SqlCommand(cmdText, cnn);
+				DataTable dt = new DataTable();
+
+				dt.Load(objComm.ExecuteReader(CommandBehavior.KeyInfo));
+				cnn.Close();
+				
+				var res1 = JsonConvert.SerializeObject(dt);
+				guixt.SetText(data, res1);
+				
+				res = "";
+				
+		    }
+		    catch (Exception ex)
+		    {
+		        res = ex.Message;
+		    }
+			return res;
+		}
+		// update - zmeni riadky v tabulke
+		public string UpdateRow(string ConnectionString, string tableName, string row)
+		{
+            string res;
+            try
+            {
+				row = "[" + row.Replace("\u001F", "'") + "]";
+				var dt = JsonConvert.DeserializeObject<System.Data.DataTable>(row);
+				
+				System.Data.SqlClient.SqlConnection cnn = new SqlConnection(ConnectionString);
+				cnn.Open();
+
+				
+				var dtSchema = GetDtSchema(cnn, tableName);
+				
+				var columnsWithoutPk = GetColumnsWithoutPk(dtSchema);
+				var columnsPk = GetColumnsPk(dtSchema);
+				var columnsWithoutPkUpdate = GetColumnsWithoutPkUpdate(dtSchema);
+				var columnsPkWhere = GetColumnsPkWhere(dtSchema);
+				
+				if (columnsPk.Count == 0)
+				{
+					cnn.Close();
+					throw new Exception("No PrimaryKey!");
+				}
+				
+	            
+	            var sbSql = new StringBuilder();
+	            
+	            sbSql.Append("UPDATE " + tableName + " SET ");
+	            sbSql.Append(string.Join(", ", columnsWithoutPkUpdate.ToArray()));
+	            sbSql.Append(" WHERE ");
+	            sbSql.Append(string.Join(" AND ", columnsPkWhere.ToArray()));
+	            var sql = sbSql.ToString();
+	            
+	            var cmd = new SqlCommand(sql, cnn);
+	            
+	            cmd.CommandText = sql;
+	            
+				foreach (var columnName in columnsWithoutPk)
+				{
+					cmd.Parameters.Add(GetParameter(dtSchema, columnName));
+				}
+				
+				foreach (var columnName in columnsPk)
+				{
+					cmd.Parameters.Add(GetParameter(dtSchema, columnName));
+				}
+				
+				var i = 0;
+				var j = 0;
+				var rowstmp = string.Empty;
+				
+				var sbErr = new StringBuilder();
+				
+				foreach (System.Data.DataRow r in dt.Rows)
+				{
+					i++;
+					rowstmp = string.Empty;
+					foreach (DataColumn dc in dtSchema.Columns)
+					{
+						if (r[dc.ColumnName].ToString().Trim().Length == 0)
+						{ cmd.Parameters["@" + dc.ColumnName].Value = DBNull.Value; }
+						else
+						{	cmd.Parameters["@" + dc.ColumnName].Value = r[dc.ColumnName]; }
+						
+						if (dtSchema.PrimaryKey.Contains(dc))
+						{
+							if (rowstmp.Length == 0){
+								rowstmp = string.Format("{0} = {1}", dc.ColumnName, r[dc.ColumnName].ToString());
+							}
+							else {
+								rowstmp += " AND " + string.Format("{0} = {1}", dc.ColumnName, r[dc.ColumnName].ToString());
+							}
+						}
+	                    
+					}
+					
+					try
+					{
+						j = cmd.ExecuteNonQuery();
+					}
+					catch (Exception ex)
+					{
+						rowstmp += " ERROR: " + ex.Message.Replace("\r\n", " ");
+						sbErr.AppendLine(string.Format("{0,3}|{1,6}|{2}", i, j, rowstmp));
+					}
+				}
+
+				cnn.Close();
+			
+				res = sbErr.ToString();
+
+            }
+            catch (Exception ex)
+            {
+                res = ex.Message;
+            }
+            return res;
+		}
+		
+		// insert - priradi riadky do tabulky
+		public string InsertRow(string ConnectionString, string tableName, string row)
+		{
+            string res;
+            try
+            {
+				row = "[" + row.Replace("\u001F", "'") + "]";
+				var dt = JsonConvert.DeserializeObject<System.Data.DataTable>(row);
+				
+				System.Data.SqlClient.SqlConnection cnn = new SqlConnection(ConnectionString);
+				cnn.Open();
+
+				var dtSchema = GetDtSchema(cnn, tableName);
+				
+				var columns = GetColumns(dtSchema);
+
+	            var sbSql = new StringBuilder();
+	            
+	            sbSql.Append("INSERT INTO " + tableName + " (");
+	            sbSql.Append(string.Join(", ", columns.ToArray()));
+	            sbSql.Append(") VALUES (");
+	            sbSql.Append("@" + string.Join(", @", columns.ToArray()));
+	            sbSql.Append(")");
+	            var sql = sbSql.ToString();
+	            
+	            var cmd = new SqlCommand(sql, cnn);
+	            
+	            cmd.CommandText = sql;
+	            
+				foreach (var columnName in columns)
+				{
+					cmd.Parameters.Add(GetParameter(dtSchema, columnName));
+				}
+				
+				var i = 0;
+				var j = 0;
+				var rowstmp = string.Empty;
+				
+				var sbErr = new StringBuilder();
+				
+				foreach (System.Data.DataRow r in dt.Rows)
+				{
+					i++;
+					rowstmp = string.Empty;
+					foreach (DataColumn dc in dtSchema.Columns)
+					{
+						if (r[dc.ColumnName].ToString().Trim().Length == 0)
+						{ cmd.Parameters["@" + dc.ColumnName].Value = DBNull.Value; }
+						else
+						{	cmd.Parameters["@" + dc.ColumnName].Value = r[dc.ColumnName]; }
+                        
+						if (dtSchema.PrimaryKey.Contains(dc))
+						{
+							if (rowstmp.Length == 0){
+								rowstmp = string.Format("{0} = {1}", dc.ColumnName, r[dc.ColumnName].ToString());
+							}
+							else {
+								rowstmp += " AND " + string.Format("{0} = {1}", dc.ColumnName, r[dc.ColumnName].ToString());
+							}
+						}
+					}
+					
+					try
+					{
+						j = cmd.ExecuteNonQuery();
+					}
+					catch (Exception ex)
+					{
+						rowstmp += " ERROR: " + ex.Message.Replace("\r\n", " ");
+						sbErr.AppendLine(string.Format("{0,3}|{1,6}|{2}", i, j, rowstmp));
+					}
+				}
+
+				cnn.Close();
+				
+				res = sbErr.ToString();
+
+            }
+            catch (Exception ex)
+            {
+                res = ex.Message;
+            }
+            return res;
+		}
+		
+		
+		// delete - vymaze riadky z tabulky
+		public string DeleteRow(string ConnectionString, string tableName, string row)
+		{
+            string res;
+            try
+            {
+
+				row = "[" + row.Replace("\u001F", "'") + "]";
+				var dt = JsonConvert.DeserializeObject<System.Data.DataTable>(row);
+				
+				System.Data.SqlClient.SqlConnection cnn = new SqlConnection(ConnectionString);
+				cnn.Open();
+				
+				var dtSchema = GetDtSchema(cnn, tableName);
+				
+				var columnsPk = GetColumnsPk(dtSchema);
+				var columnsPkWhere = GetColumnsPkWhere(dtSchema);
+				
+				if (columnsPk.Count == 0)
+				{
+					cnn.Close();
+					throw new Exception("No PrimaryKey!");
+				}
+				
+	            
+	            var sbSql = new StringBuilder();
+	            
+	            sbSql.Append("DELETE FROM " + tableName + " WHERE ");
+	            sbSql.Append(string.Join(" AND ", columnsPkWhere.ToArray()));
+	            var sql = sbSql.ToString();
+	            
+	            var cmd = new SqlCommand(sql, cnn);
+	            
+	            cmd.CommandText = sql;
+	            
+				foreach (var columnName in columnsPk)
+				{
+					cmd.Parameters.Add(GetParameter(dtSchema, columnName));
+				}
+				
+				
+				var i = 0;
+				var j = 0;
+				var rowstmp = string.Empty;
+				
+				
+				var sbErr = new StringBuilder();
+				
+				foreach (System.Data.DataRow r in dt.Rows)
+				{
+					i++;
+					rowstmp = string.Empty;
+					
+					foreach (DataColumn dc in dtSchema.PrimaryKey)
+					{
+						if (r[dc.ColumnName].ToString().Trim().Length == 0)
+						{ cmd.Parameters["@" + dc.ColumnName].Value = DBNull.Value; }
+						else
+						{	cmd.Parameters["@" + dc.ColumnName].Value = r[dc.ColumnName]; }
+
+						if (rowstmp.Length == 0){
+							rowstmp = string.Format("{0} = {1}", dc.ColumnName, r[dc.ColumnName].ToString());
+						}
+						else {
+							rowstmp += " AND " + string.Format("{0} = {1}", dc.ColumnName, r[dc.ColumnName].ToString());
+						}
+						
+					}
+					
+					try
+					{
+						j = cmd.ExecuteNonQuery();
+					}
+					catch (Exception ex)
+					{
+						rowstmp += " ERROR: " + ex.Message.Replace("\r\n", " ");
+						sbErr.AppendLine(string.Format("{0,3}|{1,6}|{2}", i, j, rowstmp));
+					}
+				}
+
+				cnn.Close();
+			
+				res = sbErr.ToString();
+		    }
+		    catch (Exception ex)
+		    {
+		        res = ex.Message;
+		    }
+			return res;
+		}
+		//helpers
+		private DataTable GetDtSchema (SqlConnection cnn, string tableName)
+		{
+			//return an empty DataTable with the proper schema of tablename
+			
+			string strSQL = string.Format("SELECT TOP 1 * FROM {0}", tableName);
+			
+			var cmd = new SqlCommand();
+			
+			cmd.CommandText = strSQL;
+			cmd.Connection = cnn;
+			
+			var dt = new System.Data.DataTable();
+
+			dt.Load(cmd.ExecuteReader(System.Data.CommandBehavior.SchemaOnly | System.Data.CommandBehavior.KeyInfo));
+			
+			return dt;
+		}
+		
+		private List<string> GetColumns(System.Data.DataTable dt)
+		{
+			var lst = new List<string>();
+			foreach (DataColumn dc in dt.Columns)
+			{
+				lst.Add(dc.ColumnName);
+			}
+			return lst;
+		}
+		
+		private List<string> GetColumnsPk(System.Data.DataTable dt)
+		{
+			var lst = new List<string>();
+			foreach (DataColumn dc in dt.PrimaryKey)
+			{
+				lst.Add(dc.ColumnName);
+			}
+			return lst;
+		}
+		
+		private List<string> GetColumnsWithoutPk(System.Data.DataTable dt)
+		{
+			var lst = new List<string>();
+			foreach (DataColumn dc in dt.Columns)
+			{
+				if (!dt.PrimaryKey.Contains(dc))
+				{
+					lst.Add(dc.ColumnName);
+				}
+			}
+			return lst;
+		}
+		
+		private List<string> GetColumnsWithoutPkUpdate(System.Data.DataTable dt)
+		{
+			var lst = new List<string>();
+			foreach (DataColumn dc in dt.Columns)
+			{
+				if (!dt.PrimaryKey.Contains(dc))
+				{
+					lst.Add(string.Format("{0} = @{0}", dc.ColumnName));
+				}
+			}
+			return lst;
+		}
+		
+		private List<string> GetColumnsPkWhere(System.Data.DataTable dt)
+		{
+			var lst = new List<string>();
+			foreach (DataColumn dc in dt.PrimaryKey)
+			{
+				lst.Add(string.Format("{0} = @{0}", dc.ColumnName));
+			}
+			return lst;
+		}
+		
+
+		private SqlParameter GetParameter(System.Data.DataTable dt, string columnName)
+		{
+			var paramName = "@" + columnName;
+			SqlDbType paramType = GetDBType(dt.Columns[columnName].DataType);
+
+			return new SqlParameter(paramName, paramType);
+		}
+		
+		private SqlDbType GetDBType(System.Type theType)
+		{
+		    SqlParameter p1;
+		    TypeConverter tc;
+		    p1 = new SqlParameter();
+		    tc = TypeDescriptor.GetConverter(p1.DbType);
+		    if (tc.CanConvertFrom(theType))
+		    {
+		        p1.DbType = (DbType)Conversions.ToInteger(tc.ConvertFrom(theType.Name));
+		    }
+		    else
+		    {
+		        try
+		        {
+		            p1.DbType = (DbType)Conversions.ToInteger(tc.ConvertFrom(theType.Name));
+		        }
+		        catch (Exception)
+		        {
+		        }
+		    }
+		    return p1.SqlDbType;
+		}
+	}
+}

@@ -1,0 +1,28 @@
+Public Class htmlviewercontrol
+
+    Public guixt As New guixt
+
+    Public Function GetURL(Optional ByVal htmlViewerNo As Integer = 1) As String
+
+        Dim HtmlControl As SAPHTMLCONTROLLib.SAPHTMLControl = guixt.getcontrol("htmlviewer", htmlViewerNo)
+        If HtmlControl Is Nothing Then Return ""
+
+        Return HtmlControl.GetCurrentURL()
+
+    End Function
+
+    Public Function SetFocus(Optional ByVal htmlViewerNo As Integer = 1) As String
+
+        Dim HtmlControl As IntPtr = guixt.getcontrolwindow("htmlviewer", htmlViewerNo)
+        ' Comparing IntPtr with Nothing tests for IntPtr.Zero, so a missing window returns ""
+        ' instead of the "X" success flag.
+        If HtmlControl = Nothing Then Return ""
+
+        guixt.SetFocus(HtmlControl)
+
+        Return "X"
+
+    End Function
+
+
+End Class
