@@ -56,7 +56,7 @@ Namespace SAPTableTree
     End Interface
 
     Public Interface ISAPTreeNodes
-        Inherits IEnumerable
+        Inherits Collections.IEnumerable
         Default ReadOnly Property Item(key As String) As ISAPTreeNode
     End Interface
 
