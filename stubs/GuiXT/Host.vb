@@ -1,0 +1,167 @@
+' Stand-in for GuiXT, the host program that loads ixrefen.dll into SAP GUI. It answers the 21
+' guixtinter_* exports of guixt.dll per session window (variables, long texts, host scripts, log,
+' controls, embedded forms) and calls ixrefen through guixt._InternalCBN exactly as GuiXT does.
+Imports System.Text
+
+Namespace GuiXTHost
+
+    Public Class Session
+        Private Shared ReadOnly sessions As New Dictionary(Of Integer, Session)
+        Private Shared ReadOnly cbn As New ixrefen.guixt()
+
+        Public ReadOnly Window As StandIn.Win
+        Public ReadOnly Variables As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+        Public ReadOnly Texts As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+        Public ReadOnly Inputs As New List(Of String)
+        Public ReadOnly LogLines As New List(Of String)
+        Public ReadOnly EventHandlers As New List(Of Object())
+        Public ScriptFolder As String
+        Public Password As String = ""
+        Public LogFile As String = ""
+        Public RetryStatus As Boolean
+        Public NoInputscriptProcessing As Boolean
+        Public DoEventsCount As Integer
+        Public LastError As String = ""
+        Public ReadOnly Output As New StringBuilder
+        Public EchoToConsole As Boolean
+        Public Form As Windows.Forms.Form
+
+        ''' <summary>getcontrol(id, n) and getcontrolwindow(id, n); the SAP GUI stand-in fills them.</summary>
+        Public Shared ControlProvider As Func(Of Session, String, Integer, Object)
+        Public Shared ControlWindowProvider As Func(Of Session, String, Integer, StandIn.Win)
+        Public Shared ModelLoader As Action(Of Session, String)
+
+        Public ReadOnly Property Hwnd As Integer
+            Get
+                Return Window.Handle
+            End Get
+        End Property
+
+        Private Sub New(scriptFolder As String)
+            Me.ScriptFolder = If(scriptFolder, Environment.CurrentDirectory)
+            Window = StandIn.Windows.Create("SAP_FRONTEND_SESSION", "SAP Easy Access", control:=Me)
+        End Sub
+
+        Public Shared Function Create(Optional scriptFolder As String = Nothing) As Session
+            Exports.Bind()
+            Dim s As New Session(scriptFolder)
+            SyncLock sessions
+                sessions(s.Hwnd) = s
+            End SyncLock
+            Return s
+        End Function
+
+        Public Shared Function FromHwnd(hwnd As Integer) As Session
+            SyncLock sessions
+                Dim s As Session = Nothing
+                sessions.TryGetValue(hwnd, s)
+                Return s
+            End SyncLock
+        End Function
+
+        ''' <summary>Calls dllPath.className.method through _InternalCBN, as a GuiXT script does.</summary>
+        Public Function [Call](dllPath As String, className As String, methodPlus As String, ParamArray args() As Object) As Object
+            Dim p(11) As Object
+            For i = 0 To Math.Min(args.Length, 12) - 1
+                p(i) = args(i)
+            Next
+            Dim err As String = ""
+            Dim r As Object = cbn._InternalCBN(methodPlus, className, dllPath, args.Length, err, Hwnd, p(0), p(1), p(2), p(3), p(4), p(5), p(6), p(7), p(8), p(9), p(10), p(11))
+            LastError = If(err, "")
+            Return r
+        End Function
+
+        Public Function Info(infotype As Integer) As String
+            Select Case infotype
+                Case 0 : Return "X"
+                Case 1 : Return If(Environment.GetEnvironmentVariable("ODATA_SERVER"), "http://127.0.0.1:4004")
+                Case 2 : Return If(Password = "", "", Exports.Crypt(Password, "guixtinter_info", True))
+                Case 3
+                    Dim folder = IO.Path.Combine(IO.Path.GetTempPath(), "guixtcache")
+                    IO.Directory.CreateDirectory(folder)
+                    Return folder
+            End Select
+            Return ""
+        End Function
+
+        ''' <summary>Expands &amp;V[name] and &amp;T[name] as GuiXT does in a value.</summary>
+        Public Function Expand(content As String) As String
+            If content Is Nothing Then Return ""
+            Return RegularExpressions.Regex.Replace(content, "&([VT])\[([^\]]*)\]",
+                Function(m)
+                    Dim d = If(m.Groups(1).Value = "V", Variables, Texts)
+                    Dim v As String = Nothing
+                    Return If(d.TryGetValue(m.Groups(2).Value, v), v, "")
+                End Function)
+        End Function
+
+        Public Function FilePath(path As String) As String
+            If String.IsNullOrEmpty(path) Then Return ScriptFolder
+            path = path.Replace("\"c, "/"c)
+            Return If(IO.Path.IsPathRooted(path), path, IO.Path.Combine(ScriptFolder, path))
+        End Function
+
+        ''' <summary>Records the input string and runs the host script that process=NAME names.</summary>
+        Public Function Input(inputString As String) As Boolean
+            Inputs.Add(inputString)
+            Dim m = RegularExpressions.Regex.Match(inputString, "process=([^,]+)", RegularExpressions.RegexOptions.IgnoreCase)
+            If m.Success Then RunScript(FilePath(m.Groups(1).Value.Trim()))
+            Return True
+        End Function
+
+        ''' <summary>Runs the host script function funcName (file funcName.txt) with V[_par1..n] set;
+        ''' returns its return value and hands back the parameters it changed.</summary>
+        Public Function Process(funcName As String, parameters As String()) As String
+            For i = 0 To parameters.Length - 1
+                Variables("_par" & (i + 1)) = parameters(i)
+            Next
+            Dim file = FilePath(If(funcName.EndsWith(".txt"), funcName, funcName & ".txt"))
+            If Not IO.File.Exists(file) Then Return ""
+            Dim result = RunScript(file)
+            For i = 0 To parameters.Length - 1
+                parameters(i) = Variables("_par" & (i + 1))
+            Next
+            Return result
+        End Function
+
+        Public Sub WriteLog(msg As String)
+            LogLines.Add(msg)
+            If LogFile <> "" Then IO.File.AppendAllText(LogFile, msg & vbLf)
+        End Sub
+
+        Public Sub Print(line As String)
+            Output.AppendLine(line)
+            If EchoToConsole Then Console.WriteLine(line)
+        End Sub
+
+        ''' <summary>The window of a GuiXT control area, as GuiXT hands it to a script (embed(w)).</summary>
+        Public Function ControlWindowObject() As Object
+            Return New OleWindow(Me)
+        End Function
+
+        Public Function EnsureForm() As Windows.Forms.Form
+            If Form Is Nothing Then
+                Form = New Windows.Forms.Form With {.Text = Window.Text, .Width = 1200, .Height = 800}
+                Dim h = Form.Handle
+            End If
+            Return Form
+        End Function
+
+        Public Function RunScript(path As String) As String
+            Return New Runner.Script(Me, IO.Path.GetDirectoryName(IO.Path.GetFullPath(path))).Run(IO.File.ReadAllLines(path))
+        End Function
+    End Class
+
+    ''' <summary>The GuiXT control object that exposes its window through IOleWindow.</summary>
+    Public Class OleWindow
+        Implements ixrefen.guixt.IOleWindow
+        Private ReadOnly s As Session
+        Public Sub New(s As Session)
+            Me.s = s
+        End Sub
+        Public Sub GetWindow(ByRef phwnd As IntPtr) Implements ixrefen.guixt.IOleWindow.GetWindow
+            phwnd = s.EnsureForm().Handle
+        End Sub
+    End Class
+
+End Namespace

@@ -1,0 +1,119 @@
+' The runner: a console program doing GuiXT's part. It reads a host script, one statement a line,
+' and runs it in one session window, calling ixrefen through _InternalCBN as GuiXT does.
+Imports System.Text.RegularExpressions
+
+Namespace GuiXTHost
+
+    Public Class Runner
+
+        Public Shared Function Main(args As String()) As Integer
+            If args.Length < 1 Then
+                Console.WriteLine("usage: guixthost.exe <host script>")
+                Return 2
+            End If
+            Dim path = IO.Path.GetFullPath(args(0))
+            Dim s = Session.Create(IO.Path.GetDirectoryName(path))
+            s.EchoToConsole = True
+            s.RunScript(path)
+            Return 0
+        End Function
+
+        ''' <summary>One run of a host script in a session; `return` ends it with a value.</summary>
+        Public Class Script
+            Private ReadOnly s As Session
+            Private ReadOnly folder As String
+
+            Public Sub New(s As Session, folder As String)
+                Me.s = s
+                Me.folder = folder
+            End Sub
+
+            Public Function Run(lines As IEnumerable(Of String)) As String
+                For Each raw In lines
+                    Dim line = raw.Trim()
+                    If line = "" OrElse line.StartsWith("#") Then Continue For
+                    Dim m = Regex.Match(line, "^([VT])\[([^\]]+)\]\s*=(.*)$")
+                    If m.Success Then
+                        Dim value = s.Expand(m.Groups(3).Value).Replace("\n", vbLf)
+                        If m.Groups(1).Value = "V" Then s.Variables(m.Groups(2).Value) = value Else s.Texts(m.Groups(2).Value) = value
+                        Continue For
+                    End If
+                    Dim word = line.Split(" "c)(0).ToLowerInvariant()
+                    Dim rest = line.Substring(word.Length).Trim()
+                    Select Case word
+                        Case "print"
+                            s.Print(s.Expand(rest))
+                        Case "return"
+                            Return s.Expand(rest)
+                        Case "call"
+                            DoCall(rest)
+                        Case "model"
+                            Dim file = IO.Path.Combine(folder, rest)
+                            If Session.ModelLoader IsNot Nothing Then
+                                Session.ModelLoader(s, file)
+                            Else
+                                GetType(StandIn.Win).Assembly.GetType("StandIn.ScreenModel").GetMethod("Load").Invoke(Nothing, {file, s.Window})
+                            End If
+                        Case "show"
+                            Show(If(rest = "", 0, CDbl(rest)))
+                        Case Else
+                            s.Print("?? " & line)
+                    End Select
+                Next
+                Return ""
+            End Function
+
+            ''' <summary>call dll class.method[:-,name] arg ...; prints "-> result" or "!! errormessage".</summary>
+            Private Sub DoCall(rest As String)
+                Dim parts = Tokens(rest)
+                Dim dll = parts(0)
+                Dim target = parts(1)
+                Dim dot = target.IndexOf("."c)
+                Dim args As New List(Of Object)
+                For Each t In parts.Skip(2)
+                    If t = "null" Then
+                        args.Add(Nothing)
+                    ElseIf t = "@window" Then
+                        args.Add(s.ControlWindowObject())
+                    Else
+                        args.Add(s.Expand(If(t.StartsWith(""""), t.Substring(1, t.Length - 2).Replace("\n", vbLf).Replace("\""", """"), t)))
+                    End If
+                Next
+                Dim r = s.Call(ResolveDll(dll), target.Substring(0, dot), target.Substring(dot + 1), args.ToArray())
+                If s.LastError <> "" Then
+                    s.Print("!! " & s.LastError)
+                ElseIf r IsNot Nothing AndAlso Not TypeOf r Is String AndAlso TypeOf r Is IEnumerable Then
+                    s.Print("-> " & String.Join(", ", CType(r, IEnumerable).Cast(Of Object)()))
+                Else
+                    s.Print("-> " & If(r Is Nothing, "", r.ToString()))
+                End If
+            End Sub
+
+            Private Function ResolveDll(dll As String) As String
+                If dll.ToLowerInvariant() = "ixrefen.dll" Then Return dll
+                For Each baseDir In {folder, AppDomain.CurrentDomain.BaseDirectory}
+                    Dim p = IO.Path.GetFullPath(IO.Path.Combine(baseDir, dll))
+                    If IO.File.Exists(p) Then Return p
+                Next
+                Return dll
+            End Function
+
+            Private Shared Function Tokens(text As String) As List(Of String)
+                Return Regex.Matches(text, """(?:[^""\\]|\\.)*""|\S+").Cast(Of Match)().Select(Function(x) x.Value).ToList()
+            End Function
+
+            ''' <summary>Shows the session window with what is embedded in it, pumping events for the
+            ''' given seconds (0: until it is closed).</summary>
+            Private Sub Show(seconds As Double)
+                Dim f = s.EnsureForm()
+                f.Show()
+                Dim until = DateTime.Now.AddSeconds(If(seconds > 0, seconds, 1.0E+7))
+                Do While f.Visible AndAlso DateTime.Now < until
+                    Windows.Forms.Application.DoEvents()
+                    Threading.Thread.Sleep(20)
+                Loop
+            End Sub
+        End Class
+    End Class
+
+End Namespace
