@@ -1,0 +1,76 @@
+// Stand-in for the SAP Gateway OData server. SAP CAP (@sap/cds) serves srv/service.cds as OData V4 under
+// /sap/opu/odata4/... and, through the OData V2 adapter, as V2 under /sap/opu/odata/...; this file adds the
+// Gateway pieces the package lacks: X-CSRF-Token fetch and check, method tunneling with X-HTTP-Method for V4,
+// and the sap-message header for V4. Listens on 127.0.0.1, port from ODATA_SERVER or PORT (default 4004).
+process.chdir(__dirname)
+const cds = require('@sap/cds')
+const express = require('express')
+const http = require('http')
+const crypto = require('crypto')
+
+const HOST = '127.0.0.1'
+const PORT = Number(process.env.ODATA_SERVER?.match(/:(\d+)/)?.[1] || process.env.PORT || 4004)
+const SESSION_COOKIE = 'SAP_SESSIONID_GW1_100'
+const tokens = new Map() // session id -> CSRF token
+const SEVERITY = { 1: 'success', 2: 'info', 3: 'warning', 4: 'error' }
+
+function gateway(req, res, next) {
+  if (!req.path.startsWith('/sap/opu/')) return next()
+  // Requests the V2 adapter forwards to the V4 service were checked when they came in
+  if (req.headers['x-cds-odata-version'] === 'v2') return next()
+  // The ICF layer takes sap-client and sap-language off the URL; the language goes on as Accept-Language
+  const [path, query] = req.url.split('?')
+  if (query) {
+    const params = query.split('&').filter(p => {
+      const lang = /^sap-language=(.+)/i.exec(p)?.[1]
+      if (lang) req.headers['accept-language'] = decodeURIComponent(lang)
+      return !/^sap-(client|language)=/i.test(p)
+    })
+    req.url = req.originalUrl = path + (params.length ? '?' + params.join('&') : '')
+  }
+  const session = /(?:^|;\s*)SAP_SESSIONID_GW1_100=([^;]+)/.exec(req.headers.cookie || '')?.[1]
+  const token = req.headers['x-csrf-token'] || ''
+  if (req.method === 'GET' || req.method === 'HEAD') {
+    if (token.toLowerCase() === 'fetch') {
+      let id = session
+      if (!id || !tokens.has(id)) {
+        id = crypto.randomBytes(16).toString('hex')
+        tokens.set(id, crypto.randomBytes(18).toString('base64'))
+        res.cookie(SESSION_COOKIE, id, { path: '/', httpOnly: true })
+      }
+      res.set('X-CSRF-Token', tokens.get(id))
+    }
+  } else if (!session || !tokens.has(session) || tokens.get(session) !== token) {
+    return res.status(403).set('X-CSRF-Token', 'Required').type('text/plain').send('CSRF token validation failed')
+  }
+  if (req.path.startsWith('/sap/opu/odata4/')) {
+    const tunneled = req.headers['x-http-method']
+    if (req.method === 'POST' && tunneled) req.method = tunneled.toUpperCase()
+    // V4 replies carry CAP's sap-messages list; the client reads SAP's single sap-message header
+    const writeHead = res.writeHead
+    res.writeHead = function (...args) {
+      const list = res.getHeader('sap-messages')
+      if (list) {
+        const [root, ...details] = JSON.parse(list).map(m => {
+          const { numericSeverity, ...rest } = m
+          return { ...rest, severity: SEVERITY[numericSeverity] || 'error' }
+        })
+        if (root) res.setHeader('sap-message', JSON.stringify({ ...root, details }).replace(/[\u007f-\uffff]/g, c => '\\u' + c.charCodeAt(0).toString(16).padStart(4, '0')))
+      }
+      return writeHead.apply(this, args)
+    }
+  }
+  next()
+}
+
+async function main() {
+  await cds.plugins
+  const app = express()
+  app.use(gateway)
+  app.listen = port => http.createServer(app).listen(port, HOST)
+  const server = await cds.server({ app, in_memory: true, port: PORT })
+  server.once('listening', () => cds.emit('listening', { server, url: `http://${HOST}:${PORT}` }))
+  server.once('listening', () => console.log(`[gateway] - listening on http://${HOST}:${PORT}`))
+}
+
+main().catch(e => { console.error(e); process.exit(1) })
