@@ -823,7 +823,7 @@ Public Class GridControl
         End If
 
         Try
-            Dim w As IntPtr = guixt.getcontrolwindow("grid", 1)
+            Dim w As IntPtr = guixt.getcontrolwindow("grid", gridNo)
             Dim g As IntPtr = guixt.SearchChildWindowByClassname(w, "SAPALVGrid")
             If g = 0 Then Return ""
 
@@ -1446,7 +1446,7 @@ Public Class GridControl
 
         If gridView Is Nothing Then Return ""
 
-        Dim gridWindow As IntPtr = guixt.getcontrolwindow("grid", 1)
+        Dim gridWindow As IntPtr = guixt.getcontrolwindow("grid", gridNo)
         Dim nameTokens As String() = itemName.Split("."c)
         If nameTokens.Length <> 2 OrElse nameTokens(0) = "" OrElse nameTokens(1) = "" Then Return ""
 
