@@ -203,6 +203,7 @@ namespace TdsStandIn
             var rows = new List<object[]>();
             while (!c.FmtOnly && r.Read()) { var v = new object[n]; r.GetValues(v); rows.Add(v); }
             var kind = new char[n];
+            var fixedLen = new bool[n];   // NOT NULL numbers go as the fixed types (INT4, INT8, FLT8, BIT)
             w.Write((byte)0x81); w.Write((ushort)n);
             for (int i = 0; i < n; i++)
             {
@@ -212,9 +213,11 @@ namespace TdsStandIn
                     : decl.Contains("REAL") || decl.Contains("FLOA") || decl.Contains("DOUB") ? 'f' : decl.Contains("BIT") || decl.Contains("BOOL") ? 'b'
                     : first is long ? 'l' : first is double ? 'f' : 's';
                 w.Write(0);
-                bool key = Equals(schema[i]["IsKey"], true);   // SQL Server keys are NOT NULL
-                w.Write((ushort)((key || Equals(schema[i]["AllowDBNull"], false) ? 0 : 1) | 4));
+                bool notNull = Equals(schema[i]["IsKey"], true) || Equals(schema[i]["AllowDBNull"], false);   // SQL Server keys are NOT NULL
+                w.Write((ushort)((notNull ? 0 : 1) | 4));
+                fixedLen[i] = notNull && kind[i] != 's';
                 if (kind[i] == 's') { w.Write((byte)0xE7); w.Write((ushort)8000); w.Write(new byte[] { 0x09, 0x04, 0xD0, 0x00, 0x34 }); }
+                else if (fixedLen[i]) w.Write((byte)(kind[i] == 'f' ? 0x3E : kind[i] == 'b' ? 0x32 : kind[i] == 'i' ? 0x38 : 0x7F));
                 else { w.Write((byte)(kind[i] == 'f' ? 0x6D : kind[i] == 'b' ? 0x68 : 0x26)); w.Write((byte)(kind[i] == 'i' ? 4 : kind[i] == 'b' ? 1 : 8)); }
                 w.BStr(r.GetName(i));
             }
@@ -248,10 +251,14 @@ namespace TdsStandIn
                         w.Write((ushort)b.Length); w.Write(b);
                     }
                     else if (v[i] is DBNull) w.Write((byte)0);
-                    else if (kind[i] == 'i') { w.Write((byte)4); w.Write(Convert.ToInt32(v[i])); }
-                    else if (kind[i] == 'l') { w.Write((byte)8); w.Write(Convert.ToInt64(v[i])); }
-                    else if (kind[i] == 'f') { w.Write((byte)8); w.Write(Convert.ToDouble(v[i])); }
-                    else { w.Write((byte)1); w.Write(Convert.ToBoolean(v[i])); }
+                    else
+                    {
+                        if (!fixedLen[i]) w.Write((byte)(kind[i] == 'i' ? 4 : kind[i] == 'b' ? 1 : 8));
+                        if (kind[i] == 'i') w.Write(Convert.ToInt32(v[i]));
+                        else if (kind[i] == 'l') w.Write(Convert.ToInt64(v[i]));
+                        else if (kind[i] == 'f') w.Write(Convert.ToDouble(v[i]));
+                        else w.Write(Convert.ToBoolean(v[i]));
+                    }
                 }
             }
             w.Done(done, 0x11, 0xC1, rows.Count);
