@@ -108,10 +108,6 @@ Namespace StandIn
             isExpanded = True
         End Sub
 
-        Friend Sub Collapse()
-            isExpanded = False
-        End Sub
-
         ''' <summary>This node and its fetched descendants, depth first.</summary>
         Friend Iterator Function Flatten() As IEnumerable(Of TreeNodeStandIn)
             Yield Me
@@ -137,12 +133,6 @@ Namespace StandIn
                 Dim n = nodes.FirstOrDefault(Function(x) x.Key = key)
                 If n Is Nothing Then Throw New ArgumentException("no node " & key)
                 Return n
-            End Get
-        End Property
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return nodes.Count
             End Get
         End Property
 
@@ -242,8 +232,6 @@ Namespace StandIn
                 Case &H27
                     selectedNode.Expand()
                     Raise("Expand " & selectedNode.Key)
-                Case &H25
-                    selectedNode.Collapse()
                 Case &H71
                     Raise("DoubleClick " & selectedNode.Key)
             End Select
