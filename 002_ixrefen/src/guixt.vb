@@ -822,8 +822,8 @@ Public Class guixt
         Dim GuiXTCds As New COPYDATASTRUCT
         Dim GuiXTCds_inputscript As String = user
         GuiXTCds.dwData = New IntPtr(20230627)
-        GuiXTCds.cbData = GuiXTCds_inputscript.Length * Marshal.SystemDefaultCharSize
-        GuiXTCds.lpData = Marshal.StringToHGlobalAuto(GuiXTCds_inputscript)
+        GuiXTCds.cbData = GuiXTCds_inputscript.Length * 2
+        GuiXTCds.lpData = Marshal.StringToHGlobalUni(GuiXTCds_inputscript)
 
         loopCount = 0
         Do While (guixtservicehwnd = Nothing) And (loopCount < 6000)
@@ -1147,8 +1147,8 @@ Public Class guixt
         Dim cds_inputscript As String = content
         cds.dwData = New IntPtr(20230627)
         ' Byte count without the terminator. With a two-byte char size, "1\0X\0" gives 8 bytes.
-        cds.cbData = cds_inputscript.Length * Marshal.SystemDefaultCharSize
-        cds.lpData = Marshal.StringToHGlobalAuto(cds_inputscript)
+        cds.cbData = cds_inputscript.Length * 2
+        cds.lpData = Marshal.StringToHGlobalUni(cds_inputscript)
 
         ' SendMessage blocks until the service has handled the message, so lpData may be freed
         ' right after.
@@ -1403,6 +1403,29 @@ Public Class guixt
         f.Show()
         Return True
     End Function
+
+    ''' <summary>
+    ''' Runs the SAP search help through the host function "searchhelp". The parameters are the
+    ''' search help name, technical name, field name, modal ("X" or ""), then selname1, selvalue1 up to
+    ''' selname12, selvalue12. The host returns the selected value ("" when nothing was chosen) and
+    ''' writes name1, value1 up to name12, value12 of the chosen row in place of the selection pairs.
+    ''' </summary>
+    Friend Sub executeSearchhelp(sh As sapsearchhelp)
+        Dim t As Type = GetType(sapsearchhelp)
+        Dim parameters As New List(Of String) From {sh.searchhelp, sh.techname, sh.fieldname, If(sh.modal, "X", "")}
+        For i = 1 To 12
+            parameters.Add(t.GetField("selname" & i).GetValue(sh))
+            parameters.Add(t.GetField("selvalue" & i).GetValue(sh))
+        Next
+        Dim values As String() = parameters.ToArray()
+        sh.selectedvalue = Process_array("searchhelp", values)
+        If sh.selectedvalue = "" Then Return
+        For i = 1 To 12
+            t.GetField("name" & i).SetValue(sh, values(2 + 2 * i))
+            t.GetField("value" & i).SetValue(sh, values(3 + 2 * i))
+        Next
+        sh.raiseValueSelected()
+    End Sub
 
     Public Function GuiSession() As sapguisession
 
