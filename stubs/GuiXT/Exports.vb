@@ -264,6 +264,7 @@ Namespace GuiXTHost
         Private Function ToForeground(hw As IntPtr) As Integer
             Dim w0 = W(hw)
             If w0 Is Nothing Then Return 0
+            w0.Log.Add("FOREGROUND")
             Windows.Foreground = w0
             Return 1
         End Function

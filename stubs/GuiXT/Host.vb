@@ -21,6 +21,8 @@ Namespace GuiXTHost
         Public RetryStatus As Boolean
         Public NoInputscriptProcessing As Boolean
         Public DoEventsCount As Integer
+        ''' <summary>In service mode: a script is still running (command 8 answers -1).</summary>
+        Public Busy As Boolean
         Public LastError As String = ""
         Public ReadOnly Output As New StringBuilder
         Public EchoToConsole As Boolean
@@ -116,12 +118,41 @@ Namespace GuiXTHost
                 Variables("_par" & (i + 1)) = parameters(i)
             Next
             Dim file = FilePath(If(funcName.EndsWith(".txt"), funcName, funcName & ".txt"))
-            If Not IO.File.Exists(file) Then Return ""
+            If Not IO.File.Exists(file) Then Return If(funcName.ToLowerInvariant() = "searchhelp", SearchHelp(parameters), "")
             Dim result = RunScript(file)
             For i = 0 To parameters.Length - 1
                 parameters(i) = Variables("_par" & (i + 1))
             Next
             Return result
+        End Function
+
+        ''' <summary>The SAP search help: rows from the long text "searchhelp.NAME" (first line the
+        ''' column names, then one row a line, ";" between values), filtered by the selection pairs
+        ''' (* as wildcard). The person's pick is row V[_searchhelp_pick] (default 1) of what is left.
+        ''' Returns the techname (else fieldname, else first) column and writes the row's pairs back.</summary>
+        Public Function SearchHelp(p As String()) As String
+            Dim text As String = Nothing
+            If Not Texts.TryGetValue("searchhelp." & p(0), text) Then Return ""
+            Dim lines = text.Split({vbLf}, StringSplitOptions.RemoveEmptyEntries).Select(Function(l) l.TrimEnd(vbCr(0)).Split(";"c)).ToList()
+            Dim cols = lines(0).Select(Function(c) c.Trim()).ToList()
+            Dim rows = lines.Skip(1).Where(Function(r)
+                                               For i = 4 To p.Length - 2 Step 2
+                                                   Dim c = cols.IndexOf(If(p(i), ""))
+                                                   If c >= 0 AndAlso p(i + 1) <> "" AndAlso Not (r(c).Trim() Like p(i + 1).Replace("?", "[?]").Replace("#", "[#]")) Then Return False
+                                               Next
+                                               Return True
+                                           End Function).ToList()
+            Dim pick As String = Nothing
+            Variables.TryGetValue("_searchhelp_pick", pick)
+            Dim n = If(String.IsNullOrEmpty(pick), 1, CInt(pick))
+            If n < 1 OrElse n > rows.Count Then Return ""
+            Dim row = rows(n - 1)
+            For i = 0 To 11
+                p(4 + 2 * i) = If(i < cols.Count, cols(i), "")
+                p(5 + 2 * i) = If(i < cols.Count, row(i).Trim(), "")
+            Next
+            Dim key = {p(1), p(2), cols(0)}.FirstOrDefault(Function(k) Not String.IsNullOrEmpty(k) AndAlso cols.Contains(k))
+            Return row(cols.IndexOf(key)).Trim()
         End Function
 
         Public Sub WriteLog(msg As String)

@@ -34,8 +34,9 @@ Namespace GuiXTHost
                     If line = "" OrElse line.StartsWith("#") Then Continue For
                     Dim m = Regex.Match(line, "^([VT])\[([^\]]+)\]\s*=(.*)$")
                     If m.Success Then
-                        Dim value = s.Expand(m.Groups(3).Value).Replace("\n", vbLf)
-                        If m.Groups(1).Value = "V" Then s.Variables(m.Groups(2).Value) = value Else s.Texts(m.Groups(2).Value) = value
+                        ' \n is a line break: CR LF in a long text, as GuiXT keeps them
+                        Dim value = s.Expand(m.Groups(3).Value)
+                        If m.Groups(1).Value = "V" Then s.Variables(m.Groups(2).Value) = value.Replace("\n", vbLf) Else s.Texts(m.Groups(2).Value) = value.Replace("\n", vbCrLf)
                         Continue For
                     End If
                     Dim word = line.Split(" "c)(0).ToLowerInvariant()
@@ -54,6 +55,29 @@ Namespace GuiXTHost
                             Else
                                 GetType(StandIn.Win).Assembly.GetType("StandIn.ScreenModel").GetMethod("Load").Invoke(Nothing, {file, s.Window})
                             End If
+                        Case "service"
+                            Service.Install(rest <> "not-activated", folder)
+                        Case "searchhelp"
+                            SearchHelp(Tokens(rest))
+                        Case "windows"
+                            ' windows: the session's window tree with what each window got
+                            PrintWindows(s.Window, "")
+                        Case "write"
+                            ' write <file> <text>: as an outside program writes it (temp file, then rename)
+                            Dim sp = s.Expand(rest).Split(New Char() {" "c}, 2)
+                            Dim f = IO.Path.GetFullPath(sp(0))
+                            IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(f))
+                            IO.File.WriteAllText(f & ".tmp", If(sp.Length > 1, sp(1), ""))
+                            IO.File.Move(f & ".tmp", f)
+                        Case "wait"
+                            ' wait <file> [seconds]: until the file exists, then print it
+                            Dim sp = s.Expand(rest).Split(" "c)
+                            Dim f = sp(0)
+                            Dim until = DateTime.Now.AddSeconds(If(sp.Length > 1, CDbl(sp(1)), 10))
+                            Do Until IO.File.Exists(f) OrElse DateTime.Now > until
+                                Threading.Thread.Sleep(50)
+                            Loop
+                            s.Print(If(IO.File.Exists(f), IO.File.ReadAllText(f), "?? no " & sp(0)))
                         Case "show"
                             Show(If(rest = "", 0, CDbl(rest)))
                         Case Else
@@ -73,6 +97,8 @@ Namespace GuiXTHost
                 For Each t In parts.Skip(2)
                     If t = "null" Then
                         args.Add(Nothing)
+                    ElseIf t.StartsWith("[") AndAlso t.EndsWith("]") Then
+                        args.Add(t.Substring(1, t.Length - 2).Split(","c).Select(Function(x) s.Expand(x.Trim().Trim(""""c))).ToArray())
                     ElseIf t = "@window" Then
                         args.Add(s.ControlWindowObject())
                     Else
@@ -80,6 +106,7 @@ Namespace GuiXTHost
                     End If
                 Next
                 Dim r = s.Call(ResolveDll(dll), target.Substring(0, dot), target.Substring(dot + 1), args.ToArray())
+                s.Variables("_result") = If(r Is Nothing, "", r.ToString())
                 If s.LastError <> "" Then
                     s.Print("!! " & s.LastError)
                 ElseIf r IsNot Nothing AndAlso Not TypeOf r Is String AndAlso TypeOf r Is IEnumerable Then
@@ -87,6 +114,28 @@ Namespace GuiXTHost
                 Else
                     s.Print("-> " & If(r Is Nothing, "", r.ToString()))
                 End If
+            End Sub
+
+            ''' <summary>searchhelp NAME techname [selname=selvalue ...]: what a GuiXT script does with the
+            ''' search help object: set its fields, handle ValueSelected, execute.</summary>
+            Private Sub SearchHelp(parts As List(Of String))
+                s.Call("ixrefen.dll", "guixt", "Version")
+                Dim sh As New ixrefen.sapsearchhelp With {.searchhelp = parts(0), .techname = parts(1)}
+                For i = 2 To parts.Count - 1
+                    Dim kv = parts(i).Split("="c)
+                    CallByName(sh, "selname" & (i - 1), CallType.Let, kv(0))
+                    CallByName(sh, "selvalue" & (i - 1), CallType.Let, s.Expand(kv(1)))
+                Next
+                AddHandler sh.ValueSelected, Sub(x) s.Print("ValueSelected " & x.selectedvalue & ": " & x.name1 & "=" & x.value1 & ", " & x.name2 & "=" & x.value2)
+                sh.execute()
+                If sh.selectedvalue = "" Then s.Print("nothing selected")
+            End Sub
+
+            Private Sub PrintWindows(w As StandIn.Win, indent As String)
+                s.Print(indent & w.Handle & " " & w.ClassName & " """ & w.Text & """ " & String.Join(", ", w.Log))
+                For Each c In w.Children.ToList()
+                    PrintWindows(c, indent & "  ")
+                Next
             End Sub
 
             Private Function ResolveDll(dll As String) As String
