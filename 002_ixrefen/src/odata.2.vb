@@ -61,7 +61,7 @@ Partial Public Class odata
             ' Set connection limits (Depending on your your server capacity)
             Net.ServicePointManager.DefaultConnectionLimit = 10
             Net.ServicePointManager.MaxServicePointIdleTime = 300000
-            Net.ServicePointManager.ReusePort = True
+            Try : Net.ServicePointManager.ReusePort = True : Catch ex As NotImplementedException : End Try ' Mono has no ReusePort
             Net.ServicePointManager.Expect100Continue = False
             ' Handle http client connection setup
             sessionhttphandler = New HttpClientHandler()

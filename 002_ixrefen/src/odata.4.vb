@@ -270,7 +270,7 @@ Partial Public Class odata
         Else
             Dim value_list As New List(Of Object)
             For Each values As Object In Me.sessionValueObjects
-                value_list.AddRange(values)
+                value_list.AddRange(CType(values, IList).Cast(Of Object))
             Next
             Dim fieldInfos As Dictionary(Of String, String) = determineFieldInfos(guixt, resultArray(0))
             content = ConvertAndSerializeOutput(value_list.ToArray(), isV2, options, fieldInfos)

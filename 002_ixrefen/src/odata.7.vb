@@ -533,7 +533,7 @@ Partial Public Class odata
             End Sub
 
         Try
-            Dim parsed As Object = serializer.Deserialize(Of Object)(strjson)
+            Dim parsed As Object = serializer.Deserialize(Of Object)(Regex.Replace(strjson, "(\\/Date\(-?\d+)[+-]\d{4}(\)\\/)", "$1$2")) ' offset dropped: .NET ignores it, Mono fails on it
             ' Stripped before anything is read, so no "__metadata" reaches the counts, the
             ' returned rows or expandResults.
             StripMetadata(parsed)
@@ -582,8 +582,8 @@ Partial Public Class odata
                 For Each navName As String In expandArray
                     If entity.ContainsKey(navName) Then
                         Dim nav As Object = entity(navName)
-                        If TypeOf nav Is Object() Then
-                            For Each child As Object In CType(nav, Object())
+                        If TypeOf nav Is IList Then
+                            For Each child As Object In CType(nav, IList)
                                 If TypeOf child Is Dictionary(Of String, Object) Then
                                     collectExpanded(CType(child, Dictionary(Of String, Object)), navName)
                                 End If
@@ -599,8 +599,8 @@ Partial Public Class odata
                     For Each navName As String In expandArray
                         If row.ContainsKey(navName) Then
                             Dim nav As Object = row(navName)
-                            If TypeOf nav Is Object() Then
-                                For Each child As Object In CType(nav, Object())
+                            If TypeOf nav Is IList Then
+                                For Each child As Object In CType(nav, IList)
                                     If TypeOf child Is Dictionary(Of String, Object) Then
                                         collectExpanded(CType(child, Dictionary(Of String, Object)), navName)
                                     End If

@@ -424,9 +424,9 @@ Partial Class odata
                     ' Liste von Ergebnissen (Entity Set)
                     Dim results = d("results")
                     If results IsNot Nothing Then
-                        Dim resultArray = TryCast(results, Object())
+                        Dim resultArray = TryCast(results, IList)
                         If resultArray IsNot Nothing Then
-                            Return resultArray.Length
+                            Return resultArray.Count
                         End If
                         ' A "results" object instead of an array counts as one row.
                         If TypeOf results Is Dictionary(Of String, Object) Then
@@ -444,9 +444,9 @@ Partial Class odata
             ' V4-Format
             Dim vals = result("value")
             If vals IsNot Nothing Then
-                Dim valueArray = TryCast(vals, Object())
+                Dim valueArray = TryCast(vals, IList)
                 If valueArray IsNot Nothing Then
-                    Return valueArray.Length
+                    Return valueArray.Count
                 End If
                 ' A non-array "value" counts as one row.
                 Return 1
