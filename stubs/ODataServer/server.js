@@ -28,6 +28,12 @@ function gateway(req, res, next) {
     })
     req.url = req.originalUrl = path + (params.length ? '?' + params.join('&') : '')
   }
+  // The ICF root node, where a logon goes, requires a user; the services themselves also serve anonymous calls
+  if (/^\/sap\/opu\/odata4?\/?$/.test(path)) {
+    const [user, password] = Buffer.from((req.headers.authorization || '').replace(/^Basic /, ''), 'base64').toString().split(':')
+    if (cds.env.requires.auth.users[user]?.password !== password || !user)
+      return res.status(401).set('WWW-Authenticate', 'Basic realm="SAP NetWeaver Application Server"').send()
+  }
   const session = /(?:^|;\s*)SAP_SESSIONID_GW1_100=([^;]+)/.exec(req.headers.cookie || '')?.[1]
   const token = req.headers['x-csrf-token'] || ''
   if (req.method === 'GET' || req.method === 'HEAD') {
@@ -59,6 +65,16 @@ function gateway(req, res, next) {
       }
       return writeHead.apply(this, args)
     }
+  } else if (req.path.startsWith('/sap/opu/odata/')) {
+    // V2 JSON dates as the Gateway writes them: "\/Date(ms)\/"
+    const write = res.write
+    res.write = function (chunk, ...args) {
+      if (typeof chunk === 'string' && chunk.includes('"/Date(')) {
+        chunk = chunk.replace(/"\/Date\((-?\d+(?:[+-]\d{4})?)\)\/"/g, '"\\/Date($1)\\/"')
+        if (!res.headersSent && res.getHeader('content-length')) res.setHeader('content-length', Buffer.byteLength(chunk))
+      }
+      return write.call(this, chunk, ...args)
+    }
   }
   next()
 }
@@ -69,6 +85,12 @@ async function main() {
   app.use(gateway)
   app.listen = port => http.createServer(app).listen(port, HOST)
   const server = await cds.server({ app, in_memory: true, port: PORT })
+  // The root node lists the services; any other unknown path gets the Gateway's error
+  app.use('/sap/opu/', (req, res) => /^\/odata4?\/?$/.test(req.path)
+    ? res.json({ d: { results: Object.values(cds.services).flatMap(s => s.endpoints || []).filter(e => e.path.startsWith(req.baseUrl + req.path.replace(/\/?$/, '/'))) } })
+    : res.status(404).json({
+      error: { code: '/IWFND/MED/170', message: { lang: 'en', value: `No service found for ${req.originalUrl.split('?')[0]}` } }
+    }))
   server.once('listening', () => cds.emit('listening', { server, url: `http://${HOST}:${PORT}` }))
   server.once('listening', () => console.log(`[gateway] - listening on http://${HOST}:${PORT}`))
 }
