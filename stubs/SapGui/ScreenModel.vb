@@ -14,9 +14,9 @@ Namespace StandIn
         Friend Shared ReadOnly App As New GuiApplication()
 
         Private Sub New(d As IDictionary(Of String, Object))
-            System = If(ControlModel.Obj(If(d.ContainsKey("system"), d("system"), Nothing)), New Dictionary(Of String, Object))
+            System = If(ScreenModel.Part(d, "system"), New Dictionary(Of String, Object))
             screens = ControlModel.Obj(d("screens"))
-            transactions = If(ControlModel.Obj(If(d.ContainsKey("transactions"), d("transactions"), Nothing)), New Dictionary(Of String, Object))
+            transactions = If(ScreenModel.Part(d, "transactions"), New Dictionary(Of String, Object))
             StartScreen = ControlModel.Str(d, "start")
             LogonScreen = ControlModel.Str(d, "logon", StartScreen)
         End Sub
@@ -31,6 +31,15 @@ Namespace StandIn
             For Each c As GuiConnection In app.Connections
                 c.CloseConnection()
             Next
+            ' SAP GUI keeps its scripting options in the user's registry
+            Dim security = Part(d, "security")
+            If security IsNot Nothing Then
+                Using k = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\SAP\SAPGUI Front\SAP Frontend Server\Security")
+                    For Each kv In security
+                        k.SetValue(kv.Key, kv.Value)
+                    Next
+                End Using
+            End If
             Current = New ScreenModel(d)
             Current.AddConnection(ControlModel.Str(Current.System, "connection")).AddSession(sessionWindow, Current.StartScreen)
         End Sub
@@ -52,6 +61,17 @@ Namespace StandIn
         Friend Function Screen(key As String) As IDictionary(Of String, Object)
             If Not screens.ContainsKey(key) Then Throw New ArgumentException("screen " & key & " is not in the model")
             Return ControlModel.Obj(screens(key))
+        End Function
+
+        ''' <summary>The object under key, Nothing when there is none.</summary>
+        Friend Shared Function Part(d As IDictionary(Of String, Object), key As String) As IDictionary(Of String, Object)
+            Dim v As Object = Nothing
+            Return If(d.TryGetValue(key, v), TryCast(v, IDictionary(Of String, Object)), Nothing)
+        End Function
+
+        Friend Shared Function Many(d As IDictionary(Of String, Object), key As String) As IEnumerable(Of Object)
+            Dim v As Object = Nothing
+            Return ControlModel.Items(If(d.TryGetValue(key, v), v, Nothing))
         End Function
 
         ''' <summary>The first screen of a transaction, Nothing for one the system does not have.</summary>
@@ -89,7 +109,7 @@ Namespace StandIn
                 Case "GuiMenu" : g = New GuiMenu
                 Case "GuiComboBox"
                     Dim cb As New GuiComboBox
-                    For Each e In ControlModel.Items(If(j.ContainsKey("entries"), j("entries"), Nothing))
+                    For Each e In Many(j, "entries")
                         Dim ej = ControlModel.Obj(e)
                         cb.EntryList.Add(New GuiComboBoxEntry With {.Key = ControlModel.Str(ej, "key"), .Value = ControlModel.Str(ej, "value"), .Pos = cb.EntryList.Count + 1})
                     Next
@@ -121,10 +141,10 @@ Namespace StandIn
             g.ScreenLeft = ControlModel.Int(j, "left", 0)
             g.Height = ControlModel.Int(j, "height", 1)
             g.IconName = ControlModel.Str(j, "icon")
-            g.Action = ControlModel.Obj(If(j.ContainsKey("action"), j("action"), Nothing))
+            g.Action = ScreenModel.Part(j, "action")
             Dim v = TryCast(g, GuiVContainer)
             If v IsNot Nothing AndAlso Not TypeOf g Is GuiTableControl Then
-                For Each c In ControlModel.Items(If(j.ContainsKey("children"), j("children"), Nothing))
+                For Each c In Many(j, "children")
                     Dim cj = ControlModel.Obj(c)
                     Dim child = Build(cj)
                     v.Add(child)
@@ -136,7 +156,7 @@ Namespace StandIn
 
         Private Shared Function BuildShell(j As IDictionary(Of String, Object)) As GuiShell
             Dim subtype = ControlModel.Str(j, "subtype")
-            Dim columns = ControlModel.Items(If(j.ContainsKey("columns"), j("columns"), Nothing))
+            Dim columns = Many(j, "columns")
             Dim sh As GuiShell
             Select Case subtype
                 Case "GridView"
@@ -145,7 +165,7 @@ Namespace StandIn
                         gv.ColumnJson.Add(ControlModel.Obj(c))
                         gv.ColumnIds.Add(ControlModel.Str(ControlModel.Obj(c), "name"))
                     Next
-                    For Each r In ControlModel.Items(If(j.ContainsKey("rows"), j("rows"), Nothing))
+                    For Each r In Many(j, "rows")
                         gv.Rows.Add(ControlModel.Items(r).Select(Function(x) ControlModel.Str(x)).ToArray())
                     Next
                     gv.Init()
@@ -153,13 +173,13 @@ Namespace StandIn
                 Case "Tree"
                     Dim t As New GuiTree With {.TreeType = ControlModel.Int(j, "treeType", 0)}
                     t.ColumnNameList.AddRange(columns.Select(Function(x) ControlModel.Str(x)))
-                    t.AddNodes(t.Roots, If(j.ContainsKey("nodes"), j("nodes"), Nothing), "")
+                    t.AddNodes(t.Roots, Many(j, "nodes"), "")
                     sh = t
                 Case "TextEdit"
                     sh = New GuiTextedit
                 Case "Toolbar"
                     Dim tb As New GuiToolbarControl
-                    tb.Buttons.AddRange(ControlModel.Items(If(j.ContainsKey("buttons"), j("buttons"), Nothing)).Select(Function(x) ControlModel.Obj(x)))
+                    tb.Buttons.AddRange(Many(j, "buttons").Select(Function(x) ControlModel.Obj(x)))
                     sh = tb
                 Case Else
                     sh = New GuiShell
@@ -172,11 +192,11 @@ Namespace StandIn
         ''' values (a check box cell is selected by "X", a combo box cell holds its key).</summary>
         Private Shared Function BuildTable(j As IDictionary(Of String, Object)) As GuiTableControl
             Dim t As New GuiTableControl With {.VisibleRowCount = ControlModel.Int(j, "visibleRows", 10)}
-            Dim columns = ControlModel.Items(If(j.ContainsKey("columns"), j("columns"), Nothing)).Select(Function(x) ControlModel.Obj(x)).ToList()
+            Dim columns = Many(j, "columns").Select(Function(x) ControlModel.Obj(x)).ToList()
             For Each c In columns
                 t.ColumnList.Add(New GuiComponent With {.Name = ControlModel.Str(c, "name"), .Type = "GuiTableColumn", .TypeAsNumber = GuiComponentType.GuiTableColumn, .Parent = t})
             Next
-            For Each r In ControlModel.Items(If(j.ContainsKey("rows"), j("rows"), Nothing))
+            For Each r In Many(j, "rows")
                 Dim values = ControlModel.Items(r).Select(Function(x) ControlModel.Str(x)).ToList()
                 Dim cells As New List(Of GuiVComponent)
                 For i = 0 To columns.Count - 1

@@ -172,7 +172,7 @@ Namespace SAPFEWSELib
             If s IsNot Nothing Then s.Focused = Me
         End Sub
 
-        Protected Sub RunAction(Optional value As String = Nothing)
+        Protected Sub Perform(Optional value As String = Nothing)
             Dim s = OwnerSession
             If s IsNot Nothing Then s.RunAction(Action, If(value, Text))
         End Sub
@@ -429,7 +429,7 @@ Namespace SAPFEWSELib
                 If Not Changeable Then Throw New Runtime.InteropServices.COMException("The combo box " & Name & " is not changeable.")
                 If Not EntryList.Any(Function(e) e.Key = value) Then Throw New Runtime.InteropServices.COMException("Key '" & value & "' is not an entry of " & Name & ".")
                 keyValue = value
-                RunAction(value)
+                Perform(value)
             End Set
         End Property
 
@@ -469,7 +469,7 @@ Namespace SAPFEWSELib
                         If r IsNot Me AndAlso r.Group = Group Then r.sel = False
                     Next
                     sel = True
-                    RunAction()
+                    Perform()
                 End If
             End Set
         End Property
@@ -490,7 +490,7 @@ Namespace SAPFEWSELib
             Set(value As Boolean)
                 If Not Changeable Then Throw New Runtime.InteropServices.COMException("The check box " & Name & " is not changeable.")
                 sel = value
-                RunAction()
+                Perform()
             End Set
         End Property
 
@@ -503,7 +503,7 @@ Namespace SAPFEWSELib
         Inherits GuiVComponent
 
         Public Sub Press()
-            RunAction()
+            Perform()
         End Sub
     End Class
 
@@ -526,7 +526,7 @@ Namespace SAPFEWSELib
 
         Public Sub [Select]()
             DirectCast(Parent, GuiTabStrip).SelectedTab = Me
-            RunAction()
+            Perform()
         End Sub
     End Class
 
@@ -534,7 +534,7 @@ Namespace SAPFEWSELib
         Inherits GuiVContainer
 
         Public Sub [Select]()
-            RunAction()
+            Perform()
         End Sub
     End Class
 

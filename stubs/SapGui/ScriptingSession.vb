@@ -1,5 +1,6 @@
 ' Stand-in for the SAP GUI Scripting session (SAPFEWSELib.GuiSession): its windows, the screen flow
 ' of the model (transactions, OK codes, element actions, popups) and the status bar messages.
+Imports StandIn
 Namespace SAPFEWSELib
 
     Public Class GuiSession
@@ -15,6 +16,12 @@ Namespace SAPFEWSELib
             Type = "GuiSession"
             TypeAsNumber = GuiComponentType.GuiSession
         End Sub
+
+        ''' <summary>A running session by its id ("/app/con[0]/ses[0]"), as a host script names it.</summary>
+        Public Shared Narrowing Operator CType(id As String) As GuiSession
+            If id.StartsWith("/app/", StringComparison.OrdinalIgnoreCase) Then id = id.Substring(5)
+            Return DirectCast(ScreenModel.App.FindById(id), GuiSession)
+        End Operator
 
         Private ReadOnly Property Model As StandIn.ScreenModel
             Get
@@ -34,13 +41,13 @@ Namespace SAPFEWSELib
                 Dim sys = Model.System
                 Return New GuiSessionInfo With {
                     .Transaction = Transaction,
-                    .Program = StandIn.ControlModel.Str(w.Screen, "program"),
-                    .ScreenNumber = StandIn.ControlModel.Int(w.Screen, "number", 0),
-                    .IsLowSpeedConnection = StandIn.ControlModel.Bool(sys, "lowSpeedConnection", False),
-                    .SystemName = StandIn.ControlModel.Str(sys, "name"),
-                    .Client = StandIn.ControlModel.Str(sys, "client"),
-                    .User = StandIn.ControlModel.Str(sys, "user"),
-                    .Language = StandIn.ControlModel.Str(sys, "language")}
+                    .Program = ControlModel.Str(w.Screen, "program"),
+                    .ScreenNumber = ControlModel.Int(w.Screen, "number", 0),
+                    .IsLowSpeedConnection = ControlModel.Bool(sys, "lowSpeedConnection", False),
+                    .SystemName = ControlModel.Str(sys, "name"),
+                    .Client = ControlModel.Str(sys, "client"),
+                    .User = ControlModel.Str(sys, "user"),
+                    .Language = ControlModel.Str(sys, "language")}
             End Get
         End Property
 
@@ -61,16 +68,16 @@ Namespace SAPFEWSELib
         Private Sub ShowScreen(w As GuiFrameWindow, key As String)
             Dim screen = Model.Screen(key)
             w.Screen = screen
-            w.Text = StandIn.ControlModel.Str(screen, "title")
+            w.Text = ControlModel.Str(screen, "title")
             w.Items.Clear()
             Focused = Nothing
             w.Add(New GuiStatusbar With {.IdPart = "sbar", .Type = "GuiStatusbar", .TypeAsNumber = GuiComponentType.GuiStatusbar})
-            For Each e In StandIn.ControlModel.Items(screen("elements"))
-                w.Add(StandIn.ScreenModel.Build(StandIn.ControlModel.Obj(e)))
+            For Each e In ControlModel.Items(screen("elements"))
+                w.Add(StandIn.ScreenModel.Build(ControlModel.Obj(e)))
             Next
-            Dim t = StandIn.ControlModel.Str(screen, "transaction")
+            Dim t = ControlModel.Str(screen, "transaction")
             If t <> "" Then Transaction = t
-            ShowMessage(w, StandIn.ControlModel.Obj(If(screen.ContainsKey("message"), screen("message"), Nothing)))
+            ShowMessage(w, ScreenModel.Part(screen, "message"))
         End Sub
 
         Private Sub ShowMessage(w As GuiFrameWindow, m As IDictionary(Of String, Object), Optional value As String = "")
@@ -79,8 +86,8 @@ Namespace SAPFEWSELib
                 sbar.SetMessage("", "", "", "", {})
                 Return
             End If
-            Dim params = StandIn.ControlModel.Items(If(m.ContainsKey("parameters"), m("parameters"), Nothing)).Select(Function(p) StandIn.ControlModel.Str(p).Replace("&value", value)).ToArray()
-            sbar.SetMessage(StandIn.ControlModel.Str(m, "type"), StandIn.ControlModel.Str(m, "id"), StandIn.ControlModel.Str(m, "number"), StandIn.ControlModel.Str(m, "text").Replace("&value", value), params)
+            Dim params = ScreenModel.Many(m, "parameters").Select(Function(p) ControlModel.Str(p).Replace("&value", value)).ToArray()
+            sbar.SetMessage(ControlModel.Str(m, "type"), ControlModel.Str(m, "id"), ControlModel.Str(m, "number"), ControlModel.Str(m, "text").Replace("&value", value), params)
         End Sub
 
         Private Sub Message(type As String, id As String, number As String, text As String, ParamArray params As String())
@@ -91,8 +98,12 @@ Namespace SAPFEWSELib
         ''' An E, A or W message stops the action on the screen; the same W action again goes on.</summary>
         Friend Sub RunAction(a As IDictionary(Of String, Object), value As String)
             If a Is Nothing Then Return
-            Dim m = StandIn.ControlModel.Obj(If(a.ContainsKey("message"), a("message"), Nothing))
-            Dim mtype = If(m Is Nothing, "", StandIn.ControlModel.Str(m, "type"))
+            If ScreenModel.Many(a, "require").Any(Function(n) InputFields(ControlModel.Str(n)).Any(Function(f) f.Text.Trim() = "")) Then
+                Message("E", "00", "055", "Fill in all required entry fields")
+                Return
+            End If
+            Dim m = ScreenModel.Part(a, "message")
+            Dim mtype = If(m Is Nothing, "", ControlModel.Str(m, "type"))
             If mtype = "W" AndAlso pendingWarning Is a Then
                 m = Nothing
             ElseIf mtype = "E" OrElse mtype = "A" OrElse mtype = "W" Then
@@ -101,29 +112,41 @@ Namespace SAPFEWSELib
                 Return
             End If
             pendingWarning = Nothing
-            If StandIn.ControlModel.Bool(a, "close", False) AndAlso Items.Count > 1 Then CloseWindow()
-            Dim key = StandIn.ControlModel.Str(a, "goto")
+            If ControlModel.Bool(a, "close", False) AndAlso Items.Count > 1 Then CloseWindow()
+            Dim kept As New Dictionary(Of String, Object)
+            For Each n In ScreenModel.Many(a, "keep")
+                Dim f = InputFields(ControlModel.Str(n)).FirstOrDefault()
+                If f IsNot Nothing Then kept(f.Name) = f.Text
+            Next
+            Dim key = ControlModel.Str(a, "goto")
             If key <> "" Then
                 Do While Items.Count > 1
                     CloseWindow()
                 Loop
                 ShowScreen(ActiveWindow, key)
             End If
-            key = StandIn.ControlModel.Str(a, "popup")
+            key = ControlModel.Str(a, "popup")
             If key <> "" Then
                 Dim w As New GuiFrameWindow With {.Win = StandIn.Windows.Create("#32770", "", ActiveWindow.Win), .IdPart = "wnd[" & Items.Count & "]", .Type = "GuiModalWindow", .TypeAsNumber = GuiComponentType.GuiModalWindow}
                 Add(w)
                 ShowScreen(w, key)
             End If
-            Dim sets = StandIn.ControlModel.Obj(If(a.ContainsKey("set"), a("set"), Nothing))
-            If sets IsNot Nothing Then
-                For Each kv In sets
-                    For Each c As GuiVComponent In ActiveWindow.FindAllByNameEx(kv.Key, GuiComponentType.GuiTextField).Cast(Of GuiVComponent).Concat(ActiveWindow.FindAllByNameEx(kv.Key, GuiComponentType.GuiCTextField).Cast(Of GuiVComponent))
-                        c.InitText(StandIn.ControlModel.Str(kv.Value).Replace("&value", value))
-                    Next
-                Next
-            End If
+            SetFields(kept, "")
+            SetFields(ScreenModel.Part(a, "set"), value)
             If m IsNot Nothing Then ShowMessage(ActiveWindow, m, value)
+        End Sub
+
+        Private Function InputFields(name As String) As IEnumerable(Of GuiVComponent)
+            Return ActiveWindow.FindAllByNameEx(name, GuiComponentType.GuiCTextField).Cast(Of GuiVComponent).Concat(ActiveWindow.FindAllByNameEx(name, GuiComponentType.GuiTextField).Cast(Of GuiVComponent))
+        End Function
+
+        Private Sub SetFields(values As IDictionary(Of String, Object), value As String)
+            If values Is Nothing Then Return
+            For Each kv In values
+                For Each f In InputFields(kv.Key)
+                    f.InitText(ControlModel.Str(kv.Value).Replace("&value", value))
+                Next
+            Next
         End Sub
 
         Private Sub CloseWindow()
@@ -159,7 +182,7 @@ Namespace SAPFEWSELib
                 Close()
             ElseIf u = "" Then
                 If screen.ContainsKey("enter") Then
-                    RunAction(StandIn.ControlModel.Obj(screen("enter")), "")
+                    RunAction(ScreenModel.Part(screen, "enter"), "")
                 ElseIf Items.Count > 1 Then
                     pendingWarning = Nothing
                     CloseWindow()
@@ -167,15 +190,20 @@ Namespace SAPFEWSELib
                     ShowMessage(w, Nothing)
                 End If
             Else
-                Dim okcodes = StandIn.ControlModel.Obj(If(screen.ContainsKey("okcodes"), screen("okcodes"), Nothing))
-                Dim a = If(okcodes Is Nothing, Nothing, okcodes.Where(Function(kv) kv.Key.ToUpperInvariant() = u).Select(Function(kv) StandIn.ControlModel.Obj(kv.Value)).FirstOrDefault())
+                Dim okcodes = ScreenModel.Part(screen, "okcodes")
+                Dim a = If(okcodes Is Nothing, Nothing, okcodes.Where(Function(kv) kv.Key.ToUpperInvariant() = u).Select(Function(kv) ControlModel.Obj(kv.Value)).FirstOrDefault())
                 If a Is Nothing AndAlso u = "/2" AndAlso Focused IsNot Nothing Then
                     a = Focused.Action
                     RunAction(a, Focused.Text)
                 ElseIf a IsNot Nothing Then
                     RunAction(a, "")
                 End If
-                If a Is Nothing Then Message("E", "00", "002", "Function code &1 is not supported", command)
+                If a Is Nothing AndAlso Items.Count = 1 AndAlso screen Is Model.Screen(Model.StartScreen) AndAlso Not u.StartsWith("/") Then
+                    ' on the start screen a bare transaction code starts the transaction
+                    SendCommand("/N" & u)
+                ElseIf a Is Nothing Then
+                    Message("E", "00", "002", "Function code &1 is not supported", command)
+                End If
             End If
         End Sub
 

@@ -69,7 +69,7 @@ Namespace SAPFEWSELib
             Dim c = Col(CurrentCellColumn)
             CheckRow(CurrentCellRow)
             SelectedRows = CStr(CurrentCellRow)
-            Dim a = ControlModel.Obj(If(ColumnJson(c).ContainsKey(kind), ColumnJson(c)(kind), Nothing))
+            Dim a = ScreenModel.Part(ColumnJson(c), kind)
             OwnerSession.RunAction(If(a, If(kind = "doubleclick", Action, Nothing)), Rows(CurrentCellRow)(c))
         End Sub
 
@@ -104,7 +104,7 @@ Namespace SAPFEWSELib
                 i += 1
                 Dim node As New TreeNode With {.Key = ControlModel.Str(j, "key"), .Json = j, .Path = path & i, .Expanded = ControlModel.Bool(j, "expanded", False)}
                 list.Add(node)
-                AddNodes(node.Children, If(j.ContainsKey("children"), j("children"), Nothing), node.Path & "\")
+                AddNodes(node.Children, ScreenModel.Many(j, "children"), node.Path & "\")
             Next
         End Sub
 
@@ -147,7 +147,7 @@ Namespace SAPFEWSELib
         End Function
 
         Public Function GetItemText(nodeKey As String, itemName As String) As String
-            Dim items = ControlModel.Obj(If(Node(nodeKey).Json.ContainsKey("items"), Node(nodeKey).Json("items"), Nothing))
+            Dim items = ScreenModel.Part(Node(nodeKey).Json, "items")
             If items Is Nothing OrElse Not items.ContainsKey(itemName) Then Throw New Runtime.InteropServices.COMException("Item " & itemName & " not found")
             Return ControlModel.Str(items(itemName))
         End Function
@@ -176,7 +176,7 @@ Namespace SAPFEWSELib
 
         Public Sub DoubleClickNode(nodeKey As String)
             Dim n = Node(nodeKey)
-            OwnerSession.RunAction(If(ControlModel.Obj(If(n.Json.ContainsKey("action"), n.Json("action"), Nothing)), Action), nodeKey)
+            OwnerSession.RunAction(If(ScreenModel.Part(n.Json, "action"), Action), nodeKey)
         End Sub
 
         Public Sub DoubleClickItem(nodeKey As String, itemName As String)
@@ -234,7 +234,7 @@ Namespace SAPFEWSELib
         End Function
 
         Private Sub Run(item As IDictionary(Of String, Object), id As String)
-            OwnerSession.RunAction(ControlModel.Obj(If(item.ContainsKey("action"), item("action"), Nothing)), id)
+            OwnerSession.RunAction(ScreenModel.Part(item, "action"), id)
         End Sub
 
         Public Sub PressButton(id As String)
@@ -242,7 +242,7 @@ Namespace SAPFEWSELib
         End Sub
 
         Public Sub PressContextButton(id As String)
-            openMenu = ControlModel.Items(If(Button(id).ContainsKey("menu"), Button(id)("menu"), Nothing))
+            openMenu = ScreenModel.Many(Button(id), "menu")
         End Sub
 
         Public Sub SelectContextMenuItem(id As String)
