@@ -1372,7 +1372,7 @@ Public Class sapguisession
                 ' An invalid window handle means the SAP GUI window is gone, so the code goes
                 ' straight to relogon.
                 If isValidWIndowHandle(privActiveWindow.Handle) Then
-                    Dim myOldTransaction As String = cmd.Substring(2)
+                    Dim myOldTransaction As String = cmd.Substring(2).ToUpperInvariant
                     Dim myTransaction As String = privGuiSession.Info.Transaction.ToUpperInvariant
                     ' Already in the target transaction: EndTransaction first so that "/N" really
                     ' restarts it. For example, "/NVA03" while in VA03 leaves VA03 and then calls
@@ -1626,7 +1626,7 @@ Public Class sapguisession
     End Function
     ''' <summary>
     ''' An empty nodeKey reads from the root nodes at level 0. Otherwise the children of nodeKey are
-    ''' read, at one level more than the number of commas in its path; two commas give level 3.
+    ''' read, at one level more than the number of separators in its path; path "2\1\3" gives level 3.
     ''' depth limits how far the recursion goes.
     ''' </summary>
     Public Function ReadTree(ByVal dt As DataTable, Optional ByVal nodeKey As String = "", Optional ByVal index As Integer = 0, Optional ByVal depth As Integer = 100000) As Boolean
@@ -1640,7 +1640,7 @@ Public Class sapguisession
             Dim col As SAPFEWSELib.GuiCollection = gt.GetSubNodesCol(nodeKey)
             If col IsNot Nothing Then
                 Dim npath = gt.GetNodePathByKey(nodeKey)
-                Dim level As Integer = CountCharacter(npath, ",")
+                Dim level As Integer = CountCharacter(npath, "\"c)
                 AddSubTreeToDataTable(gt, gt.GetTreeType, dt, col, level + 1, depth)
             End If
         End If
@@ -1786,14 +1786,14 @@ Public Class sapguisession
             Dim i As Integer = 0
             For Each dc As DataColumn In dt.Columns
                 Dim n As String = dc.ColumnName.ToUpper
+                Dim e As Boolean = False
+                ' A dt column ending in "_TEXT" reads the display text of a combo box. For
+                ' example, "werks_text" reads the WERKS cell with text set to True.
+                If n.EndsWith("_TEXT") Then
+                    e = True
+                    n = n.Substring(0, n.Length - 5)
+                End If
                 For colindex As Integer = 0 To cols.Count - 1
-                    Dim e As Boolean = False
-                    ' A dt column ending in "_TEXT" reads the display text of a combo box. For
-                    ' example, "werks_text" reads the WERKS cell with text set to True.
-                    If n.EndsWith("_TEXT") Then
-                        e = True
-                        n = n.Substring(0, n.Length - 5)
-                    End If
                     ' A cell name matches the column name exactly or by "-" plus the name. For
                     ' example, cell "VBAP-MATNR" matches dt column "matnr".
                     If a(colindex) = n OrElse a(colindex).EndsWith("-" & n) Then
@@ -2498,12 +2498,12 @@ Public Class sapguisession
                 Dim slot As S10Net.Slot = myrow.ic.SlotByIndex(i)
                 If slot Is Nothing Then Exit Do
                 Dim n As String = slot.Name.ToUpper
+                Dim e As Boolean = False
+                If n.EndsWith("_TEXT") Then
+                    e = True
+                    n = n.Substring(0, n.Length - 5)
+                End If
                 For colindex As Integer = 0 To cols.Count - 1
-                    Dim e As Boolean = False
-                    If n.EndsWith("_TEXT") Then
-                        e = True
-                        n = n.Substring(0, n.Length - 5)
-                    End If
                     If a(colindex) = n OrElse a(colindex).EndsWith("-" & n) Then
                         Try
                             slot.Value = fget_component(tc.GetCell(l - sb.Position, colindex), e)
@@ -2617,7 +2617,7 @@ Public Class sapguisession
             Dim col As SAPFEWSELib.GuiCollection = gt.GetSubNodesCol(nodeKey)
             If col IsNot Nothing Then
                 Dim npath = gt.GetNodePathByKey(nodeKey)
-                Dim level As Integer = CountCharacter(npath, ",")
+                Dim level As Integer = CountCharacter(npath, "\"c)
                 AddSubTreeToFolder(gt, gt.GetTreeType, t, col, level + 1, depth)
             End If
         End If
