@@ -53,6 +53,16 @@ Public Class DispatchTests
     End Sub
 
     <Fact>
+    Public Sub G1_one_instance_per_session_keeps_its_state()
+        Dim a = Session.Create()
+        Dim b = Session.Create()
+        a.Texts("_aitools_") = "{""tools"":[{""name"":""ai_customer"",""description"":""d"",""input_schema"":{""type"":""object"",""properties"":{}}}]}"
+        Assert.Equal("1", a.Call("ixrefen.dll", "chatsession", "RefreshTools"))
+        Assert.Equal("", b.Call("ixrefen.dll", "chatsession", "ToolList"))
+        Assert.Contains("ai_customer", CStr(a.Call("ixrefen.dll", "chatsession", "ToolList")))
+    End Sub
+
+    <Fact>
     Public Sub G2_variables_long_texts_and_value()
         Dim s = Session.Create(Folder())
         s.Variables("customer") = "4711"
