@@ -64,6 +64,7 @@ Public Class menu1
             set_info_visibility(False)
             Return
         End If
+        set_info_visibility(True)
 
         Dim name2 As String = sap.GetVariable("customer_name2")
         Dim street As String = sap.GetVariable("customer_street")
