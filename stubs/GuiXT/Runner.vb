@@ -101,6 +101,12 @@ Namespace GuiXTHost
                         args.Add(t.Substring(1, t.Length - 2).Split(","c).Select(Function(x) s.Expand(x.Trim().Trim(""""c))).ToArray())
                     ElseIf t = "@window" Then
                         args.Add(s.ControlWindowObject())
+                    ElseIf t.StartsWith("table:") Then
+                        Dim dt As New Data.DataTable
+                        For Each c In t.Substring(6).Split(","c)
+                            dt.Columns.Add(c)
+                        Next
+                        args.Add(dt)
                     Else
                         args.Add(s.Expand(If(t.StartsWith(""""), t.Substring(1, t.Length - 2).Replace("\n", vbLf).Replace("\""", """"), t)))
                     End If
@@ -114,6 +120,11 @@ Namespace GuiXTHost
                 Else
                     s.Print("-> " & If(r Is Nothing, "", r.ToString()))
                 End If
+                For Each dt In args.OfType(Of Data.DataTable)()
+                    For Each row As Data.DataRow In dt.Rows
+                        s.Print("   " & String.Join(" | ", row.ItemArray))
+                    Next
+                Next
             End Sub
 
             ''' <summary>searchhelp NAME techname [selname=selvalue ...]: what a GuiXT script does with the
