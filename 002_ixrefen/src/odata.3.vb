@@ -221,9 +221,8 @@ Partial Public Class odata
         If isV2 = True AndAlso op.Mode = "PATCH" Then
             sb.Append("MERGE").Append(" ").Append(op.RelativeUrl).Append(" HTTP/1.1").Append(vbCrLf)
         Else
-            ' The request line uses the batch-wide method rather than op.Mode. op.Mode matters
-            ' here only for the V2 PATCH to MERGE substitution.
-            sb.Append(batchhttpmethod).Append(" ").Append(op.RelativeUrl).Append(" HTTP/1.1").Append(vbCrLf)
+            ' Writes carry their own method; reads and Execute calls use the batch-wide one.
+            sb.Append(If(op.Mode = "GET", batchhttpmethod.Method, op.Mode)).Append(" ").Append(op.RelativeUrl).Append(" HTTP/1.1").Append(vbCrLf)
         End If
         For Each item In op.Headers
             sb.Append(item.Item1).Append(": ").Append(item.Item2).Append(vbCrLf)

@@ -69,7 +69,7 @@ Partial Public Class odata
         ' build url
         Dim topnumber = BatchDefaultTop
         If uniqueresult Then topnumber = 1
-        urlkey = BuildUrl(service, "", "", "", "", navigation, options, "", topnumber, columns_list, navigation_list, uniqueresult)
+        urlkey = BuildUrl(service, "", "", "", "", If(columns_list.Count > navigation_list.Count, navigation, ""), options, "", topnumber, columns_list, navigation_list, uniqueresult)
 
         ' create the json request body
         mess = Nothing
@@ -271,18 +271,25 @@ Partial Public Class odata
                         If String.IsNullOrEmpty(responseContent) Then
                             guixt.SetVariable(result, "")
                         Else
-                            Dim extractedData As Object = ExtractResults(responseContent, sessionTotalCount, sessionDeliveredCount, Nothing, Nothing)
+                            Dim expanded As New Dictionary(Of String, List(Of Dictionary(Of String, Object)))
+                            Dim extractedData As Object = ExtractResults(responseContent, sessionTotalCount, sessionDeliveredCount, navigation_list, expanded)
                             If extractedData Is Nothing Then
                                 guixt.SetVariable(result, "")
                             Else
                                 ' The result variable's own column list narrows the returned
                                 ' fields.
-                                Dim list_c As List(Of String) = determineColumns(guixt, result).Trim().Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries).ToList()
+                                Dim list_c As List(Of String) = determineColumns(guixt, values_list(0)).Trim().Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries).ToList()
                                 ReduceColumns(extractedData, list_c)
                                 Dim tmp_result As String
-                                Dim dict_fi = determineFieldInfos(guixt, result)
+                                Dim dict_fi = determineFieldInfos(guixt, values_list(0))
                                 tmp_result = ConvertAndSerializeOutput(extractedData, isV2, options, dict_fi)
-                                guixt.SetVariable(result, tmp_result)
+                                guixt.SetVariable(values_list(0), tmp_result)
+                                ' Each further result variable gets the rows of its navigation
+                                For i = 1 To values_list.Count - 1
+                                    Dim rows As List(Of Dictionary(Of String, Object)) = Nothing
+                                    expanded.TryGetValue(navigation_list(i - 1), rows)
+                                    guixt.SetVariable(values_list(i), ConvertAndSerializeOutput(rows, isV2, options, determineFieldInfos(guixt, values_list(i))))
+                                Next
                             End If
                         End If
                     End If

@@ -581,7 +581,7 @@ Partial Public Class odata
                 Dim entity = CType(results, Dictionary(Of String, Object))
                 For Each navName As String In expandArray
                     If entity.ContainsKey(navName) Then
-                        Dim nav As Object = entity(navName)
+                        Dim nav As Object = If(GetNestedValue(entity, navName, "results"), entity(navName))
                         If TypeOf nav Is IList Then
                             For Each child As Object In CType(nav, IList)
                                 If TypeOf child Is Dictionary(Of String, Object) Then
@@ -598,7 +598,7 @@ Partial Public Class odata
                 For Each row As Dictionary(Of String, Object) In TryCast(results, IEnumerable)
                     For Each navName As String In expandArray
                         If row.ContainsKey(navName) Then
-                            Dim nav As Object = row(navName)
+                            Dim nav As Object = If(GetNestedValue(row, navName, "results"), row(navName))
                             If TypeOf nav Is IList Then
                                 For Each child As Object In CType(nav, IList)
                                     If TypeOf child Is Dictionary(Of String, Object) Then
