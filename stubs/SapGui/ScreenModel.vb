@@ -41,11 +41,11 @@ Namespace StandIn
                 End Using
             End If
             Current = New ScreenModel(d)
-            Current.AddConnection(ControlModel.Str(Current.System, "connection")).AddSession(sessionWindow, Current.StartScreen)
+            Current.AddConnection().AddSession(sessionWindow, Current.StartScreen)
         End Sub
 
-        Friend Function AddConnection(connectString As String) As GuiConnection
-            Dim con As New GuiConnection With {.Model = Me, .ConnectionString = If(connectString, ""), .DisabledByServer = ControlModel.Bool(System, "scriptingDisabled", False)}
+        Friend Function AddConnection() As GuiConnection
+            Dim con As New GuiConnection With {.Model = Me, .DisabledByServer = ControlModel.Bool(System, "scriptingDisabled", False)}
             SyncLock GuiApplication.Running
                 Dim n = 0
                 Do While GuiApplication.Running.Any(Function(c) c.IdPart = "con[" & n & "]")
@@ -111,7 +111,7 @@ Namespace StandIn
                     Dim cb As New GuiComboBox
                     For Each e In Many(j, "entries")
                         Dim ej = ControlModel.Obj(e)
-                        cb.EntryList.Add(New GuiComboBoxEntry With {.Key = ControlModel.Str(ej, "key"), .Value = ControlModel.Str(ej, "value"), .Pos = cb.EntryList.Count + 1})
+                        cb.EntryList.Add(New GuiComboBoxEntry With {.Key = ControlModel.Str(ej, "key"), .Value = ControlModel.Str(ej, "value")})
                     Next
                     cb.InitKey(ControlModel.Str(j, "key"))
                     g = cb

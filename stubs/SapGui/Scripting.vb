@@ -87,10 +87,6 @@ Namespace SAPFEWSELib
             End Get
         End Property
 
-        Public Function ElementAt(index As Integer) As Object
-            Return list(index)
-        End Function
-
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             Return list.GetEnumerator()
         End Function
@@ -271,7 +267,7 @@ Namespace SAPFEWSELib
                 If raise Then Throw New Runtime.InteropServices.COMException("SAP system is not reachable: " & connectString)
                 Return Nothing
             End If
-            Dim con = model.AddConnection(connectString)
+            Dim con = model.AddConnection()
             con.AddSession(Nothing, model.LogonScreen)
             Return con
         End Function
@@ -279,7 +275,6 @@ Namespace SAPFEWSELib
 
     Public Class GuiConnection
         Inherits GuiVContainer
-        Public Property ConnectionString As String = ""
         Public Property DisabledByServer As Boolean
         Friend Model As StandIn.ScreenModel
 
@@ -327,10 +322,6 @@ Namespace SAPFEWSELib
         Public Property Program As String = ""
         Public Property ScreenNumber As Integer
         Public Property IsLowSpeedConnection As Boolean
-        Public Property SystemName As String = ""
-        Public Property Client As String = ""
-        Public Property User As String = ""
-        Public Property Language As String = ""
     End Class
 
     Public Class GuiFrameWindow
@@ -407,7 +398,6 @@ Namespace SAPFEWSELib
     Public Class GuiComboBoxEntry
         Public Property Key As String = ""
         Public Property Value As String = ""
-        Public Property Pos As Integer
     End Class
 
     Public Class GuiComboBox

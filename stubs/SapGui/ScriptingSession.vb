@@ -43,11 +43,7 @@ Namespace SAPFEWSELib
                     .Transaction = Transaction,
                     .Program = ControlModel.Str(w.Screen, "program"),
                     .ScreenNumber = ControlModel.Int(w.Screen, "number", 0),
-                    .IsLowSpeedConnection = ControlModel.Bool(sys, "lowSpeedConnection", False),
-                    .SystemName = ControlModel.Str(sys, "name"),
-                    .Client = ControlModel.Str(sys, "client"),
-                    .User = ControlModel.Str(sys, "user"),
-                    .Language = ControlModel.Str(sys, "language")}
+                    .IsLowSpeedConnection = ControlModel.Bool(sys, "lowSpeedConnection", False)}
             End Get
         End Property
 

@@ -14,7 +14,6 @@ Namespace SAPFEWSELib
         Public Property VisibleRowCount As Integer = 10
         Public Property CurrentCellRow As Integer = -1
         Public Property CurrentCellColumn As String = ""
-        Public Property SelectedRows As String = ""
 
         Friend Sub Init()
             loadedUpTo = Math.Min(VisibleRowCount, Rows.Count)
@@ -23,12 +22,6 @@ Namespace SAPFEWSELib
         Public ReadOnly Property RowCount As Integer
             Get
                 Return Rows.Count
-            End Get
-        End Property
-
-        Public ReadOnly Property ColumnCount As Integer
-            Get
-                Return ColumnIds.Count
             End Get
         End Property
 
@@ -68,7 +61,6 @@ Namespace SAPFEWSELib
         Private Sub CurrentCellAction(kind As String)
             Dim c = Col(CurrentCellColumn)
             CheckRow(CurrentCellRow)
-            SelectedRows = CStr(CurrentCellRow)
             Dim a = ScreenModel.Part(ColumnJson(c), kind)
             OwnerSession.RunAction(If(a, If(kind = "doubleclick", Action, Nothing)), Rows(CurrentCellRow)(c))
         End Sub
@@ -223,10 +215,6 @@ Namespace SAPFEWSELib
             Return ControlModel.Bool(Buttons(index), "enabled", True)
         End Function
 
-        Public Function GetButtonText(index As Integer) As String
-            Return ControlModel.Str(Buttons(index), "text")
-        End Function
-
         Private Function Button(id As String) As IDictionary(Of String, Object)
             Dim b = Buttons.FirstOrDefault(Function(x) ControlModel.Str(x, "id") = id AndAlso ControlModel.Bool(x, "enabled", True))
             If b Is Nothing Then Throw New Runtime.InteropServices.COMException("Button " & id & " not found")
@@ -273,12 +261,6 @@ Namespace SAPFEWSELib
             End Set
         End Property
 
-        Public ReadOnly Property Minimum As Integer
-            Get
-                Return 0
-            End Get
-        End Property
-
         Public ReadOnly Property Maximum As Integer
             Get
                 Return Math.Max(0, table.CellRows.Count - 1)
@@ -310,15 +292,9 @@ Namespace SAPFEWSELib
             End Set
         End Property
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return table.CellRows(row).Count
-            End Get
-        End Property
-
         Public ReadOnly Property Length As Integer
             Get
-                Return Count
+                Return table.CellRows(row).Count
             End Get
         End Property
 
