@@ -113,6 +113,12 @@ Namespace GuiXTHost
             If f Is Nothing OrElse p Is Nothing Then Return False
             f.TopLevel = False
             p.Controls.Add(f)
+            ' Mono loses the stacking order of the form's controls when it goes into a window that
+            ' is already showing; they are stacked again as the designer added them.
+            f.Show()
+            For Each c In f.Controls.Cast(Of System.Windows.Forms.Control)().Reverse().ToList()
+                c.BringToFront()
+            Next
             Return True
         End Function
 
