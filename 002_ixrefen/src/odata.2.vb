@@ -139,7 +139,7 @@ Partial Public Class odata
                 Case = "ticket"
                     ' Prepare MYSAPSSO2 cookie for SAP authentication via CookieContainer
                     Dim sapssum2 As New System.Net.Cookie("MYSAPSSO2", ticket) With {
-                        .Domain = If(server.Contains(":"), server.Split(":"c)(0), server)}
+                        .Domain = New Uri(sessionhttpserver).Host}
                     sessionhttphandler.CookieContainer.Add(New Uri(sessionhttpserver), sapssum2)
 
             End Select

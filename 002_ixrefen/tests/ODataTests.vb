@@ -74,7 +74,7 @@ Public Class ODataTests
     End Function
 
     <Fact>
-    Public Sub O1_Logon_takes_the_token_and_the_users_format_and_refuses_a_wrong_password()
+    Public Sub O1_Logon_with_password_or_ticket_takes_the_token_and_the_users_format()
         Dim s = Logon("alice")
         Assert.NotEqual("", s.Variables("_odatacsrftoken"))
         s.Variables("o") = "{""NetAmount"":""1234.5"",""OrderDate"":""\/Date(1735689600000)\/""}"
@@ -83,6 +83,14 @@ Public Class ODataTests
         [Call](s, "Logoff")
         Assert.Equal("No authorization", [Call](s, "Logon:user,password,message", "alice", "wrong", "msg"))
         Assert.Contains("OData Logon failed: No authorization", s.Variables("msg"))
+        ' with bob's logon ticket, as the server issues it at a logon with user and password
+        Dim req = CType(Net.WebRequest.Create(s.Info(1) & "/sap/opu/odata"), Net.HttpWebRequest)
+        req.Credentials = New Net.NetworkCredential("bob", "bob")
+        req.CookieContainer = New Net.CookieContainer()
+        req.GetResponse().Close()
+        Assert.Equal("", [Call](s, "Logon:authmode,ticket", "ticket", req.CookieContainer.GetCookies(req.RequestUri)("MYSAPSSO2").Value))
+        [Call](s, "ConvertValues", "o", "u", "-decimal.NetAmount", "output")
+        Assert.Equal("{""NetAmount"":""1,234.50"",""OrderDate"":""01/01/2025""}", s.Variables("u"))
     End Sub
 
     <Fact>

@@ -13,6 +13,8 @@ const PORT = Number(process.env.ODATA_SERVER?.match(/:(\d+)/)?.[1] || process.en
 const SESSION_COOKIE = 'SAP_SESSIONID_GW1_100'
 const tokens = new Map() // session id -> CSRF token
 const SEVERITY = { 1: 'success', 2: 'info', 3: 'warning', 4: 'error' }
+const secret = crypto.randomBytes(32)
+const ticketOf = user => user + '!' + crypto.createHmac('sha256', secret).update(user).digest('base64url')
 
 function gateway(req, res, next) {
   if (!req.path.startsWith('/sap/opu/')) return next()
@@ -28,11 +30,18 @@ function gateway(req, res, next) {
     })
     req.url = req.originalUrl = path + (params.length ? '?' + params.join('&') : '')
   }
-  // The ICF root node, where a logon goes, requires a user; the services themselves also serve anonymous calls
+  // A logon ticket (MYSAPSSO2 cookie, issued below) stands for its user's user and password
+  const users = cds.env.requires.auth.users
+  const ticket = /(?:^|;\s*)MYSAPSSO2=([^;]+)/.exec(req.headers.cookie || '')?.[1] || ''
+  const ticketUser = ticket.split('!')[0]
+  if (ticket === ticketOf(ticketUser) && users[ticketUser] && !req.headers.authorization)
+    req.headers.authorization = 'Basic ' + Buffer.from(ticketUser + ':' + users[ticketUser].password).toString('base64')
+  // The ICF root node, where a logon goes, requires a user and issues a ticket; the services also serve anonymous calls
   if (/^\/sap\/opu\/odata4?\/?$/.test(path)) {
     const [user, password] = Buffer.from((req.headers.authorization || '').replace(/^Basic /, ''), 'base64').toString().split(':')
-    if (cds.env.requires.auth.users[user]?.password !== password || !user)
+    if (users[user]?.password !== password || !user)
       return res.status(401).set('WWW-Authenticate', 'Basic realm="SAP NetWeaver Application Server"').send()
+    res.cookie('MYSAPSSO2', ticketOf(user), { path: '/', httpOnly: true })
   }
   const session = /(?:^|;\s*)SAP_SESSIONID_GW1_100=([^;]+)/.exec(req.headers.cookie || '')?.[1]
   const token = req.headers['x-csrf-token'] || ''
