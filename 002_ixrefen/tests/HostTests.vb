@@ -103,7 +103,7 @@ Public Class DispatchTests
     <Fact>
     Public Sub O7_ConvertValues_both_directions()
         Dim s = Session.Create()
-        s.Variables("order") = "{""Amount"":1234.5,""OrderDate"":""/Date(1735689600000)/"",""T"":""PT10H30M00S""}"
+        s.Variables("order") = "{""Amount"":1234.5,""OrderDate"":""\/Date(1735689600000)\/"",""T"":""PT10H30M00S""}"
         s.Call("ixrefen.dll", "odata", "ConvertValues", "order", "user", "", "output", "v2")
         Assert.Equal("{""Amount"":""1,234.50"",""OrderDate"":""2025-01-01"",""T"":""10:30:00""}", s.Variables("user"))
         s.Variables("input") = "{""Amount"":""1.234,50"",""OrderDate"":""31.12.2025""}"

@@ -161,7 +161,7 @@ Namespace GuiXTHost
                                                                Return ToBstr(v)
                                                            End Function))
             Register("guixtinter_setvariable", New D_SetStr(Function(hw, a, b)
-                                                                S(hw).Variables(Bstr(a)) = Bstr(b)
+                                                                S(hw).SetVariable(Bstr(a), Bstr(b))
                                                                 Return True
                                                             End Function))
             Register("guixtinter_gettext", New D_Str(Function(hw, a)

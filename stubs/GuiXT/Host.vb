@@ -73,6 +73,17 @@ Namespace GuiXTHost
             Return r
         End Function
 
+        ''' <summary>Sets V[name]; "prefix*" with an empty value clears every variable of that prefix.</summary>
+        Public Sub SetVariable(name As String, value As String)
+            If name.EndsWith("*") AndAlso value = "" Then
+                For Each k In Variables.Keys.Where(Function(x) x.StartsWith(name.TrimEnd("*"c), StringComparison.OrdinalIgnoreCase)).ToList()
+                    Variables.Remove(k)
+                Next
+            Else
+                Variables(name) = value
+            End If
+        End Sub
+
         Public Function Info(infotype As Integer) As String
             Select Case infotype
                 Case 0 : Return "X"
