@@ -101,6 +101,13 @@ Public Class DispatchTests
     End Sub
 
     <Fact>
+    Public Sub G6_GuiWindow_is_the_session_window()
+        Dim s = Session.Create()
+        Dim w As System.Windows.Forms.NativeWindow = s.Call("ixrefen.dll", "guixt", "GuiWindow")
+        Assert.Equal(New IntPtr(s.Hwnd), w.Handle)
+    End Sub
+
+    <Fact>
     Public Sub O7_ConvertValues_both_directions()
         Dim s = Session.Create()
         s.Variables("order") = "{""Amount"":1234.5,""OrderDate"":""\/Date(1735689600000)\/"",""T"":""PT10H30M00S""}"
