@@ -90,6 +90,9 @@ Public Class DispatchTests
         s.Call("ixrefen.dll", "guixt", "NoInputscriptProcessing")
         s.Call("ixrefen.dll", "guixt", "DoEvents")
         Assert.True(Not s.RetryStatus AndAlso s.NoInputscriptProcessing AndAlso s.DoEventsCount = 1)
+        Dim target As New ixrefen.sapsearchhelp
+        Assert.Equal(True, s.Call("ixrefen.dll", "guixt", "SetEventHandler", target, "handler"))
+        Assert.Same(target, s.EventHandlers.Single()(0))
         Dim enc As String = s.Call("ixrefen.dll", "guixt", "Enc", "secret", "k")
         Assert.NotEqual("secret", enc)
         Assert.Equal("secret", s.Call("ixrefen.dll", "guixt", "Dec", enc, "k"))
