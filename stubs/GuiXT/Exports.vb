@@ -212,10 +212,10 @@ Namespace GuiXTHost
             Register("guixtinter_enc", New D_StrStr(Function(hw, a, k) ToBstr(Crypt(Bstr(a), Bstr(k), True))))
             Register("guixtinter_info", New D_Info(Function(hw, n) ToBstr(S(hw).Info(n))))
             Register("guixtinter_getcontrol", New D_Control(Function(hw, id, n)
-                                                                Dim o = ControlProviderOrModel(S(hw), Bstr(id), n)
+                                                                Dim o = ControlModel.GetControl(Bstr(id), n)
                                                                 Return If(o Is Nothing, IntPtr.Zero, Marshal.GetIUnknownForObject(o))
                                                             End Function))
-            Register("guixtinter_getcontrolwindow", New D_Control(Function(hw, id, n) H(ControlWindowOrModel(S(hw), Bstr(id), n))))
+            Register("guixtinter_getcontrolwindow", New D_Control(Function(hw, id, n) H(ControlModel.GetControlWindow(Bstr(id), n))))
             Register("guixtinter_invokecontrolmethod", New D_Invoke(Function(hw, c, m, mode, p1, p2, p3, p4, p5, p6, p7, p8) Invoke(hw, c, m, mode, {p1, p2, p3, p4, p5, p6, p7, p8})))
 
             Register("FindWindowEx", New D_FindEx(Function(p, a, c, t) H(Windows.Find(W(p), Ansi(c), Ansi(t)))))
@@ -275,21 +275,6 @@ Namespace GuiXTHost
             Return 1
         End Function
 
-        Private Function ControlProviderOrModel(s As Session, id As String, n As Integer) As Object
-            If Session.ControlProvider IsNot Nothing Then Return Session.ControlProvider(s, id, n)
-            Return ModelCall("GetControl", id, n)
-        End Function
-
-        Private Function ControlWindowOrModel(s As Session, id As String, n As Integer) As Win
-            If Session.ControlWindowProvider IsNot Nothing Then Return Session.ControlWindowProvider(s, id, n)
-            Return TryCast(ModelCall("GetControlWindow", id, n), Win)
-        End Function
-
-        ''' <summary>The SAP GUI control stand-in's StandIn.ControlModel.GetControl / GetControlWindow.</summary>
-        Private Function ModelCall(name As String, id As String, n As Integer) As Object
-            Dim m = GetType(Win).Assembly.GetType("StandIn.ControlModel")?.GetMethod(name)
-            Return m?.Invoke(Nothing, {id, n})
-        End Function
     End Module
 
 End Namespace

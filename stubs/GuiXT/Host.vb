@@ -24,14 +24,8 @@ Namespace GuiXTHost
         ''' <summary>In service mode: a script is still running (command 8 answers -1).</summary>
         Public Busy As Boolean
         Public LastError As String = ""
-        Public ReadOnly Output As New StringBuilder
-        Public EchoToConsole As Boolean
         Public Form As Windows.Forms.Form
 
-        ''' <summary>getcontrol(id, n) and getcontrolwindow(id, n); the SAP GUI stand-in fills them.</summary>
-        Public Shared ControlProvider As Func(Of Session, String, Integer, Object)
-        Public Shared ControlWindowProvider As Func(Of Session, String, Integer, StandIn.Win)
-        Public Shared ModelLoader As Action(Of Session, String)
 
         Public ReadOnly Property Hwnd As Integer
             Get
@@ -172,8 +166,7 @@ Namespace GuiXTHost
         End Sub
 
         Public Sub Print(line As String)
-            Output.AppendLine(line)
-            If EchoToConsole Then Console.WriteLine(line)
+            Console.WriteLine(line)
         End Sub
 
         ''' <summary>The window of a GuiXT control area, as GuiXT hands it to a script (embed(w)).</summary>

@@ -13,7 +13,6 @@ Namespace GuiXTHost
             End If
             Dim path = IO.Path.GetFullPath(args(0))
             Dim s = Session.Create(IO.Path.GetDirectoryName(path))
-            s.EchoToConsole = True
             s.RunScript(path)
             Return 0
         End Function
@@ -50,11 +49,7 @@ Namespace GuiXTHost
                             DoCall(rest)
                         Case "model"
                             Dim file = IO.Path.Combine(folder, rest)
-                            If Session.ModelLoader IsNot Nothing Then
-                                Session.ModelLoader(s, file)
-                            Else
-                                GetType(StandIn.Win).Assembly.GetType("StandIn.ScreenModel").GetMethod("Load").Invoke(Nothing, {file, s.Window})
-                            End If
+                            StandIn.ScreenModel.Load(file, s.Window)
                         Case "service"
                             Service.Install(rest <> "not-activated", folder)
                         Case "searchhelp"

@@ -42,12 +42,6 @@ Namespace StandIn
             End SyncLock
         End Sub
 
-        ''' <summary>Loads a JSON file: either a screen model with a "controls" part or that part alone.</summary>
-        Public Shared Sub LoadFile(path As String, sessionWindow As Win)
-            Dim d = TryCast(New Web.Script.Serialization.JavaScriptSerializer With {.MaxJsonLength = Integer.MaxValue}.DeserializeObject(IO.File.ReadAllText(path)), IDictionary(Of String, Object))
-            If d IsNot Nothing AndAlso d.ContainsKey("controls") Then Load(d("controls"), sessionWindow) Else Load(d, sessionWindow)
-        End Sub
-
         ''' <summary>Control number controlNo (from 1) of kind id ("grid", "tree", "textedit", "toolbar",
         ''' "picture", "htmlviewer"), or Nothing.</summary>
         Public Shared Function GetControl(id As String, controlNo As Integer) As Object
