@@ -136,7 +136,7 @@ Public Class guixt
         Dim t As System.Type = Nothing
 
         ' A call is served from the cache only when both dictionaries hold the key.
-        ' GetMethodMetaInfo also caches failed lookups as Nothing, which is why t and method are
+        ' GetMethodMetaInfo also caches a method it did not find as Nothing, which is why method is
         ' checked again here.
         If methoddict.ContainsKey(key) AndAlso typedict.ContainsKey(key) Then
             method = methoddict(key)
@@ -1676,15 +1676,9 @@ Public Class guixt
             Try
                 assembly = System.Reflection.Assembly.UnsafeLoadFrom(dllPath)
             Catch ex As Exception
-                ' Failures are cached as Nothing, so the same key is not loaded again by this
-                ' function.
-                methoddict.Add(key, Nothing)
-                typedict.Add(key, Nothing)
                 Return "E11" & ChrW(9) & ex.Message
             End Try
             If assembly Is Nothing Then
-                methoddict.Add(key, Nothing)
-                typedict.Add(key, Nothing)
                 Return "E12" & ChrW(9) & "Class library '" & dllPath & "'not found"
             End If
 
@@ -1696,7 +1690,6 @@ Public Class guixt
             Next
 
             If t Is Nothing Then
-                methoddict.Add(key, Nothing)
                 Return "E13" & ChrW(9) & "Class '" & className & "'not found"
             End If
 

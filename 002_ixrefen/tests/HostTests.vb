@@ -9,8 +9,12 @@ Public Class HostTests
         Dim info As String = s.Call("ixrefen.dll", "guixt", "GetMethodMetaInfo", "read", "odata", ixrefenPath)
         Assert.Equal("", s.LastError)
         Assert.Matches("^S\d+\r\n1\t\w+\tString\tRequired\t", info)
-        Assert.StartsWith("E13" & vbTab, s.Call("ixrefen.dll", "guixt", "GetMethodMetaInfo", "read", "nosuchclass", ixrefenPath))
-        Assert.StartsWith("E14" & vbTab, s.Call("ixrefen.dll", "guixt", "GetMethodMetaInfo", "nosuchmethod", "odata", ixrefenPath))
+        ' the same answer every time it is asked
+        For i = 1 To 2
+            Assert.StartsWith("E13" & vbTab, s.Call("ixrefen.dll", "guixt", "GetMethodMetaInfo", "read", "nosuchclass", ixrefenPath))
+            Assert.StartsWith("E14" & vbTab, s.Call("ixrefen.dll", "guixt", "GetMethodMetaInfo", "nosuchmethod", "odata", ixrefenPath))
+            Assert.StartsWith("E11" & vbTab, s.Call("ixrefen.dll", "guixt", "GetMethodMetaInfo", "read", "odata", "/nosuch/ghost.dll"))
+        Next
     End Sub
 End Class
 

@@ -45,8 +45,8 @@ Public Class ServiceKeysTests
         Dim longText = New String("x"c, 300) & vbLf & "end"
         Assert.True(g.SetTextMsg("t", longText))
         Assert.Equal(longText, g.GetTextMsg("t"))
-        Assert.True(g.SetTextMsg("t", "short"))
-        Assert.Equal("short", g.GetTextMsg("t"))
+        Assert.True(g.SetTextMsg("t", "São João"))
+        Assert.Equal("São João", g.GetTextMsg("t"))
         Assert.Equal(IO.Path.Combine(Folder(), "a/b.txt"), g.FilePathMsg("a\b.txt"))
         g.Logoff()
     End Sub

@@ -127,7 +127,12 @@ int GlobalGetAtomNameA(int atom, char *buf, int64_t size) {
     if (i < 0 || i >= MAXATOM || !atoms[i] || size <= 0) return 0;
     strncpy(buf, atoms[i], size - 1);
     buf[size - 1] = 0;
-    return (int)strlen(buf);
+    /* Windows counts characters of the ANSI code page; Mono's ANSI is UTF-8, so count characters,
+     * not the continuation bytes. */
+    int n = 0;
+    for (char *p = buf; *p; p++)
+        if ((*p & 0xC0) != 0x80) n++;
+    return n;
 }
 
 /* user32: each forwards to the managed function registered under its name. */
