@@ -628,6 +628,9 @@ Partial Public Class odata
                 Dim totalpages As Integer = 0
                 ' The count and page totals are not used here.
                 Dim newresult = ExtractResults(jsontext, count, totalpages, Nothing, Nothing)
+                ' V2 wraps a function import's complex or primitive result in a property named after it
+                Dim functionimport = service.Substring(service.LastIndexOf("/"c) + 1)
+                If isV2 AndAlso TypeOf newresult Is IDictionary(Of String, Object) AndAlso newresult.Count = 1 AndAlso newresult.ContainsKey(functionimport) Then newresult = newresult(functionimport)
 
                 If newresult Is Nothing Then
                     guixt.SetVariable(result, "")

@@ -148,6 +148,32 @@ Public Class ODataTests
     End Sub
 
     <Fact>
+    Public Sub O4_V2_function_import_gives_its_complex_result_as_V4_does()
+        Dim s = Logon("bob")
+        s.Variables("par") = "{""Customer"":""C100""}"
+        s.Variables("par.colcount") = "1"
+        Columns(s, "totals", "Orders", "NetAmount")
+        ' V2 sends a decimal as a string; the option names its type, as V4's number gives it
+        Assert.Equal("", [Call](s, "Execute:service,result,parameters,options", V2 & "CustomerTotals", "totals", "par", "-decimal.NetAmount"))
+        Assert.Equal("{""Orders"":2,""NetAmount"":""1,340.40""}", s.Variables("totals"))
+    End Sub
+
+    <Fact>
+    Public Sub O4_V2_POST_action_with_a_parameter()
+        Dim s = Logon("bob")
+        Dim order = NewOrder()
+        s.Variables("order") = "{""SalesOrder"":""" & order & """,""Customer"":""C400""}"
+        Assert.Equal("", [Call](s, "Create:service,values", V4 & "SalesOrders", "order"))
+        s.Variables("release") = "{""SalesOrder"":""" & order & """}"
+        s.Variables("release.colcount") = "1"
+        Columns(s, "released", "SalesOrder", "Status")
+        Assert.Equal("", [Call](s, "Execute:service,result,parameters,method", V2 & "ReleaseOrder", "released", "release", "POST"))
+        Assert.Equal("{""SalesOrder"":""" & order & """,""Status"":""R""}", s.Variables("released"))
+        s.Variables("key") = """" & order & """"
+        [Call](s, "Delete:service,key,etag", V4 & "SalesOrders", "key", "*")
+    End Sub
+
+    <Fact>
     Public Sub O5_batch_of_reads()
         Dim s = Logon("alice")
         Assert.Equal("", [Call](s, "CreateBatch", V2.TrimEnd("/"c)))

@@ -75,6 +75,9 @@ function gateway(req, res, next) {
       return writeHead.apply(this, args)
     }
   } else if (req.path.startsWith('/sap/opu/odata/')) {
+    // A V2 function import called with POST has its parameters in the URL and no body; the adapter
+    // takes them over only for a JSON request
+    if (req.method === 'POST' && !req.headers['content-type']) req.headers['content-type'] = 'application/json'
     // V2 JSON dates as the Gateway writes them: "\/Date(ms)\/"
     const write = res.write
     res.write = function (chunk, ...args) {
