@@ -1659,17 +1659,17 @@ Public Class sapguisession
                 dt.Rows.Add(myrow)
                 Dim c As Integer
                 c = 0
-                c = dt.Columns("nodekey").Ordinal
+                c = dt.Columns.IndexOf("nodekey")
                 If c > -1 Then myrow.Item(c) = nodeKey
-                c = dt.Columns("nodepath").Ordinal
+                c = dt.Columns.IndexOf("nodepath")
                 If c > -1 Then myrow.Item(c) = gt.GetNodePathByKey(nodeKey)
-                c = dt.Columns("nodetext").Ordinal
+                c = dt.Columns.IndexOf("nodetext")
                 If c > -1 Then myrow.Item(c) = gt.GetNodeTextByKey(nodeKey)
-                c = dt.Columns("nodelevel").Ordinal
+                c = dt.Columns.IndexOf("nodelevel")
                 If c > -1 Then myrow.Item(c) = level
 
                 If treetype = 1 Then
-                    c = dt.Columns("nodelabel").Ordinal
+                    c = dt.Columns.IndexOf("nodelabel")
                     If c > -1 Then myrow.Item(c) = gt.GetItemText(nodeKey, "1")
                 End If
                 If treetype = 2 Then

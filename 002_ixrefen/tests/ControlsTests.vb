@@ -87,11 +87,14 @@ Public Class ControlsTests
 
     <Fact>
     Public Sub C4_grid_cell_events_and_edit()
+        ' row 3 is not fetched yet; the grid scrolls to the clicked cell
+        Assert.Equal("X", C("gridcontrol", "ClickCell", "3", "NETWR"))
+        Assert.Equal("88.00", C("gridcontrol", "GetSelectedValue"))
         Assert.Equal("X", C("gridcontrol", "ClickCellByValue", "4712", "VBELN"))
         Assert.Equal("X", C("gridcontrol", "DoubleclickCell", "1", "NAME1"))
         Assert.Equal("X", C("gridcontrol", "ClickCellButton", "2", "3"))
         Assert.Equal("X", C("gridcontrol", "DoubleclickCurrentCell"))
-        Assert.Equal({"ClickCell 2 VBELN", "DoubleClickCell 1 NAME1", "ButtonClickCell 2 NETWR", "DoubleClickCell 2 NETWR"}, Grid.Events)
+        Assert.Equal({"ClickCell 3 NETWR", "ClickCell 2 VBELN", "DoubleClickCell 1 NAME1", "ButtonClickCell 2 NETWR", "DoubleClickCell 2 NETWR"}, Grid.Events)
         Assert.Equal("X", C("gridcontrol", "SetCellValue", "1", "NETWR", "1300.00"))
         Assert.Equal("1300.00", C("gridcontrol", "GetCellValue", "1", "NETWR"))
         Assert.Equal("X", C("gridcontrol", "SetCellValueViaMessage", "3", "2", "Becker Bonn"))

@@ -222,7 +222,8 @@ Public Class SapGuiSessionTests
     <Fact>
     Public Sub S10_tree_read_levels_double_click_and_folder()
         Attach()
-        Dim dt = Table("nodekey", "nodepath", "nodetext", "nodelevel")
+        ' a table with only some of the columns gets every node into those
+        Dim dt = Table("nodekey", "nodetext", "nodelevel")
         Assert.True(C("ReadTree", dt))
         Assert.Equal({"F00001", "F00002", "F00010", "F00020", "F00031", "F00032", "F00011"}, Column(dt, "nodekey"))
         Assert.Equal({"0", "0", "1", "2", "3", "3", "1"}, Column(dt, "nodelevel"))

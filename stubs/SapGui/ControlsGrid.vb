@@ -254,6 +254,8 @@ Namespace StandIn
         Public Sub SetCurrentCell(r As Integer, c As Integer) Implements GRIDVIEWLib.GridView.SetCurrentCell
             Row(r) : Col(c)
             curRow = r : curCol = c : editing = False
+            ' the grid scrolls to its current cell, so that row is fetched
+            LoadedRows.Add(r)
         End Sub
 
         Public ReadOnly Property CurrentCellRow As Integer Implements GRIDVIEWLib.GridView.CurrentCellRow
