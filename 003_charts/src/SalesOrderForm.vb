@@ -115,9 +115,8 @@ Public Class SalesOrderForm
 
     Private Sub matbuttons_CellClick(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewCellEventArgs) Handles matbuttons.CellClick
         Dim password As String = ""
-        For Each row In Me.matbuttons.SelectedRows
-            password = row.Cells("prodnumber").Value
-        Next
+        If e.RowIndex < 0 Then Exit Sub
+        password = Me.matbuttons.Rows(e.RowIndex).Cells("prodnumber").Value
         Me.GenerateSalesChart(password)
     End Sub
 

@@ -60,12 +60,16 @@ Public Class SalesOrderFormTests
         Dim grid = CType(Ctl(f, "matbuttons"), DataGridView)
         Dim chart = CType(Ctl(f, "salesdiagram"), PictureBox)
 
-        SelectRow(grid, 2)
+        ' the clicked row counts, not the one selected before (Mono raises CellClick before the selection moves)
+        SelectRow(grid, 0)
         Handler(f, "matbuttons_CellClick", grid, New DataGridViewCellEventArgs(1, 2))
         Assert.Equal("000000000000004711 Pump", Ctl(f, "product_selected").Text)
         SameChart(chart.Image, Grey, Years, {50, 0, 0, 0, 100})
+        ' the header row charts nothing
+        Handler(f, "matbuttons_CellClick", grid, New DataGridViewCellEventArgs(1, -1))
+        Assert.Equal("000000000000004711 Pump", Ctl(f, "product_selected").Text)
 
-        SelectRow(grid, 0)
+        SelectRow(grid, 2)
         Handler(f, "matbuttons_CellClick", grid, New DataGridViewCellEventArgs(1, 0))
         Assert.Equal("All products", Ctl(f, "product_selected").Text)
         SameChart(chart.Image, Grey, Years, {50, 100, 0, 300, 100})
