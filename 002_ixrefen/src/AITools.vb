@@ -13,6 +13,7 @@ Public Class AITools
     Private ReadOnly _xt As New guixt
     Private _catalog As String
     Private _loaded As Boolean
+    Private _tools As IList ' the tools of the last catalogue text that parsed
 
     Public Sub New()
         _hwnd = _xt.privhwndsession()
@@ -34,6 +35,11 @@ Public Class AITools
     Public Sub LoadTools()
         _catalog = _xt.GetText(CatalogText)
         _loaded = True
+        ' A catalogue that does not parse leaves the tools of the last one that did, as ChatSession keeps them.
+        Try
+            _tools = Json.List(Json.AsObject(Json.Parse(_catalog)), "tools")
+        Catch
+        End Try
     End Sub
 
     ''' <summary>The catalogue JSON; "" when the session offers none.</summary>
@@ -83,9 +89,8 @@ Public Class AITools
         If String.IsNullOrEmpty(cmd) Then Return Nothing
         Dim catalog As String = GetCatalog()
         If catalog = "" Then Return Nothing
-        Dim tools As IList = Json.List(Json.AsObject(Json.Parse(catalog)), "tools")
-        If tools Is Nothing Then Return Nothing
-        For Each t In tools
+        If _tools Is Nothing Then Return Nothing
+        For Each t In _tools
             Dim entry = Json.AsObject(t)
             If String.Equals(Json.Str(entry, "name"), cmd, StringComparison.OrdinalIgnoreCase) Then Return entry
         Next

@@ -132,6 +132,17 @@ Public Class AITests
     End Sub
 
     <Fact>
+    Public Sub A2_tools_kept_after_a_broken_catalogue_still_run()
+        Dim s = NewSession(Customer, "ai_customer", CustomerScript)
+        Ok(s, "chatsession", "configure", gw.Url, GatewayFixture.Key)
+        Assert.Equal("1", Ok(s, "chatsession", "refreshtools"))
+        s.Texts("_aitools_") = "{""tools"":["
+        s.Call("ixrefen.dll", "chatsession", "refreshtools")
+        Assert.NotEqual("", s.LastError)
+        Assert.Equal("ai_customer returned: Customer 4711 is Miller in Berlin", Ok(s, "chatsession", "ask", "Where is ai_customer customer=4711 located"))
+    End Sub
+
+    <Fact>
     Public Sub A2_new_chat_and_system_prompt_start_a_new_history()
         Dim s = NewSession(Customer)
         Assert.Equal("ok", Ok(s, "chatsession", "configure", gw.Url, GatewayFixture.Key))
