@@ -135,6 +135,10 @@ Public Class ODataTests
         Columns(s, "totals", "Orders", "NetAmount")
         Assert.Equal("", [Call](s, "Execute:service,result,parameters", V4 & "CustomerTotals", "totals", "par"))
         Assert.Equal("{""Orders"":2,""NetAmount"":""1,340.40""}", s.Variables("totals"))
+        ' the same from V2, which wraps the complex result in the function import's name and sends a
+        ' decimal as a string (the option names its type, as V4's number gives it)
+        Assert.Equal("", [Call](s, "Execute:service,result,parameters,options", V2 & "CustomerTotals", "totals", "par", "-decimal.NetAmount"))
+        Assert.Equal("{""Orders"":2,""NetAmount"":""1,340.40""}", s.Variables("totals"))
 
         Dim file = IO.Path.GetTempFileName()
         IO.File.WriteAllText(file, "delivery note 4711")
@@ -145,17 +149,6 @@ Public Class ODataTests
         s.Variables("dockey") = """" & doc("DocId") & """"
         Assert.Equal("", [Call](s, "Execute:service,key,toTempFile", V2 & "Documents", "dockey", "copy"))
         Assert.Equal("delivery note 4711", IO.File.ReadAllText(s.Variables("copy")))
-    End Sub
-
-    <Fact>
-    Public Sub O4_V2_function_import_gives_its_complex_result_as_V4_does()
-        Dim s = Logon("bob")
-        s.Variables("par") = "{""Customer"":""C100""}"
-        s.Variables("par.colcount") = "1"
-        Columns(s, "totals", "Orders", "NetAmount")
-        ' V2 sends a decimal as a string; the option names its type, as V4's number gives it
-        Assert.Equal("", [Call](s, "Execute:service,result,parameters,options", V2 & "CustomerTotals", "totals", "par", "-decimal.NetAmount"))
-        Assert.Equal("{""Orders"":2,""NetAmount"":""1,340.40""}", s.Variables("totals"))
     End Sub
 
     <Fact>
