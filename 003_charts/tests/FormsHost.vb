@@ -66,8 +66,7 @@ Friend Module FormsHost
         Dim expected As New Bitmap(actual.Width, actual.Height)
         cht.DrawToBitmap(expected, New Rectangle(Point.Empty, actual.Size))
         Assert.Equal(Png(expected), Png(actual))
-        Dim drawn As New Bitmap(actual)
-        Assert.True(Enumerable.Range(0, drawn.Width * drawn.Height).Any(Function(i) drawn.GetPixel(i Mod drawn.Width, i \ drawn.Width) <> drawn.GetPixel(0, 0)), "the chart is blank")
+        Assert.True(Enumerable.Range(0, expected.Width * expected.Height).Any(Function(i) expected.GetPixel(i Mod expected.Width, i \ expected.Width) <> expected.GetPixel(0, 0)), "the chart is blank")
     End Sub
 
     Private Function Png(i As Image) As Byte()
