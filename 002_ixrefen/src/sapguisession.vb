@@ -106,8 +106,9 @@ Public Class sapguisession
         End If
         Call Enter("/O" + tcode)
         ' Polls every 100 ms until the session count differs from the value read before the
-        ' command was sent.
+        ' command was sent, or until the status bar reports that no session could be opened.
         Do While cnt = privGuiConnection.Sessions.Length
+            If MessageType = "E" Then Return Nothing
             Threading.Thread.Sleep(100)
         Loop
         Dim myNewSession As New sapguisession
@@ -374,7 +375,9 @@ Public Class sapguisession
         Return result
     End Function
     Public Sub SetField(ByVal name As String, ByVal value As String)
-        Call WriteLog("  SetField " & name & " '" & value & "'")
+        ' As in fset_component, a password value never reaches the log.
+        Dim g As SAPFEWSELib.GuiComponent = FindField(name)
+        Call WriteLog("  SetField " & name & " '" & If(g IsNot Nothing AndAlso g.TypeAsNumber = SAPFEWSELib.GuiComponentType.GuiPasswordField, "***", value) & "'")
         Call fset(name, value)
     End Sub
     ''' <summary>
@@ -548,13 +551,14 @@ Public Class sapguisession
             If regKey Is Nothing Then
                 Call WriteLog("regKey could not be read for saplogonpath")
             End If
-            Dim saplogonPath As String = regKey.GetValue(Nothing)
+            Dim saplogonPath As String = regKey?.GetValue(Nothing)
             If saplogonPath Is Nothing Then
+                regKey?.Close()
                 regKey = MyOpenSubKey("SOFTWARE\\Microsoft\\Windows\\CurrentVersion\\App Paths\\sapgui.exe", False)
                 If regKey Is Nothing Then
                     Call WriteLog("regKey could not be read for sapguipath")
                 End If
-                Dim sapguiPath As String = regKey.GetValue(Nothing)
+                Dim sapguiPath As String = regKey?.GetValue(Nothing)
                 If sapguiPath Is Nothing Then
                     Call WriteLog("saplogonpath not yet set in registry")
                     ' Last fallback when neither App Paths entry has a value.
@@ -564,7 +568,7 @@ Public Class sapguisession
                 End If
             End If
             Call WriteLog("Saplogonpath set to " + saplogonPath)
-            regKey.Close()
+            regKey?.Close()
 
             Dim originalPath As String
             ' Keeps the directory part of the path and appends ";". For example,
@@ -800,6 +804,10 @@ Public Class sapguisession
                     sharedGuiApplication = gui.GetScriptingEngine
                 End If
 
+                ' The scan starts detached, so a handle that matches no session does not keep the
+                ' session attached before.
+                privGuiConnection = Nothing
+                privActiveWindow = Nothing
                 For i As Integer = 0 To sharedGuiApplication.Connections.Count - 1
                     For j As Integer = 0 To (sharedGuiApplication.Connections(i).children.count - 1)
                         Dim w As Integer = 0
@@ -813,8 +821,8 @@ Public Class sapguisession
                         End If
                     Next
                 Next
-                ' When nothing matched and no connection was set earlier, this access throws, and
-                ' the Catch shows "GuiSession not found".
+                ' When nothing matched, this access throws, and the Catch shows "GuiSession not
+                ' found".
                 If privGuiConnection.DisabledByServer Then
                     MessageBox.Show("SAP GUI Scripting disabled on server", "GuiXT GUI Scripting interface", MessageBoxButtons.OK)
                     Return False
@@ -1998,24 +2006,28 @@ Public Class sapguisession
             If regKey.GetValue("UserScripting") <> 1 Then
                 Call WriteLog("Please change SAP GUI Options: Enable Scripting")
                 ErrorMessage = "Please change SAP GUI Options: Enable Scripting"
+                regKey.Close()
                 Return False
             End If
 
             If regKey.GetValue("WarnOnAttach") <> 0 Then
                 Call WriteLog("Please change SAP GUI Options: Do not notify when a script attaches to SAP GUI")
                 ErrorMessage = "Please change SAP GUI Options: Do not notify when a script attaches to SAP GUI"
+                regKey.Close()
                 Return False
             End If
 
             If regKey.GetValue("WarnOnConnection") <> 0 Then
                 Call WriteLog("Please change SAP GUI Options: Do not notify when a script opens a connection")
                 ErrorMessage = "Please change SAP GUI Options: Do not notify when a script opens a connection"
+                regKey.Close()
                 Return False
             End If
 
             If regKey.GetValue("SecurityLevel") <> 0 Then
                 Call WriteLog("Please change SAP GUI Options: Disable security rules")
                 ErrorMessage = "Please change SAP GUI Options: Disable security rules"
+                regKey.Close()
                 Return False
             End If
 

@@ -65,6 +65,23 @@ Public Class SapGuiSessionTests
         Attach()
         Assert.Equal("SAPLSMTR_NAVIGATION.0100", C("get_ScreenId"))
         Assert.Equal("SAP Easy Access", Direct().ScreenTitle)
+        ' a session that cannot be attached (busy) leaves the script's session detached
+        C("NewSession", "VA05")
+        SapSession(1).Busy = True
+        Dim shown As String = Nothing
+        Dim closer As New Windows.Forms.Timer With {.Interval = 100}
+        AddHandler closer.Tick, Sub()
+                                    For Each box In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form)().Where(Function(f) f.GetType().Name = "MessageBoxForm").ToList()
+                                        ' the text of Mono's message box form
+                                        shown = CStr(box.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(box))
+                                        box.Close()
+                                    Next
+                                End Sub
+        closer.Start()
+        Assert.False(C("connectGuiSession", SapSession(1)))
+        closer.Dispose()
+        Assert.StartsWith("GuiSession not found", shown)
+        Assert.Equal("", C("get_ScreenTitle"))
     End Sub
 
     <Fact>
@@ -74,6 +91,14 @@ Public Class SapGuiSessionTests
         Assert.Equal("List of Sales Orders", second.ScreenTitle)
         Assert.Equal(2, SapSession().Parent.Sessions.Count)
         Assert.Equal("SAP Easy Access", C("get_ScreenTitle"))
+        ' in the host framework, whose error messages do not throw, a refused session ends the wait
+        Dim g = Direct()
+        GetType(ixrefen.sapguisession).GetField("privS10Active", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(g, 1)
+        For i = 3 To 6
+            Assert.NotNull(g.NewSession("VA05"))
+        Next
+        Assert.Null(g.NewSession("VA05"))
+        Assert.Contains("E : Maximum number of sessions reached", S10Net.Any.UserSession.ic.Lines)
     End Sub
 
     <Fact>
@@ -279,5 +304,17 @@ Public Class SapGuiSessionTests
             Console.SetOut(saved)
         End Try
         Assert.Equal("  SetField VBAK-VBELN '4711'", out.ToString().Split({vbLf, vbCrLf}, StringSplitOptions.RemoveEmptyEntries)(0))
+        ' a password reaches neither line of the log
+        Dim con = CType(GetObject("SAPGUI"), SAPFEWSELib.GuiApplication).GetScriptingEngine().OpenConnectionByConnectionString("/H/sapserver/S/3200")
+        Dim logon As New ixrefen.sapguisession(con, con.Sessions(0)) With {.TraceActive = True}
+        out = New IO.StringWriter
+        Console.SetOut(out)
+        Try
+            logon.SetField("RSYST-BCODE", "secret")
+        Finally
+            Console.SetOut(saved)
+        End Try
+        Assert.Equal("  SetField RSYST-BCODE '***'", out.ToString().Split({vbLf, vbCrLf}, StringSplitOptions.RemoveEmptyEntries)(0))
+        Assert.DoesNotContain("secret", out.ToString())
     End Sub
 End Class

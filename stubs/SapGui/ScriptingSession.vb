@@ -171,6 +171,8 @@ Namespace SAPFEWSELib
                     RunAction(New Dictionary(Of String, Object) From {{"goto", start}}, tcode)
                     Transaction = tcode
                 End If
+            ElseIf u.StartsWith("/O") AndAlso DirectCast(Parent, GuiConnection).Sessions.Count >= 6 Then
+                Message("E", "00", "140", "Maximum number of sessions reached")   ' six per connection
             ElseIf u.StartsWith("/O") Then
                 Dim s = DirectCast(Parent, GuiConnection).AddSession(Nothing, Model.StartScreen)
                 If u.Length > 2 Then s.SendCommand("/N" & u.Substring(2))
