@@ -9,7 +9,7 @@ Public Class AtomManagement
     Private Declare Function GlobalFindAtom Lib "kernel32.dll" Alias "GlobalFindAtomA" (ByVal lpString As String) As Integer
     Private Declare Function GlobalDeleteAtom Lib "kernel32.dll" (ByVal nAtom As Integer) As Integer
     Private Declare Function GlobalGetAtomName Lib "kernel32.dll" Alias "GlobalGetAtomNameA" (ByVal nAtom As Integer, _
-                        ByVal lpBuffer As String, ByVal nSize As Long) As Integer
+                        ByVal lpBuffer As String, ByVal nSize As Integer) As Integer
 
     Public Shared Function AddAtom(TheString As String) As Integer
         ' The string ends at its first null character, so this extra terminator does not change

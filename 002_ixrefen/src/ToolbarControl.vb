@@ -179,8 +179,8 @@ Public Class ToolbarControl
             'buttons in new row - First the ID
             For i As Integer = 0 To t.ButtonCount - 1
                 If t.GetButtonIdFromPosition(i) <> Nothing Then
-                    ' Only butName is upper-cased here; the stored id is compared as it is.
-                    If t.GetButtonIdFromPosition(i).Trim() = butName.ToUpper.Trim() AndAlso t.GetButtonType(i) <> "Menu" Then
+                    ' Both sides are compared in upper case, as in FindToolbar.
+                    If t.GetButtonIdFromPosition(i).ToUpper.Trim() = butName.ToUpper.Trim() AndAlso t.GetButtonType(i) <> "Menu" Then
                         guixt.InvokeMethod(t, "PressButton", t.GetButtonIdFromPosition(i), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                         Return "X"
                     End If
@@ -266,6 +266,9 @@ Public Class ToolbarControl
 
     End Function
 
+    ' The buffer address goes as a pointer-sized lParam.
+    Private Declare Function SendMessage Lib "user32.dll" Alias "SendMessageA" (hwnd As IntPtr, wMsg As Integer, wParam As UInt32, lParam As IntPtr) As Integer
+
     ' Pure P/Invoke toolbar struct use for button state retrieval
     <StructLayout(LayoutKind.Sequential)>
     Private Structure TBBUTTON
@@ -273,8 +276,8 @@ Public Class ToolbarControl
         ''' Field order and sizes must match the native TBBUTTON filled by the message, or the copy
         ''' back reads the wrong bytes.
         ''' </summary>
-        Public iBitmap As IntPtr
-        Public idCommand As IntPtr
+        Public iBitmap As Integer
+        Public idCommand As Integer
         Public fsState As Byte
         Public fsStyle As Byte
         Public bReserved1 As Byte
@@ -297,9 +300,10 @@ Public Class ToolbarControl
         Marshal.StructureToPtr(button, p_button, True)
         ' &H417 is TB_GETBUTTON (WM_USER + 23); n is the button index and the buffer receives the
         ' TBBUTTON.
-        guixt.SendMessage(subwin3, &H417, CUInt(n), CUInt(CInt(p_button)))
+        SendMessage(subwin3, &H417, CUInt(n), p_button)
 
         Dim retVal = Marshal.PtrToStructure(p_button, GetType(TBBUTTON))
+        Marshal.FreeHGlobal(p_button)
         If retVal Is Nothing Then
             Return Nothing
         End If

@@ -68,7 +68,7 @@ Public Class guixt
     Friend Declare Function ShowWindow Lib "user32.dll" Alias "ShowWindow" (hWnd As IntPtr, nCmdShow As IntPtr) As Boolean
     Friend Declare Function GetWindowText Lib "user32.dll" Alias "GetWindowTextA" (hwnd As IntPtr, text As StringBuilder, count As Integer) As Integer
     Friend Declare Function GetWindowThreadProcessId Lib "user32.dll" (hwnd As IntPtr, ByRef lpdwProcessId As Integer) As Integer
-    Friend Declare Sub mouse_event Lib "user32.dll" (dwFlags As Long, dx As Long, dy As Long, cButtons As Long, dwExtraInfo As Long)
+    Friend Declare Sub mouse_event Lib "user32.dll" (dwFlags As Integer, dx As Integer, dy As Integer, cButtons As Integer, dwExtraInfo As IntPtr)
 
     Private Shared methoddict As New Dictionary(Of String, System.Reflection.MethodInfo)
     Private Shared objectdict As New Dictionary(Of String, Object)
@@ -777,7 +777,9 @@ Public Class guixt
             Return "Registry key not found: HKCU\Software\SAP\SAPGUI Front\SAP Frontend Server\Customize"
         End If
         ' A missing value reads as Nothing, which is not "1", so it counts as not activated.
-        If key.GetValue("GuiXT") <> "1" Then
+        Dim activated As Boolean = key.GetValue("GuiXT") = "1"
+        key.Close()
+        If Not activated Then
             Return "GuiXT not activated in SAP GUI options"
         End If
 
@@ -1160,7 +1162,7 @@ Public Class guixt
 
 #End Region
 
-    Public Function Process(funcName As String, Optional par1 As String = Nothing, Optional par2 As String = Nothing, Optional par3 As String = Nothing, Optional par4 As String = Nothing, Optional par5 As String = Nothing, Optional par6 As String = Nothing, Optional par7 As String = Nothing, Optional par8 As String = Nothing, Optional par9 As String = Nothing, Optional par10 As String = Nothing, Optional par11 As String = Nothing, Optional par12 As String = Nothing, Optional par13 As String = Nothing, Optional par14 As String = Nothing, Optional par15 As String = Nothing, Optional par16 As String = Nothing, Optional par17 As String = Nothing, Optional par18 As String = Nothing, Optional par19 As String = Nothing, Optional par20 As String = Nothing, Optional par21 As String = Nothing, Optional par22 As String = Nothing, Optional par23 As String = Nothing, Optional par24 As String = Nothing, Optional par25 As String = Nothing, Optional par26 As String = Nothing, Optional par27 As String = Nothing, Optional par28 As String = Nothing, Optional par29 As String = Nothing, Optional par30 As String = Nothing, Optional par31 As String = Nothing, Optional par32 As String = Nothing, Optional par33 As String = Nothing, Optional par34 As String = Nothing, Optional par35 As String = Nothing, Optional par36 As String = Nothing, Optional par37 As String = Nothing, Optional par38 As String = Nothing, Optional par39 As String = Nothing, Optional par40 As String = Nothing, Optional par41 As String = Nothing, Optional par42 As String = Nothing, Optional par43 As String = Nothing, Optional par44 As String = Nothing, Optional par45 As String = Nothing, Optional par46 As String = Nothing, Optional par47 As String = Nothing, Optional par48 As String = Nothing, Optional par49 As String = Nothing, Optional par50 As String = Nothing) As String
+    Public Function Process(funcName As String, Optional ByRef par1 As String = Nothing, Optional ByRef par2 As String = Nothing, Optional ByRef par3 As String = Nothing, Optional ByRef par4 As String = Nothing, Optional ByRef par5 As String = Nothing, Optional ByRef par6 As String = Nothing, Optional ByRef par7 As String = Nothing, Optional ByRef par8 As String = Nothing, Optional ByRef par9 As String = Nothing, Optional ByRef par10 As String = Nothing, Optional ByRef par11 As String = Nothing, Optional ByRef par12 As String = Nothing, Optional ByRef par13 As String = Nothing, Optional ByRef par14 As String = Nothing, Optional ByRef par15 As String = Nothing, Optional ByRef par16 As String = Nothing, Optional ByRef par17 As String = Nothing, Optional ByRef par18 As String = Nothing, Optional ByRef par19 As String = Nothing, Optional ByRef par20 As String = Nothing, Optional ByRef par21 As String = Nothing, Optional ByRef par22 As String = Nothing, Optional ByRef par23 As String = Nothing, Optional ByRef par24 As String = Nothing, Optional ByRef par25 As String = Nothing, Optional ByRef par26 As String = Nothing, Optional ByRef par27 As String = Nothing, Optional ByRef par28 As String = Nothing, Optional ByRef par29 As String = Nothing, Optional ByRef par30 As String = Nothing, Optional ByRef par31 As String = Nothing, Optional ByRef par32 As String = Nothing, Optional ByRef par33 As String = Nothing, Optional ByRef par34 As String = Nothing, Optional ByRef par35 As String = Nothing, Optional ByRef par36 As String = Nothing, Optional ByRef par37 As String = Nothing, Optional ByRef par38 As String = Nothing, Optional ByRef par39 As String = Nothing, Optional ByRef par40 As String = Nothing, Optional ByRef par41 As String = Nothing, Optional ByRef par42 As String = Nothing, Optional ByRef par43 As String = Nothing, Optional ByRef par44 As String = Nothing, Optional ByRef par45 As String = Nothing, Optional ByRef par46 As String = Nothing, Optional ByRef par47 As String = Nothing, Optional ByRef par48 As String = Nothing, Optional ByRef par49 As String = Nothing, Optional ByRef par50 As String = Nothing) As String
         Dim parameters(49) As String
         parameters(0) = par1
         parameters(1) = par2
@@ -1876,7 +1878,7 @@ Public Class guixt
                     Dim classname As String = mykeys.Substring(0, indexendclass)
                     ' Only a direct child of hwnd is searched. If none matches, the keys go to
                     ' hwnd itself.
-                    Dim newhwnd As IntPtr = FindWindowEx(hwnd, Nothing, classname, "")
+                    Dim newhwnd As IntPtr = FindWindowEx(hwnd, Nothing, classname, Nothing)
                     If newhwnd <> Nothing Then hwnd = newhwnd
                     Return WindowSendKeys(mykeys.Substring(indexendclass + 1), hwnd)
                 End If
@@ -1955,12 +1957,13 @@ Public Class guixt
 
     ''' <summary>
     ''' Characters below space, such as tab 9 or CR 13, are sent as key presses, since those codes
-    ''' match VK_TAB and VK_ENTER. Every other character goes as a synchronous WM_CHAR.
+    ''' match VK_TAB and VK_ENTER. Every other character goes as a WM_CHAR. All are sent
+    ''' synchronously, so they arrive in order.
     ''' </summary>
     Public Function SendString(hwnd As IntPtr, str As String) As String
         For Each c As Char In str
             If c < " "c Then
-                [Enter](hwnd, AscW(c), False)
+                [Enter](hwnd, AscW(c), True)
             Else
                 SendMessage(hwnd, WM_CHAR, AscW(c), 0)
             End If

@@ -24,6 +24,7 @@ Public Class DispatchTests
         IO.Directory.CreateDirectory(f)
         IO.File.WriteAllText(IO.Path.Combine(f, "double.txt"), "return &V[_par1]&V[_par1]" & vbLf)
         IO.File.WriteAllText(IO.Path.Combine(f, "onenter.txt"), "V[entered]=&V[customer]" & vbLf)
+        IO.File.WriteAllText(IO.Path.Combine(f, "mark.txt"), "V[_par1]=done" & vbLf & "return ok" & vbLf)
         Return f
     End Function
 
@@ -89,6 +90,10 @@ Public Class DispatchTests
         Assert.Equal("OK:/0,process=onenter.txt", s.Inputs.Single())
         Assert.Equal("17", s.Variables("entered"))
         Assert.Equal("2121", s.Call("ixrefen.dll", "guixt", "Process", "double", "21"))
+        ' a value that the host function writes back reaches the caller's variable
+        Dim todo = "todo"
+        Assert.Equal("ok", New ixrefen.guixt().Process("mark", todo))
+        Assert.Equal("done", todo)
         Assert.Equal("X", s.Call("ixrefen.dll", "guixt", "Info", 0))
         s.Call("ixrefen.dll", "guixt", "Retry", False)
         s.Call("ixrefen.dll", "guixt", "NoInputscriptProcessing")

@@ -42,7 +42,7 @@ Namespace GuiXTHost
         Private Delegate Function D_Pos(hwnd As IntPtr, after As IntPtr, x As Integer, y As Integer, cx As Integer, cy As Integer, flags As Integer) As Integer
         Private Delegate Function D_GetLong(hwnd As IntPtr, index As Integer) As Integer
         Private Delegate Function D_SetLong(hwnd As IntPtr, index As Integer, value As Integer) As Integer
-        Private Delegate Sub D_Mouse(flags As Long, dx As Long, dy As Long, buttons As Long, extra As Long)
+        Private Delegate Sub D_Mouse(flags As Integer, dx As Integer, dy As Integer, buttons As Integer, extra As IntPtr)
 
         Private Sub Register(name As String, d As [Delegate])
             kept.Add(d)

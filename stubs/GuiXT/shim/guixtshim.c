@@ -122,7 +122,7 @@ int GlobalDeleteAtom(int atom) {
     return 0;
 }
 
-int GlobalGetAtomNameA(int atom, char *buf, int64_t size) {
+int GlobalGetAtomNameA(int atom, char *buf, int size) {
     int i = atom - 0xC000;
     if (i < 0 || i >= MAXATOM || !atoms[i] || size <= 0) return 0;
     strncpy(buf, atoms[i], size - 1);
@@ -157,7 +157,7 @@ FWD(int, ShowWindow, (intptr_t hwnd, intptr_t cmd), (hwnd, cmd))
 FWD(int, SetWindowPos, (intptr_t hwnd, intptr_t after, int x, int y, int cx, int cy, int flags), (hwnd, after, x, y, cx, cy, flags))
 FWD(int, GetWindowLong, (intptr_t hwnd, int index), (hwnd, index))
 FWD(int, SetWindowLong, (intptr_t hwnd, int index, int value), (hwnd, index, value))
-FWD(void, mouse_event, (int64_t flags, int64_t dx, int64_t dy, int64_t buttons, int64_t extra), (flags, dx, dy, buttons, extra))
+FWD(void, mouse_event, (int flags, int dx, int dy, int buttons, intptr_t extra), (flags, dx, dy, buttons, extra))
 
 int GetWindowThreadProcessId(intptr_t hwnd, int *pid) {
     int (*f)(intptr_t) = (int (*)(intptr_t))lookup("IsWindow");
