@@ -806,7 +806,7 @@ Public Class GridControl
 
     ''' <summary>
     ''' Types the value by posting it to the child window of class "SAPALVGrid" instead of calling
-    ''' ModifyCell. Returns "" when that window isn't found.
+    ''' ModifyCell. Returns "" when the column or that window isn't found.
     ''' </summary>
     Public Function SetCellValueViaMessage(ByVal row As Integer, ByVal column As String, ByVal value As String, Optional ByVal gridNo As Integer = 1, Optional ByVal gridView As GridView = Nothing) As String
 
@@ -820,6 +820,7 @@ Public Class GridControl
             column = gridView.GetColIDFromPos(colm)
         Else
             colm = gridView.GetColPosFromID(column)
+            If colm <= 0 Then Return ""
         End If
 
         Try
@@ -904,7 +905,7 @@ Public Class GridControl
                     Else
                         rowTexts = rowTexts & vbCrLf & rowText
                         rowListText = rowListText & "," & rowText
-                        rowValues = rowValues & vbCrLf & rowValue
+                        If colids <> "" Then rowValues = rowValues & vbCrLf & rowValue
                     End If
                 Next
             Next
@@ -999,7 +1000,7 @@ Public Class GridControl
             Threading.Thread.Sleep(10)
             If Not traceoutput Is Nothing Then
                 Dim timeElapsed As New TimeSpan(Date.Now.Ticks - startTime)
-                traceoutput.AppendLine("  ...elapsed time " & timeElapsed.Milliseconds.ToString & "ms")
+                traceoutput.AppendLine("  ...elapsed time " & CLng(timeElapsed.TotalMilliseconds).ToString & "ms")
             End If
             counter += 1
             rowid1 = guixt.MyTrim(guixt.InvokeMethod(gridview, "GetRowIDFromPos", nRow))
@@ -1009,7 +1010,7 @@ Public Class GridControl
             Threading.Thread.Sleep(10)
             If Not traceoutput Is Nothing Then
                 Dim timeElapsed As New TimeSpan(Date.Now.Ticks - startTime)
-                traceoutput.AppendLine("  ...elapsed time " & timeElapsed.Milliseconds.ToString & "ms")
+                traceoutput.AppendLine("  ...elapsed time " & CLng(timeElapsed.TotalMilliseconds).ToString & "ms")
             End If
             counter += 1
             rowid2 = guixt.MyTrim(guixt.InvokeMethod(gridview, "GetRowIDFromPos", nRow2))
@@ -1348,6 +1349,7 @@ Public Class GridControl
         'GridView (unterschiedliche - keine Standardkomponenten)
 
         Dim grid As GridView = guixt.getcontrol("grid", gridNo)
+        If grid Is Nothing Then Return ""
 
         If butNo >= 1 AndAlso butNo <= grid.GetToolBarButtonCount Then
             Dim id As String = grid.GetToolBarButtonId(butNo - 1)

@@ -444,7 +444,7 @@ Public Class TreeControl
         If l > 10 Then l = 10
         If l > 0 Then
             fld = ixrefen.guixt.OCXUTF8(node.Data(l, 1))
-            Do While fld = "" AndAlso l > 0
+            Do While fld = "" AndAlso l > 1
                 l -= 1
                 fld = ixrefen.guixt.OCXUTF8(node.Data(l, 1))
             Loop

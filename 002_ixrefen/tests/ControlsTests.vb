@@ -12,7 +12,8 @@ Public Class ControlsTests
       'tree':[{'headers':[{'name':'HIER','heading':'Structure','width':30},{'name':'DESCR','heading':'Description','width':40}],
         'nodes':[{'key':'R','texts':['Sales','Org 1000'],'expanded':true,'children':[
           {'key':'N1','texts':['Orders','Sales orders'],'lazy':true,'children':[{'key':'N11','texts':['Open','Open orders']},{'key':'N12','texts':['Closed','Closed orders']}]},
-          {'key':'N2','texts':['Quotes','Quotations'],'children':[{'key':'N21','texts':['2024','Quotes 2024']}]}]}]}],
+          {'key':'N2','texts':['Quotes','Quotations'],'children':[{'key':'N21','texts':['2024','Quotes 2024']}]}]},
+          {'key':'E','texts':['','']}]}],
       'textedit':[{'text':'line 1\nline 2\n\n'},{'text':'fixed','readonly':true}],
       'toolbar':[{'buttons':[{'id':'SAVE','text':'Save','tooltip':'Save document'},
                              {'id':'PRINT','text':'Print','tooltip':'Print preview','type':'ButtonAndMenu','menu':[{'id':'PREVIEW'},{'id':'PDF'}]},
@@ -106,6 +107,7 @@ Public Class ControlsTests
     Public Sub C5_grid_toolbar_and_keys()
         Assert.Equal(4, C("gridcontrol", "GetButtonCount", "-1"))
         Assert.Equal("Checkbox" & vbTab & "&SUMS" & vbTab & "Totals" & vbTab & "G1" & vbTab & vbTab & vbTab & "False", C("gridcontrol", "GetButtonName", "3"))
+        Assert.Equal("", C("gridcontrol", "GetButtonName", "1", "3"))
         Assert.Equal("X", C("gridcontrol", "ClickButton", "details"))
         Assert.Equal("X", C("gridcontrol", "ClickButton", "Totals"))
         Assert.True(Grid.Buttons(2).Checked)
@@ -259,6 +261,7 @@ Public Class ControlsTests
 
     <Fact>
     Public Sub Tree_path_matching()
+        ' every search also meets node E, whose path is rebuilt from its empty columns
         Assert.Equal(2, C("treecontrol", "SelectNodeByPath", "Sales\Nothing,Sales\Quotes\2024"))
         Assert.Equal("N21", Ctl("tree").ABAPSelNodeKey)
         Assert.Equal(1, C("treecontrol", "SelectNodeByPath", "Sales\Quotes\"))
