@@ -375,8 +375,8 @@ Public Class ODataDateConverter
     ''' </summary>
     Private Shared Function ConvertInToOr(filter As String) As String
         If String.IsNullOrEmpty(filter) Then Return filter
-        ' Быстрый выход: если в строке нет " in ", то нечего обрабатывать
-        If filter.IndexOf(" in ", StringComparison.Ordinal) < 0 Then Return filter
+        ' Быстрый выход: если в строке нет " in", то нечего обрабатывать
+        If filter.IndexOf(" in", StringComparison.Ordinal) < 0 Then Return filter
 
         Dim quotedSpans = GetQuotedSpans(filter)
         Dim sb As New System.Text.StringBuilder()

@@ -1471,6 +1471,9 @@ NEXT_PROPERTY:
                     ' Adding the offset turns the UTC instant into that zone's wall-clock time.
                     ' The result keeps Kind Unspecified, because unixEpoch is Unspecified.
                     result = result.AddMinutes(offMin)
+                Else
+                    ' Without an offset the value is the UTC instant itself.
+                    result = DateTime.SpecifyKind(result, DateTimeKind.Utc)
                 End If
 
                 Return True

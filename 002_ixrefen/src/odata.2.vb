@@ -124,6 +124,7 @@ Partial Public Class odata
                         form.ShowDialog()
                         ' Set password
                         password = textBox.Text
+                        form.Dispose()
                     End If
                     If user = "" OrElse password = "" Then Exit Select
                     sessionhttphandler.Credentials = New Net.NetworkCredential(user, password)

@@ -98,9 +98,9 @@ Partial Public Class odata
             Dim expandName As String = op.ExpandArray(i - 1)
             Dim dicts As List(Of Dictionary(Of String, Object)) = expand(expandName)
             If dicts.Count > 1 Then
-                ' Sorting runs only when one of these three global options is set. The
-                ' per-variable options at 103 and 128 are read only inside this branch.
-                If check_option(op.Options, "-expandordered") OrElse check_option(op.Options, "-expanddistinct") OrElse check_option(op.Options, "-expanddistinctignorecase") Then
+                ' Sorting runs when one of these three global options or a per-variable distinct
+                ' option is set.
+                If check_option(op.Options, "-expandordered") OrElse check_option(op.Options, "-expanddistinct") OrElse check_option(op.Options, "-expanddistinctignorecase") OrElse check_option(op.Options, "-" & op.ResultArray(i) & ".expanddistinct") OrElse check_option(op.Options, "-" & op.ResultArray(i) & ".expanddistinctignorecase") Then
                     Dim sortColumns As String() = op.ColumnListArray(i).Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries).ToArray
                     Dim ignoreCase As Boolean = check_option(op.Options, "-expanddistinctignorecase") OrElse check_option(op.Options, "-" & op.ResultArray(i) & ".expanddistinctignorecase")
                     ' Missing or Nothing values sort before any value. If either side is a String,

@@ -313,7 +313,7 @@ Partial Public Class odata
 
                 'make distinct different for each expand
                 If values.Count > 1 Then
-                    If check_option(options, "-expandordered") OrElse check_option(options, "-expanddistinct") OrElse check_option(options, "-expanddistinctignorecase") Then
+                    If check_option(options, "-expandordered") OrElse check_option(options, "-expanddistinct") OrElse check_option(options, "-expanddistinctignorecase") OrElse check_option(options, "-" & resultArray(index) & ".expanddistinct") OrElse check_option(options, "-" & resultArray(index) & ".expanddistinctignorecase") Then
                         Dim expandcolumlist() As String
                         Dim ignorecase As Boolean
                         ' If the column list is empty, CompareByKeys returns 0 for every pair, and
@@ -324,9 +324,7 @@ Partial Public Class odata
                         ' the list must first be sorted with the same key columns and the same
                         ' ignorecase setting.
                         values.Sort(Function(a, b) CompareByKeys(a, b, expandcolumlist, ignorecase))
-                        ' Per-result options such as -name.expanddistinct are only checked here,
-                        ' inside the block above, so they take effect only when one of the global
-                        ' expand options is also set.
+                        ' Per-result options such as -name.expanddistinct apply to that result alone.
                         If check_option(options, "-expanddistinct") OrElse
                            check_option(options, "-expanddistinctignorecase") OrElse
                            check_option(options, "-" & resultArray(index) & ".expanddistinct") OrElse

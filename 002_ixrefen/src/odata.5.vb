@@ -606,9 +606,9 @@ Partial Public Class odata
 
             ' The Content must be read befor the dispose is done, therefore an extrac
             jsontext = httpresponse.Content.ReadAsStringAsync().Result
-            ' Only non-download responses reach this point; the raw body text is stored under
-            ' the key built above.
-            StoreInCache(cacheKey, cache, jsontext)
+            ' Only non-download responses reach this point; the raw body text of a successful
+            ' response is stored under the key built above.
+            If messageinfo Is Nothing Then StoreInCache(cacheKey, cache, jsontext)
 
         End If
 

@@ -180,6 +180,14 @@ Public Class ODataTests
         Assert.Equal("", [Call](s, "FetchAllBatchResults"))
         Assert.Equal("{""Name"":""Northwind Traders"",""City"":""Seattle""}", s.Variables("cust"))
         Assert.Equal("P002,P026,P040", Col(s, "cheap", "Product"))
+        ' an expand in a batch, distinct by the option of its result variable
+        [Call](s, "CreateBatch", V2.TrimEnd("/"c))
+        Columns(s, "orders", "SalesOrder")
+        Columns(s, "items", "Product")
+        [Call](s, "read:service,result,filter,expand,options", V2 & "SalesOrders", "orders,items", "SalesOrder eq '5000000001' or SalesOrder eq '5000000004'", "to_Item", "-items.expanddistinct")
+        Assert.Equal("", [Call](s, "RequestBatch"))
+        Assert.Equal("", [Call](s, "FetchAllBatchResults"))
+        Assert.Equal("P001,P010,P037", Col(s, "items", "Product"))
     End Sub
 
     <Fact>
@@ -225,6 +233,9 @@ Public Class ODataTests
             Assert.Equal("5000000001,5000000004", Col(s, "orders", "SalesOrder"))
             Assert.Equal("P001,P010,P037", Col(s, "items", "Product"))
             Assert.Equal("Becker Büromöbel GmbH,Lyon Papeterie SA", Col(s, "customers", "Name"))
+            ' the option for one result variable alone
+            Assert.Equal("", [Call](s, "read:service,result,filter,expand,options", service & "SalesOrders", "orders,items", "SalesOrder in ('5000000001','5000000004')", "to_Item", "-items.expanddistinct"))
+            Assert.Equal("P001,P010,P037", Col(s, "items", "Product"))
         Next
     End Sub
 
@@ -258,6 +269,11 @@ Public Class ODataTests
         Assert.Equal("", [Call](s, "Execute:service,parameters,message", V4 & "CustomerTotals", "par", "msg"))
         Dim m = json.Deserialize(Of SapMessageInfo)(s.Variables("msg"))
         Assert.Equal({"404", "Customer C999 has no sales orders", "error"}, {m.code, m.message, m.severity})
+        ' with a cache, the error is not kept: the call is made and fails again
+        For i = 1 To 2
+            Assert.Equal("", [Call](s, "Execute:service,parameters,message,cache", V4 & "CustomerTotals", "par", "msg", "session"))
+            Assert.Equal("404", json.Deserialize(Of SapMessageInfo)(s.Variables("msg")).code)
+        Next
     End Sub
 
     <Fact>
