@@ -258,6 +258,7 @@ Public Class ClaudeBridge
                 ' missing Cmd gives "".
                 Dim cmdName As String = String.Join("_", If(req.Cmd, "").Split(Path.GetInvalidFileNameChars()))
                 resp.TraceFile = _rootDir & "\traces\" & SessionName & "." & DateTime.Now.ToString("yyyyMMdd_HHmmss_fff", Globalization.CultureInfo.InvariantCulture) & "." & cmdName & ".log"
+                IO.Directory.CreateDirectory(_rootDir & "\traces\")
                 IO.File.WriteAllText(resp.TraceFile, " Tool Request: " & Content & vbCrLf)
                 XT = New guixt
                 XT.LogFileTools(resp.TraceFile)
@@ -377,8 +378,11 @@ Public Class ClaudeBridge
     Public Sub Dispose() Implements IDisposable.Dispose
         If _disposed Then Return
         _disposed = True
-        ' The worker must be stopped before the wait handles it uses are disposed.
+        ' The worker must be stopped before the wait handles it uses are disposed. A worker still
+        ' running its command after Stop's timeout keeps them.
+        Dim worker As Thread = _thread
         [Stop]()
+        If worker IsNot Nothing AndAlso worker.IsAlive Then Return
         _signal.Dispose()
         _stopEvent.Dispose()
     End Sub

@@ -328,9 +328,8 @@ Public Class GuiXtToolBridge
         '*  Let queued work drain, then stop the worker. Do NOT block a long time.
         _queue.CompleteAdding()
         ' Waits at most 2 seconds; a worker still busy after that does not block process exit,
-        ' since it is a background thread.
-        If _worker IsNot Nothing Then _worker.Join(2000)
-        _queue.Dispose()
+        ' since it is a background thread, and keeps the queue it still reads.
+        If _worker Is Nothing OrElse _worker.Join(2000) Then _queue.Dispose()
     End Sub
 
     '*  One discovered GuiXT transaction ready to be registered as an LLM tool.

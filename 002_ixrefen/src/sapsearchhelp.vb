@@ -63,6 +63,7 @@ Public Class sapsearchhelp
     ''' detect failure.
     ''' </summary>
     Public Function execute(Optional ByVal techname As String = "")
+        If techname <> "" Then Me.techname = techname
         Dim n As New ixrefen.guixt
         n.executeSearchhelp(Me)
         Return True

@@ -119,6 +119,33 @@ Public Class AITests
     End Sub
 
     <Fact>
+    Public Sub A1_dispose_during_a_long_command_lets_the_command_end()
+        Dim f = TempDir()
+        File.WriteAllText(Path.Combine(f, "ai_slow.txt"), "write " & Path.Combine(f, "started") & " x" & vbLf & "wait " & Path.Combine(f, "never") & " 7" & vbLf & "write " & Path.Combine(f, "ended") & " x" & vbLf & "return slow")
+        ' Stop waits five seconds, then Dispose returns while the command still runs; after it the
+        ' worker goes on to its next wait
+        Assert.EndsWith("alive", RunInRunner(f, "T[_aitools_]={""tools"":[{""name"":""ai_slow""}]}",
+            "call ixrefen.dll claudebridge.create " & Path.Combine(f, "root"), "call ixrefen.dll claudebridge.start",
+            "call ixrefen.dll claudebridge.get_SessionDir", "write &V[_result]/requests/001.json {""Cmd"":""ai_slow""}",
+            "wait " & Path.Combine(f, "started"), "call ixrefen.dll claudebridge.dispose", "wait " & Path.Combine(f, "ended"),
+            "wait " & Path.Combine(f, "never") & " 1", "print alive"))
+    End Sub
+
+    ''' <summary>Runs a host script in the runner, a process of its own: an exception on one of
+    ''' ixrefen's threads ends that process, where the test host would go on.</summary>
+    Private Shared Function RunInRunner(folder As String, ParamArray lines() As String) As String
+        Dim script = Path.Combine(folder, "main.txt")
+        File.WriteAllLines(script, lines)
+        Dim runner = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "guixthost.exe")
+        Using p = Process.Start(New ProcessStartInfo("mono", """" & runner & """ """ & script & """") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+            Dim out = p.StandardOutput.ReadToEnd().Trim()
+            p.WaitForExit()
+            Assert.True(p.ExitCode = 0, out)
+            Return out
+        End Using
+    End Function
+
+    <Fact>
     Public Sub A2_chat_answers_through_a_GuiXT_tool()
         Environment.SetEnvironmentVariable("LLAMA_GATEWAY", gw.Url)
         Environment.SetEnvironmentVariable("LLAMA_API_KEY", GatewayFixture.Key)
@@ -183,6 +210,17 @@ Public Class AITests
         ' the model fills the dummy parameter; the host never sees it
         Assert.Equal("ai_list_2 returned: listed ", Ok(s, "chatsession", "ask", "Run ai_list_2 note=hi"))
         Assert.False(s.Variables.ContainsKey("note"))
+    End Sub
+
+    <Fact>
+    Public Sub A2_dispose_during_a_long_tool_call_lets_the_call_end()
+        Dim f = TempDir()
+        ' the tool's script ends the chat while the tool runs: the tool bridge waits two seconds
+        ' for its worker, which still runs the tool and then takes the next call from its queue
+        File.WriteAllText(Path.Combine(f, "ai_slow.txt"), "call ixrefen.dll chatsession.dispose" & vbLf & "wait " & Path.Combine(f, "never") & " 1" & vbLf & "return slow")
+        Assert.EndsWith("alive", RunInRunner(f, "T[_aitools_]={""tools"":[{""name"":""ai_slow""}]}",
+            "call ixrefen.dll chatsession.configure " & gw.Url & " " & GatewayFixture.Key, "call ixrefen.dll chatsession.ask ""Run ai_slow""",
+            "wait " & Path.Combine(f, "never") & " 2", "print alive"))
     End Sub
 
     <Fact>
