@@ -43,9 +43,10 @@ namespace mssql
 		public string SelectRow(string ConnectionString, string cmdText, string data)
 		{
             string res;
+	        SqlConnection cnn = null;
 		    try
 		    {
-	            SqlConnection cnn = new SqlConnection(ConnectionString);
+	            cnn = new SqlConnection(ConnectionString);
 				cnn.Open();
 				
 		        SqlCommand objComm = new SqlCommand(cmdText, cnn);
@@ -64,18 +65,23 @@ namespace mssql
 		    {
 		        res = ex.Message;
 		    }
+		    finally
+		    {
+		        if (cnn != null) cnn.Close();
+		    }
 			return res;
 		}
 		// update - zmeni riadky v tabulke
 		public string UpdateRow(string ConnectionString, string tableName, string row)
 		{
             string res;
+            SqlConnection cnn = null;
             try
             {
 				row = "[" + row.Replace("\u001F", "'") + "]";
 				var dt = JsonConvert.DeserializeObject<System.Data.DataTable>(row);
 				
-				System.Data.SqlClient.SqlConnection cnn = new SqlConnection(ConnectionString);
+				cnn = new SqlConnection(ConnectionString);
 				cnn.Open();
 
 				
@@ -164,6 +170,10 @@ namespace mssql
             {
                 res = ex.Message;
             }
+            finally
+            {
+                if (cnn != null) cnn.Close();
+            }
             return res;
 		}
 		
@@ -171,12 +181,13 @@ namespace mssql
 		public string InsertRow(string ConnectionString, string tableName, string row)
 		{
             string res;
+            SqlConnection cnn = null;
             try
             {
 				row = "[" + row.Replace("\u001F", "'") + "]";
 				var dt = JsonConvert.DeserializeObject<System.Data.DataTable>(row);
 				
-				System.Data.SqlClient.SqlConnection cnn = new SqlConnection(ConnectionString);
+				cnn = new SqlConnection(ConnectionString);
 				cnn.Open();
 
 				var dtSchema = GetDtSchema(cnn, tableName);
@@ -213,6 +224,7 @@ namespace mssql
 					rowstmp = string.Empty;
 					foreach (DataColumn dc in dtSchema.Columns)
 					{
+						if (!columns.Contains(dc.ColumnName)) continue;
 						if (r[dc.ColumnName].ToString().Trim().Length == 0)
 						{ cmd.Parameters["@" + dc.ColumnName].Value = DBNull.Value; }
 						else
@@ -249,6 +261,10 @@ namespace mssql
             {
                 res = ex.Message;
             }
+            finally
+            {
+                if (cnn != null) cnn.Close();
+            }
             return res;
 		}
 		
@@ -257,13 +273,14 @@ namespace mssql
 		public string DeleteRow(string ConnectionString, string tableName, string row)
 		{
             string res;
+            SqlConnection cnn = null;
             try
             {
 
 				row = "[" + row.Replace("\u001F", "'") + "]";
 				var dt = JsonConvert.DeserializeObject<System.Data.DataTable>(row);
 				
-				System.Data.SqlClient.SqlConnection cnn = new SqlConnection(ConnectionString);
+				cnn = new SqlConnection(ConnectionString);
 				cnn.Open();
 				
 				var dtSchema = GetDtSchema(cnn, tableName);
@@ -341,6 +358,10 @@ namespace mssql
 		    {
 		        res = ex.Message;
 		    }
+		    finally
+		    {
+		        if (cnn != null) cnn.Close();
+		    }
 			return res;
 		}
 		//helpers
@@ -364,10 +385,11 @@ namespace mssql
 		
 		private List<string> GetColumns(System.Data.DataTable dt)
 		{
+			// identity and rowversion columns get their values from the server
 			var lst = new List<string>();
 			foreach (DataColumn dc in dt.Columns)
 			{
-				lst.Add(dc.ColumnName);
+				if (!dc.AutoIncrement && !dc.ReadOnly) lst.Add(dc.ColumnName);
 			}
 			return lst;
 		}
@@ -445,6 +467,8 @@ namespace mssql
 		        }
 		        catch (Exception)
 		        {
+		            // Byte[] names no DbType
+		            if (theType == typeof(byte[])) p1.DbType = DbType.Binary;
 		        }
 		    }
 		    return p1.SqlDbType;

@@ -14,7 +14,7 @@ namespace mssql.Tests
         readonly string cs;
         readonly Session s = Session.Create();
 
-        // A fresh demo database (Customers with key ID, Notes without a key) on a free port for each test.
+        // A fresh demo database (Customers with key ID, Notes without a key, Files with an identity) on a free port for each test.
         public IfaceTests()
         {
             server = new TdsServer(File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "demo.sql")), "demo", "demo", "demo1");
@@ -60,6 +60,17 @@ namespace mssql.Tests
             Assert.Equal("", Call("DeleteRow", cs, "Customers", "{\"ID\":3}"));
             Assert.Equal("[{\"ID\":1,\"NAME\":\"Novak\",\"CITY\":\"Bratislava\",\"BALANCE\":120.5},{\"ID\":2,\"NAME\":\"Horvath\",\"CITY\":\"Presov\",\"BALANCE\":10.5},"
                 + "{\"ID\":4,\"NAME\":\"Bielik\",\"CITY\":null,\"BALANCE\":1.0}]", Select("SELECT * FROM Customers ORDER BY ID"));
+        }
+
+        [Fact]
+        public void InsertRow_leaves_the_identity_to_the_server_and_declares_binary_columns_binary()
+        {
+            var log = new StringWriter();
+            server.Log = TextWriter.Synchronized(log);
+            Assert.Equal("", Call("InsertRow", cs, "Files", "{\"NAME\":\"a.pdf\",\"DATA\":\"\"},{\"NAME\":\"b.pdf\",\"DATA\":\"\"}"));
+            Assert.Equal("[{\"ID\":1,\"NAME\":\"a.pdf\",\"DATA\":null},{\"ID\":2,\"NAME\":\"b.pdf\",\"DATA\":null}]", Select("SELECT * FROM Files ORDER BY ID"));
+            // SQL Server converts no nvarchar parameter into a varbinary column
+            Assert.Contains("@DATA varbinary", log.ToString());
         }
 
         [Fact]

@@ -156,7 +156,7 @@ namespace TdsStandIn
                 w.Error(2812, 16, "Could not find stored procedure '" + proc + "'.");
             else
             {
-                if (Log != null) Log.WriteLine("sp_executesql: " + pars[0].Value + string.Concat(pars.Skip(2).Select(p => " " + p.Key + "=" + (p.Value ?? "NULL"))));
+                if (Log != null) Log.WriteLine("sp_executesql: " + pars[0].Value + " (" + pars[1].Value + ")" + string.Concat(pars.Skip(2).Select(p => " " + p.Key + "=" + (p.Value ?? "NULL"))));
                 ok = Run(w, c, (string)pars[0].Value, pars.Skip(2), 0xFF);
             }
             w.Write((byte)0x79); w.Write(ok ? 0 : -6);
@@ -210,13 +210,16 @@ namespace TdsStandIn
                 string decl = (schema[i]["DataTypeName"] as string ?? "").ToUpper();
                 object first = rows.Select(v => v[i]).FirstOrDefault(v => !(v is DBNull));
                 kind[i] = decl.Contains("BIGINT") ? 'l' : decl.Contains("INT") ? 'i' : decl.Contains("CHAR") || decl.Contains("TEXT") ? 's'
+                    : decl.Contains("BINARY") || decl.Contains("BLOB") ? 'x'
                     : decl.Contains("REAL") || decl.Contains("FLOA") || decl.Contains("DOUB") ? 'f' : decl.Contains("BIT") || decl.Contains("BOOL") ? 'b'
                     : first is long ? 'l' : first is double ? 'f' : 's';
                 w.Write(0);
                 bool notNull = Equals(schema[i]["IsKey"], true) || Equals(schema[i]["AllowDBNull"], false);   // SQL Server keys are NOT NULL
-                w.Write((ushort)((notNull ? 0 : 1) | 4));
+                bool identity = Equals(schema[i]["IsAutoIncrement"], true);
+                w.Write((ushort)((notNull ? 0 : 1) | (identity ? 0x10 : 8)));   // an identity is read-only, the rest "unknown" as SQL Server sends them
                 fixedLen[i] = notNull && kind[i] != 's';
                 if (kind[i] == 's') { w.Write((byte)0xE7); w.Write((ushort)8000); w.Write(new byte[] { 0x09, 0x04, 0xD0, 0x00, 0x34 }); }
+                else if (kind[i] == 'x') { w.Write((byte)0xA5); w.Write((ushort)8000); }
                 else if (fixedLen[i]) w.Write((byte)(kind[i] == 'f' ? 0x3E : kind[i] == 'b' ? 0x32 : kind[i] == 'i' ? 0x38 : 0x7F));
                 else { w.Write((byte)(kind[i] == 'f' ? 0x6D : kind[i] == 'b' ? 0x68 : 0x26)); w.Write((byte)(kind[i] == 'i' ? 4 : kind[i] == 'b' ? 1 : 8)); }
                 w.BStr(r.GetName(i));
@@ -244,10 +247,10 @@ namespace TdsStandIn
                 w.Write((byte)0xD1);
                 for (int i = 0; i < n; i++)
                 {
-                    if (kind[i] == 's')
+                    if (kind[i] == 's' || kind[i] == 'x')
                     {
                         if (v[i] is DBNull) { w.Write((ushort)0xFFFF); continue; }
-                        var b = Encoding.Unicode.GetBytes(Convert.ToString(v[i]));
+                        var b = kind[i] == 'x' ? (byte[])v[i] : Encoding.Unicode.GetBytes(Convert.ToString(v[i]));
                         w.Write((ushort)b.Length); w.Write(b);
                     }
                     else if (v[i] is DBNull) w.Write((byte)0);
@@ -351,8 +354,9 @@ namespace TdsStandIn
                     if (type == 0x6D) return n == 4 ? BitConverter.ToSingle(b, 0) : BitConverter.ToDouble(b, 0);
                     return n == 1 ? b[0] : n == 2 ? BitConverter.ToInt16(b, 0) : n == 4 ? BitConverter.ToInt32(b, 0) : BitConverter.ToInt64(b, 0);
                 }
-                if (type != 0xE7 && type != 0xEF) throw new NotSupportedException("TDS parameter type 0x" + type.ToString("X2") + " is not served");
+                if (type != 0xE7 && type != 0xEF && type != 0xA5) throw new NotSupportedException("TDS parameter type 0x" + type.ToString("X2") + " is not served");
                 int max = U16();
+                if (type == 0xA5) { int n = U16(); return n == 0xFFFF ? null : Bytes(n); }   // BIGVARBINARY up to 8000 bytes
                 Bytes(5);
                 if (max != 0xFFFF) { int n = U16(); return n == 0xFFFF ? null : Encoding.Unicode.GetString(Bytes(n)); }
                 if (BitConverter.ToInt64(Bytes(8), 0) == -1) return null;   // PLP: chunks up to a zero length

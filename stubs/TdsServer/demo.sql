@@ -5,3 +5,4 @@ INSERT INTO Customers VALUES (2, 'Horvath', 'Kosice', 0);
 INSERT INTO Customers VALUES (3, 'Kral', NULL, 42.25);
 CREATE TABLE Notes (TXT nvarchar(100));
 INSERT INTO Notes VALUES ('a table without a primary key');
+CREATE TABLE Files (ID INTEGER PRIMARY KEY AUTOINCREMENT, NAME nvarchar(40), DATA varbinary(100));
