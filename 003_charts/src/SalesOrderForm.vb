@@ -355,6 +355,8 @@ Public Class SalesOrderForm
         bm1 = New Bitmap(chart1.Width, chart1.Height)
         Dim cr1 = New Rectangle(0, 0, chart1.Width, chart1.Height)
         chart1.DrawToBitmap(bm1, cr1)
+        chart1.Dispose()
+        If salesdiagram.Image IsNot Nothing Then salesdiagram.Image.Dispose()
         salesdiagram.Image = bm1
 
         If product = "*" OrElse product = "***" Then

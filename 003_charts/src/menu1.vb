@@ -98,10 +98,13 @@ Public Class menu1
 
     Public Sub PogressBar100()
 
-        ProgressBar1.Value = 100
-        Refresh()
+        ' Runs on a background thread, so the form's controls are changed on the form's thread.
+        Invoke(Sub()
+                   ProgressBar1.Value = 100
+                   Refresh()
+               End Sub)
         Thread.Sleep(500)
-        ProgressBar1.Visible = False
+        Invoke(Sub() ProgressBar1.Visible = False)
 
     End Sub
 
@@ -166,6 +169,8 @@ Public Class menu1
         Dim bmp As New Bitmap(cht.Width, cht.Height)
         Dim rect As New Rectangle(0, 0, cht.Width, cht.Height)
         cht.DrawToBitmap(bmp, rect)
+        cht.Dispose()
+        If salesdiagram.Image IsNot Nothing Then salesdiagram.Image.Dispose()
         salesdiagram.Image = bmp
     End Sub
 

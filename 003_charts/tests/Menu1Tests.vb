@@ -24,6 +24,27 @@ Public Class Menu1Tests
     End Sub
 
     <Fact>
+    Public Sub Progress_bar_reaches_100_and_hides_from_the_forms_thread()
+        Dim s As GuiXTHost.Session = Nothing
+        Dim f = Embed("menu1", s)
+        Dim bar = CType(Ctl(f, "ProgressBar1"), ProgressBar)
+        Dim checks = Control.CheckForIllegalCrossThreadCalls
+        Control.CheckForIllegalCrossThreadCalls = True
+        Try
+            ReadAccount(f, "4711")
+            Dim until = DateTime.Now.AddSeconds(5)
+            Do While bar.Visible AndAlso DateTime.Now < until
+                Application.DoEvents()
+                Threading.Thread.Sleep(20)
+            Loop
+        Finally
+            Control.CheckForIllegalCrossThreadCalls = checks
+        End Try
+        Assert.False(bar.Visible)
+        Assert.Equal(100, bar.Value)
+    End Sub
+
+    <Fact>
     Public Sub Account_without_customer_hides_the_details_and_keeps_them_unchanged()
         Dim s As GuiXTHost.Session = Nothing
         Dim f = Embed("menu1", s)
