@@ -98,9 +98,9 @@ Partial Public Class odata
             Dim expandName As String = op.ExpandArray(i - 1)
             Dim dicts As List(Of Dictionary(Of String, Object)) = expand(expandName)
             If dicts.Count > 1 Then
-                ' Sorting runs when one of these three global options or a per-variable distinct
-                ' option is set.
-                If check_option(op.Options, "-expandordered") OrElse check_option(op.Options, "-expanddistinct") OrElse check_option(op.Options, "-expanddistinctignorecase") OrElse check_option(op.Options, "-" & op.ResultArray(i) & ".expanddistinct") OrElse check_option(op.Options, "-" & op.ResultArray(i) & ".expanddistinctignorecase") Then
+                ' Sorting runs with -expandordered or a global or per-variable distinct option.
+                Dim distinct As Boolean = check_option(op.Options, "-expanddistinct") OrElse check_option(op.Options, "-expanddistinctignorecase") OrElse check_option(op.Options, "-" & op.ResultArray(i) & ".expanddistinct") OrElse check_option(op.Options, "-" & op.ResultArray(i) & ".expanddistinctignorecase")
+                If check_option(op.Options, "-expandordered") OrElse distinct Then
                     Dim sortColumns As String() = op.ColumnListArray(i).Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries).ToArray
                     Dim ignoreCase As Boolean = check_option(op.Options, "-expanddistinctignorecase") OrElse check_option(op.Options, "-" & op.ResultArray(i) & ".expanddistinctignorecase")
                     ' Missing or Nothing values sort before any value. If either side is a String,
@@ -134,7 +134,7 @@ Partial Public Class odata
                     ' List.Sort is not stable, so rows that are equal on every sort column may
                     ' come out in any order.
                     dicts.Sort(rowComparison)
-                    If check_option(op.Options, "-expanddistinct") OrElse check_option(op.Options, "-expanddistinctignorecase") OrElse check_option(op.Options, "-" & op.ResultArray(i) & ".expanddistinct") OrElse check_option(op.Options, "-" & op.ResultArray(i) & ".expanddistinctignorecase") Then
+                    If distinct Then
                         ' The distinct step receives the rows already sorted, with the same
                         ' columns and case rule used for sorting.
                         dicts = MakeDistinctTable(dicts, sortColumns, ignoreCase)

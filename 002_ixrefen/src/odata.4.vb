@@ -313,7 +313,12 @@ Partial Public Class odata
 
                 'make distinct different for each expand
                 If values.Count > 1 Then
-                    If check_option(options, "-expandordered") OrElse check_option(options, "-expanddistinct") OrElse check_option(options, "-expanddistinctignorecase") OrElse check_option(options, "-" & resultArray(index) & ".expanddistinct") OrElse check_option(options, "-" & resultArray(index) & ".expanddistinctignorecase") Then
+                    ' Per-result options such as -name.expanddistinct apply to that result alone.
+                    Dim distinct As Boolean = check_option(options, "-expanddistinct") OrElse
+                           check_option(options, "-expanddistinctignorecase") OrElse
+                           check_option(options, "-" & resultArray(index) & ".expanddistinct") OrElse
+                           check_option(options, "-" & resultArray(index) & ".expanddistinctignorecase")
+                    If check_option(options, "-expandordered") OrElse distinct Then
                         Dim expandcolumlist() As String
                         Dim ignorecase As Boolean
                         ' If the column list is empty, CompareByKeys returns 0 for every pair, and
@@ -324,11 +329,7 @@ Partial Public Class odata
                         ' the list must first be sorted with the same key columns and the same
                         ' ignorecase setting.
                         values.Sort(Function(a, b) CompareByKeys(a, b, expandcolumlist, ignorecase))
-                        ' Per-result options such as -name.expanddistinct apply to that result alone.
-                        If check_option(options, "-expanddistinct") OrElse
-                           check_option(options, "-expanddistinctignorecase") OrElse
-                           check_option(options, "-" & resultArray(index) & ".expanddistinct") OrElse
-                           check_option(options, "-" & resultArray(index) & ".expanddistinctignorecase") Then
+                        If distinct Then
                             values = MakeDistinctTable(values, expandcolumlist, ignorecase)
                         End If
                     End If

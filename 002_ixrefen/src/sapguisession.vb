@@ -1993,8 +1993,9 @@ Public Class sapguisession
     ''' </summary>
     Private Function checkRegistry(ByRef ErrorMessage As String) As Boolean
         ErrorMessage = ""
+        Dim regKey As Microsoft.Win32.RegistryKey = Nothing
         Try
-            Dim regKey As Microsoft.Win32.RegistryKey = MyOpenSubKey("Software\SAP\SAPGUI Front\SAP Frontend Server\Security", False)
+            regKey = MyOpenSubKey("Software\SAP\SAPGUI Front\SAP Frontend Server\Security", False)
             If regKey Is Nothing Then
                 Call WriteLog("Could not read registry Software\SAP\SAPGUI Front\SAP Frontend Server\Security")
                 ErrorMessage = "Could not read registry Software\SAP\SAPGUI Front\SAP Frontend Server\Security"
@@ -2006,37 +2007,34 @@ Public Class sapguisession
             If regKey.GetValue("UserScripting") <> 1 Then
                 Call WriteLog("Please change SAP GUI Options: Enable Scripting")
                 ErrorMessage = "Please change SAP GUI Options: Enable Scripting"
-                regKey.Close()
                 Return False
             End If
 
             If regKey.GetValue("WarnOnAttach") <> 0 Then
                 Call WriteLog("Please change SAP GUI Options: Do not notify when a script attaches to SAP GUI")
                 ErrorMessage = "Please change SAP GUI Options: Do not notify when a script attaches to SAP GUI"
-                regKey.Close()
                 Return False
             End If
 
             If regKey.GetValue("WarnOnConnection") <> 0 Then
                 Call WriteLog("Please change SAP GUI Options: Do not notify when a script opens a connection")
                 ErrorMessage = "Please change SAP GUI Options: Do not notify when a script opens a connection"
-                regKey.Close()
                 Return False
             End If
 
             If regKey.GetValue("SecurityLevel") <> 0 Then
                 Call WriteLog("Please change SAP GUI Options: Disable security rules")
                 ErrorMessage = "Please change SAP GUI Options: Disable security rules"
-                regKey.Close()
                 Return False
             End If
-
-            regKey.Close()
         Catch ex As Exception
             Call WriteLog("Could not read registry ...SAP Frontend Server\Security ")
             Call WriteLog(ex.Message)
             ErrorMessage = "Could not read registry ...SAP Frontend Server\Security " & ex.Message
             Return False
+        Finally
+            ' Closed on every path, the early returns included.
+            If regKey IsNot Nothing Then regKey.Close()
         End Try
         Return True
 
