@@ -9,15 +9,15 @@ Public Class SalesOrderForm
     ''' Key is the four-character year followed by the product number. Value is the net value summed
     ''' per year and product.
     ''' </summary>
-    Dim matdict1 As New Dictionary(Of String, Decimal)()
+    Dim netwr_per_year_and_matnr As New Dictionary(Of String, Decimal)()
     ''' <summary>
     ''' Product number mapped to net value summed over all sales rows read, whatever their year.
     ''' </summary>
-    Dim matdict2 As New Dictionary(Of String, Decimal)()
+    Dim netwr_per_matnr As New Dictionary(Of String, Decimal)()
     ''' <summary>
     ''' Product number mapped to product name, filled by productnames_from_guixt.
     ''' </summary>
-    Dim matdict3 As New Dictionary(Of String, String)()
+    Dim name_per_matnr As New Dictionary(Of String, String)()
 
     Dim total_netwr0 As Decimal = 0
     Dim total_netwr1 As Decimal = 0
@@ -35,9 +35,9 @@ Public Class SalesOrderForm
         Me.orders.RowCount = 0
         Me.matbuttons.RowCount = 0
 
-        matdict1.Clear()
-        matdict2.Clear()
-        matdict3.Clear()
+        netwr_per_year_and_matnr.Clear()
+        netwr_per_matnr.Clear()
+        name_per_matnr.Clear()
     End Sub
 
     Sub display()
@@ -52,7 +52,7 @@ Public Class SalesOrderForm
 
     Sub products_to_guixt()
         ' One product number per CRLF-separated line, in dictionary order.
-        Me.myguixt.SetText("zcso_products", String.Join(ChrW(13) & ChrW(10), matdict2.Keys))
+        Me.myguixt.SetText("zcso_products", String.Join(ChrW(13) & ChrW(10), netwr_per_matnr.Keys))
     End Sub
 
     Sub productnames_from_guixt()
@@ -71,7 +71,7 @@ Public Class SalesOrderForm
         ' Lines of r1 and r2 are paired by index, so r2 needs at least as many lines as r1. A
         ' repeated product number makes Add throw.
         For i = 0 To matnrs.Length - 1
-            Me.matdict3.Add(matnrs(i).Trim(), matkts(i).Trim())
+            Me.name_per_matnr.Add(matnrs(i).Trim(), matkts(i).Trim())
         Next
 
 
@@ -93,31 +93,31 @@ Public Class SalesOrderForm
         Me.myguixt.Input("U[PROMOTION]:3;OK:/0,process=zcso_create_order.txt")
     End Sub
 
-    Private Sub buttondisplayyorder_Click(sender As Object, e As EventArgs) Handles buttondisplayorder.Click
-        Dim password As String = ""
+    Private Sub buttondisplayorder_Click(sender As Object, e As EventArgs) Handles buttondisplayorder.Click
+        Dim vbeln As String = ""
         ' MultiSelect is off, so at most one row is read. With no selection an empty order number
         ' is passed on.
         For Each row In Me.orders.SelectedRows
-            password = row.Cells("ordervbeln").Value
+            vbeln = row.Cells("ordervbeln").Value
         Next
-        Me.myguixt.SetVariable("zcso_vbeln", password)
+        Me.myguixt.SetVariable("zcso_vbeln", vbeln)
         Me.myguixt.Input("OK:/0,process=zcso_display_order.txt")
     End Sub
 
     Private Sub buttonchangeorder_Click(sender As Object, e As EventArgs) Handles buttonchangeorder.Click
-        Dim password As String = ""
+        Dim vbeln As String = ""
         For Each row In Me.orders.SelectedRows
-            password = row.Cells("ordervbeln").Value
+            vbeln = row.Cells("ordervbeln").Value
         Next
-        Me.myguixt.SetVariable("zcso_vbeln", password)
+        Me.myguixt.SetVariable("zcso_vbeln", vbeln)
         Me.myguixt.Input("OK:/0,process=zcso_change_order.txt")
     End Sub
 
     Private Sub matbuttons_CellClick(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewCellEventArgs) Handles matbuttons.CellClick
-        Dim password As String = ""
+        Dim matnr As String = ""
         If e.RowIndex < 0 Then Exit Sub
-        password = Me.matbuttons.Rows(e.RowIndex).Cells("prodnumber").Value
-        Me.GenerateSalesChart(password)
+        matnr = Me.matbuttons.Rows(e.RowIndex).Cells("prodnumber").Value
+        Me.GenerateSalesChart(matnr)
     End Sub
 
 
@@ -204,17 +204,17 @@ Public Class SalesOrderForm
             netwr = Decimal.Parse(netwrs(i).Trim())
             ' Year and product number are concatenated with no separator. GenerateSalesChart
             ' splits the key again at position 4, so the year part must stay exactly four
-            ' characters. Example: "2021" + "4711" gives "2021004711"... rather "20214711".
+            ' characters. Example: "2021" + "4711" gives "20214711".
             key = audat + matnr
-            If matdict1.ContainsKey(key) Then
-                matdict1(key) = matdict1(key) + netwr
+            If netwr_per_year_and_matnr.ContainsKey(key) Then
+                netwr_per_year_and_matnr(key) = netwr_per_year_and_matnr(key) + netwr
             Else
-                matdict1.Add(key, netwr)
+                netwr_per_year_and_matnr.Add(key, netwr)
             End If
-            If matdict2.ContainsKey(matnr) Then
-                matdict2(matnr) = matdict2(matnr) + netwr
+            If netwr_per_matnr.ContainsKey(matnr) Then
+                netwr_per_matnr(matnr) = netwr_per_matnr(matnr) + netwr
             Else
-                matdict2.Add(matnr, netwr)
+                netwr_per_matnr.Add(matnr, netwr)
             End If
 
         Next
@@ -224,23 +224,23 @@ Public Class SalesOrderForm
     Sub GenerateSalesChart(ByVal product As String)
 
         Dim bm1 As Bitmap
-        Dim chart1 As New System.Windows.Forms.DataVisualization.Charting.Chart
+        Dim chart1 As New Chart
 
         chart1.Size = New Size(Me.salesdiagram.Size.Width, Me.salesdiagram.Size.Height)
         chart1.BackColor = Color.FromArgb(&HF0, &HF0, &HF0)
 
-        Dim chartArea1 As New System.Windows.Forms.DataVisualization.Charting.ChartArea()
+        Dim chartArea1 As New ChartArea()
         chartArea1.Name = "ChartArea1"
         chart1.ChartAreas.Add(chartArea1)
 
-        Dim legend1 As New System.Windows.Forms.DataVisualization.Charting.Series()
-        legend1.ChartArea = "ChartArea1"
-        legend1.Palette = ChartColorPalette.Pastel
-        legend1.XValueMember = "Year"
-        legend1.YValueMembers = "Sales"
-        chart1.Series.Add(legend1)
+        Dim series1 As New Series()
+        series1.ChartArea = "ChartArea1"
+        series1.Palette = ChartColorPalette.Pastel
+        series1.XValueMember = "Year"
+        series1.YValueMembers = "Sales"
+        chart1.Series.Add(series1)
 
-        Dim table1 As System.Data.DataTable = New System.Data.DataTable()
+        Dim table1 As New DataTable()
         table1.Columns.Add("Year", GetType(String))
         table1.Columns.Add("Sales", GetType(Integer))
 
@@ -259,7 +259,7 @@ Public Class SalesOrderForm
         Dim netwr3 As Decimal = 0
         Dim netwr4 As Decimal = 0
 
-        For Each asale In matdict1
+        For Each asale In netwr_per_year_and_matnr
 
             ' "*" is the first call from display and rebuilds the product grid. "***" is the
             ' prodnumber of the "All products" row and only redraws the totals. Any other value
@@ -309,7 +309,7 @@ Public Class SalesOrderForm
 
             Dim n As Integer, namount As Integer
 
-            For Each one_product In matdict2
+            For Each one_product In netwr_per_matnr
                 n = Me.matbuttons.Rows.Add
 
                 cells = Me.matbuttons.Rows.Item(n).Cells
@@ -322,7 +322,7 @@ Public Class SalesOrderForm
                 End If
                 cells("percentage").Value = namount.ToString()
                 ' Numeric product numbers are shown without leading zeros, so "000123" appears as
-                ' "123". prodnumber keeps the raw key, which is what clicks and matdict3 lookups
+                ' "123". prodnumber keeps the raw key, which is what clicks and name_per_matnr lookups
                 ' use.
                 If IsNumeric(one_product.Key) Then
                     cells("product").Value = CInt(one_product.Key).ToString()
@@ -330,9 +330,9 @@ Public Class SalesOrderForm
                     cells("product").Value = one_product.Key
                 End If
                 cells("prodnumber").Value = one_product.Key
-                ' Every product in matdict2 needs a name in matdict3. So productnames_from_guixt
+                ' Every product in netwr_per_matnr needs a name in name_per_matnr. So productnames_from_guixt
                 ' must run before display.
-                cells("prodname").Value = matdict3(one_product.Key)
+                cells("prodname").Value = name_per_matnr(one_product.Key)
                 cells("netwr").Value = one_product.Value
             Next
 
@@ -362,7 +362,7 @@ Public Class SalesOrderForm
         If product = "*" OrElse product = "***" Then
             Me.product_selected.Text = "All products"
         Else
-            Me.product_selected.Text = product & " " + matdict3(product)
+            Me.product_selected.Text = product & " " + name_per_matnr(product)
         End If
 
         salesdiagram.Refresh()

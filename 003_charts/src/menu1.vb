@@ -82,8 +82,7 @@ Public Class menu1
 
         ' Shows 100% for 500 ms on a background thread so this handler returns at once.
         ' IsBackground keeps the thread from holding the process open.
-        Dim t As New System.Threading.Thread( _
-              New System.Threading.ThreadStart(AddressOf PogressBar100))
+        Dim t As New Thread(New ThreadStart(AddressOf PogressBar100))
         t.IsBackground = True
         t.Start()
 
