@@ -4,8 +4,6 @@ using System.Text;
 using System.Collections.Generic;
 using System.Linq;
 using System.Data;
-using Microsoft.VisualBasic;
-using Microsoft.VisualBasic.CompilerServices;
 using System.Data.SqlClient;
 using System.ComponentModel;
 using Newtonsoft.Json;
@@ -55,8 +53,7 @@ namespace mssql
 				dt.Load(objComm.ExecuteReader(CommandBehavior.KeyInfo));
 				cnn.Close();
 				
-				var res1 = JsonConvert.SerializeObject(dt);
-				guixt.SetText(data, res1);
+				guixt.SetText(data, JsonConvert.SerializeObject(dt));
 				
 				res = "";
 				
@@ -79,7 +76,7 @@ namespace mssql
             try
             {
 				row = "[" + row.Replace("\u001F", "'") + "]";
-				var dt = JsonConvert.DeserializeObject<System.Data.DataTable>(row);
+				var dt = JsonConvert.DeserializeObject<DataTable>(row);
 				
 				cnn = new SqlConnection(ConnectionString);
 				cnn.Open();
@@ -109,8 +106,6 @@ namespace mssql
 	            
 	            var cmd = new SqlCommand(sql, cnn);
 	            
-	            cmd.CommandText = sql;
-	            
 				foreach (var columnName in columnsWithoutPk)
 				{
 					cmd.Parameters.Add(GetParameter(dtSchema, columnName));
@@ -127,7 +122,7 @@ namespace mssql
 				
 				var sbErr = new StringBuilder();
 				
-				foreach (System.Data.DataRow r in dt.Rows)
+				foreach (DataRow r in dt.Rows)
 				{
 					i++;
 					rowstmp = string.Empty;
@@ -185,7 +180,7 @@ namespace mssql
             try
             {
 				row = "[" + row.Replace("\u001F", "'") + "]";
-				var dt = JsonConvert.DeserializeObject<System.Data.DataTable>(row);
+				var dt = JsonConvert.DeserializeObject<DataTable>(row);
 				
 				cnn = new SqlConnection(ConnectionString);
 				cnn.Open();
@@ -205,8 +200,6 @@ namespace mssql
 	            
 	            var cmd = new SqlCommand(sql, cnn);
 	            
-	            cmd.CommandText = sql;
-	            
 				foreach (var columnName in columns)
 				{
 					cmd.Parameters.Add(GetParameter(dtSchema, columnName));
@@ -218,7 +211,7 @@ namespace mssql
 				
 				var sbErr = new StringBuilder();
 				
-				foreach (System.Data.DataRow r in dt.Rows)
+				foreach (DataRow r in dt.Rows)
 				{
 					i++;
 					rowstmp = string.Empty;
@@ -278,7 +271,7 @@ namespace mssql
             {
 
 				row = "[" + row.Replace("\u001F", "'") + "]";
-				var dt = JsonConvert.DeserializeObject<System.Data.DataTable>(row);
+				var dt = JsonConvert.DeserializeObject<DataTable>(row);
 				
 				cnn = new SqlConnection(ConnectionString);
 				cnn.Open();
@@ -303,8 +296,6 @@ namespace mssql
 	            
 	            var cmd = new SqlCommand(sql, cnn);
 	            
-	            cmd.CommandText = sql;
-	            
 				foreach (var columnName in columnsPk)
 				{
 					cmd.Parameters.Add(GetParameter(dtSchema, columnName));
@@ -318,7 +309,7 @@ namespace mssql
 				
 				var sbErr = new StringBuilder();
 				
-				foreach (System.Data.DataRow r in dt.Rows)
+				foreach (DataRow r in dt.Rows)
 				{
 					i++;
 					rowstmp = string.Empty;
@@ -376,14 +367,14 @@ namespace mssql
 			cmd.CommandText = strSQL;
 			cmd.Connection = cnn;
 			
-			var dt = new System.Data.DataTable();
+			var dt = new DataTable();
 
-			dt.Load(cmd.ExecuteReader(System.Data.CommandBehavior.SchemaOnly | System.Data.CommandBehavior.KeyInfo));
+			dt.Load(cmd.ExecuteReader(CommandBehavior.SchemaOnly | CommandBehavior.KeyInfo));
 			
 			return dt;
 		}
 		
-		private List<string> GetColumns(System.Data.DataTable dt)
+		private List<string> GetColumns(DataTable dt)
 		{
 			// identity and rowversion columns get their values from the server
 			var lst = new List<string>();
@@ -394,7 +385,7 @@ namespace mssql
 			return lst;
 		}
 		
-		private List<string> GetColumnsPk(System.Data.DataTable dt)
+		private List<string> GetColumnsPk(DataTable dt)
 		{
 			var lst = new List<string>();
 			foreach (DataColumn dc in dt.PrimaryKey)
@@ -404,7 +395,7 @@ namespace mssql
 			return lst;
 		}
 		
-		private List<string> GetColumnsWithoutPk(System.Data.DataTable dt)
+		private List<string> GetColumnsWithoutPk(DataTable dt)
 		{
 			var lst = new List<string>();
 			foreach (DataColumn dc in dt.Columns)
@@ -417,7 +408,7 @@ namespace mssql
 			return lst;
 		}
 		
-		private List<string> GetColumnsWithoutPkUpdate(System.Data.DataTable dt)
+		private List<string> GetColumnsWithoutPkUpdate(DataTable dt)
 		{
 			var lst = new List<string>();
 			foreach (DataColumn dc in dt.Columns)
@@ -430,7 +421,7 @@ namespace mssql
 			return lst;
 		}
 		
-		private List<string> GetColumnsPkWhere(System.Data.DataTable dt)
+		private List<string> GetColumnsPkWhere(DataTable dt)
 		{
 			var lst = new List<string>();
 			foreach (DataColumn dc in dt.PrimaryKey)
@@ -441,7 +432,7 @@ namespace mssql
 		}
 		
 
-		private SqlParameter GetParameter(System.Data.DataTable dt, string columnName)
+		private SqlParameter GetParameter(DataTable dt, string columnName)
 		{
 			var paramName = "@" + columnName;
 			SqlDbType paramType = GetDBType(dt.Columns[columnName].DataType);
@@ -451,27 +442,25 @@ namespace mssql
 		
 		private SqlDbType GetDBType(System.Type theType)
 		{
-		    SqlParameter p1;
-		    TypeConverter tc;
-		    p1 = new SqlParameter();
-		    tc = TypeDescriptor.GetConverter(p1.DbType);
+		    var parameter = new SqlParameter();
+		    var tc = TypeDescriptor.GetConverter(parameter.DbType);
 		    if (tc.CanConvertFrom(theType))
 		    {
-		        p1.DbType = (DbType)Conversions.ToInteger(tc.ConvertFrom(theType.Name));
+		        parameter.DbType = (DbType)tc.ConvertFrom(theType.Name);
 		    }
 		    else
 		    {
 		        try
 		        {
-		            p1.DbType = (DbType)Conversions.ToInteger(tc.ConvertFrom(theType.Name));
+		            parameter.DbType = (DbType)tc.ConvertFrom(theType.Name);
 		        }
 		        catch (Exception)
 		        {
 		            // Byte[] names no DbType
-		            if (theType == typeof(byte[])) p1.DbType = DbType.Binary;
+		            if (theType == typeof(byte[])) parameter.DbType = DbType.Binary;
 		        }
 		    }
-		    return p1.SqlDbType;
+		    return parameter.SqlDbType;
 		}
 	}
 }
