@@ -164,10 +164,10 @@ Public Class GuiXtToolBridge
         Dim catalogTools As IList = Json.List(root, "tools")
         If catalogTools Is Nothing Then Return tools
         Dim names As New HashSet(Of String)(StringComparer.Ordinal)
-        For Each firstEntry As Object In catalogTools
+        For Each item As Object In catalogTools
             ' A non-object entry becomes Nothing, Str returns Nothing for it, and the entry is
             ' skipped below.
-            Dim entry As Dictionary(Of String, Object) = Json.AsObject(firstEntry)
+            Dim entry As Dictionary(Of String, Object) = Json.AsObject(item)
             Dim original As String = Json.Str(entry, "name")
             If String.IsNullOrEmpty(original) Then Continue For
             '*  Sanitise to API charset to [a-zA-Z0-9_-], max 64 chars, unique.
