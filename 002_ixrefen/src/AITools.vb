@@ -22,7 +22,7 @@ Public Class AITools
     ''' <summary>Names the session by its window, e.g. TAB_1234.</summary>
     Public ReadOnly Property SessionName As String
         Get
-            Return "TAB_" & CStr(_hwnd)
+            Return "TAB_" & _hwnd
         End Get
     End Property
 

@@ -245,7 +245,7 @@ Public Class ClaudeBridge
         Dim resp As New ClaudeBridgeResponse With {.Id = id}
         Dim sw As Stopwatch = Stopwatch.StartNew()
         Try
-            Dim Content As String = File.ReadAllText(workPath, System.Text.Encoding.UTF8)
+            Dim Content As String = File.ReadAllText(workPath, Encoding.UTF8)
             Dim req As ClaudeBridgeRequest = _json.Deserialize(Of ClaudeBridgeRequest)(Content)
             If req Is Nothing Then Throw New InvalidDataException("Empty request")
             If String.IsNullOrEmpty(req.Id) Then req.Id = id
@@ -287,7 +287,7 @@ Public Class ClaudeBridge
                 Else
                     ResultMsg = " Tool Error: " & resp.Error
                 End If
-                IO.File.AppendAllText(resp.TraceFile, vbCrLf & ResultMsg & ", " & CStr(resp.DurationMs) & " ms" & vbCrLf)
+                IO.File.AppendAllText(resp.TraceFile, vbCrLf & ResultMsg & ", " & resp.DurationMs & " ms" & vbCrLf)
             Catch ex As Exception
                 Log("Trace " & id & ": " & ex.ToString())
             End Try

@@ -277,7 +277,7 @@ Public Class GuiXtToolBridge
             ' Sync registered after creating it.
             _aitools.AttachThread()
         Catch ex As Exception
-            System.Diagnostics.Trace.WriteLine("[GuiXtToolBridge] AttachThread: " & ex.ToString())
+            Trace.WriteLine("[GuiXtToolBridge] AttachThread: " & ex.ToString())
         End Try
 
         ' Blocks until work arrives, and ends once CompleteAdding was called and the queue is
