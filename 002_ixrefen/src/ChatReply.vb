@@ -1,8 +1,7 @@
 ''' <summary>
-''' OpenAI/Grok only - arise at the end of an customized agent turn bubble chat loop. 
-''' ' 1. The model answers with plain Content and STOP means to show it  
-''' ' 2. If the model what to do something content is hidden and STOP means done or error.
-''' ' This two cases need a dessision to take and the 1 should be one avoid when possible. 
+''' One streamed answer of the gateway, which ChatSession reads at the end of each round:
+''' 1. Without ToolCalls, Content is the answer shown to the user.
+''' 2. With ToolCalls, the tools run and their results go back to the model; Content is not shown.
 ''' </summary>
 Friend Class ChatReply
     ''' <summary>

@@ -40,7 +40,7 @@ Public Class ChatSession
         Reset()
     End Sub
 
-    ''' <summary>Apply gateway settings. acceptAnyCertificate is off, on or -1.</summary>
+    ''' <summary>Apply gateway settings. acceptAnyCertificate is "0" (off), "1" or "-1" (on).</summary>
     Public Function Configure(gatewayUrl As String, apiKey As String, Optional acceptAnyCertificate As String = "0") As String
         _gatewayUrl = gatewayUrl
         _apiKey = CleanKey(apiKey)

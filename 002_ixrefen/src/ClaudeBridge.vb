@@ -5,7 +5,7 @@
 ' process as the user-facing chat. Lock-free - plain file IO.
 '
 ' The bridge is independent of the regular ia.command / ia.started llm tool stream because
-' they have different purposes. For example terminals can only be opended by the operator in the
+' they have different purposes. For example terminals can only be opened by the operator in the
 ' chat dialogue. 
 '
 ' ----------------------------------------------------------------------------
@@ -191,7 +191,7 @@ Public Class ClaudeBridge
         Try
             ' Must run on the worker thread before any command. A failure is only logged and the
             ' loop still starts.
-            _tools.AttachThread() ' ToolInfo must be present before any cmd.
+            _tools.AttachThread() ' the GuiXT session must be attached before any cmd.
         Catch ex As Exception
             Log("AttachThread: " & ex.ToString())
         End Try
@@ -199,7 +199,7 @@ Public Class ClaudeBridge
             Try
                 ' Runs before the first wait, so requests already queued at start are handled at
                 ' once.
-                ProcessPending() ' signal might written after process and we want quicker retry
+                ProcessPending() ' a request written during the scan sets the signal, so the next scan follows at once
             Catch ex As Exception
                 Log("ProcessPending: " & ex.ToString())
             End Try
@@ -221,7 +221,7 @@ Public Class ClaudeBridge
     End Sub
 
     ' ------------------------------------------------------------------------
-    ' rename .json to .work .. write the .resp .. delete .work ..
+    ' rename .json to .work .. write responses\{id}.json .. delete .work ..
     ' processing requested json to results responses .json.
     ' ------------------------------------------------------------------------
     Private Sub ProcessFile(requestPath As String)
