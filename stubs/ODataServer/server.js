@@ -30,7 +30,7 @@ function gateway(req, res, next) {
     })
     req.url = req.originalUrl = path + (params.length ? '?' + params.join('&') : '')
   }
-  // A logon ticket (MYSAPSSO2 cookie, issued below) stands for its user's user and password
+  // A logon ticket (MYSAPSSO2 cookie, issued below) stands for its user's name and password
   const users = cds.env.requires.auth.users
   const ticket = /(?:^|;\s*)MYSAPSSO2=([^;]+)/.exec(req.headers.cookie || '')?.[1] || ''
   const ticketUser = ticket.split('!')[0]
