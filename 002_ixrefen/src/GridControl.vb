@@ -1480,8 +1480,8 @@ Public Class GridControl
             ' at client point 0,0 with MK_LBUTTON set.
             guixt.InvokeMethod(gridView, "SelectContextMenuItem", nameTokens(1))
             Dim lParam As UInteger = guixt.MakeDWord(0, 0)
-            ixrefen.guixt.PostMessage(gridWindow, &H201, &H1, lParam)
-            ixrefen.guixt.PostMessage(gridWindow, &H202, &H1, lParam)
+            ixrefen.guixt.PostMessage(gridWindow, ixrefen.guixt.WM_LBUTTONDOWN, &H1, lParam)
+            ixrefen.guixt.PostMessage(gridWindow, ixrefen.guixt.WM_LBUTTONUP, &H1, lParam)
         End If
 
         Return "X"

@@ -256,10 +256,10 @@ Public Class ToolbarControl
 
         ' Because invoke doesn't work with menus, then post a mouse event to active the menu item
         Dim nullParam As UInteger = guixt.MakeDWord(0, 0)
-        ' &H201 and &H202 are WM_LBUTTONDOWN and WM_LBUTTONUP; wParam 1 is MK_LBUTTON, and lParam
+        ' wParam 1 is MK_LBUTTON, and lParam
         ' 0 places the click at client point (0,0) of the container.
-        guixt.PostMessage(containerHwnd, &H201, 1, nullParam) ' Mouse down
-        guixt.PostMessage(containerHwnd, &H202, 1, nullParam) ' Then release the button
+        guixt.PostMessage(containerHwnd, ixrefen.guixt.WM_LBUTTONDOWN, 1, nullParam) ' Mouse down
+        guixt.PostMessage(containerHwnd, ixrefen.guixt.WM_LBUTTONUP, 1, nullParam) ' Then release the button
 
         ' Done without error
         Return "X"
@@ -288,19 +288,19 @@ Public Class ToolbarControl
 
 
     Private Function ButtonState(ByVal containerHwnd As UInt32, ByVal n As Integer) As TBBUTTON
-        ' &H5 is GW_CHILD; the toolbar window is taken as the first child three levels below the
+        ' The toolbar window is taken as the first child three levels below the
         ' container.
-        Dim subwin1 As IntPtr = guixt.GetWindow(New IntPtr(CLng(containerHwnd)), &H5) ' FirstChild
-        Dim subwin2 As IntPtr = guixt.GetWindow(subwin1, &H5) ' FirstChild
-        Dim subwin3 As IntPtr = guixt.GetWindow(subwin2, &H5) ' FirstChild
+        Dim subwin1 As IntPtr = guixt.GetWindow(New IntPtr(CLng(containerHwnd)), ixrefen.guixt.GW_CHILD)
+        Dim subwin2 As IntPtr = guixt.GetWindow(subwin1, ixrefen.guixt.GW_CHILD)
+        Dim subwin3 As IntPtr = guixt.GetWindow(subwin2, ixrefen.guixt.GW_CHILD)
 
         Dim button = New TBBUTTON
         Dim p_button = Marshal.AllocHGlobal(Marshal.SizeOf(button))
 
         Marshal.StructureToPtr(button, p_button, True)
-        ' &H417 is TB_GETBUTTON (WM_USER + 23); n is the button index and the buffer receives the
+        ' n is the button index and the buffer receives the
         ' TBBUTTON.
-        SendMessage(subwin3, &H417, CUInt(n), p_button)
+        SendMessage(subwin3, ixrefen.guixt.TB_GETBUTTON, CUInt(n), p_button)
 
         Dim retVal = Marshal.PtrToStructure(p_button, GetType(TBBUTTON))
         Marshal.FreeHGlobal(p_button)

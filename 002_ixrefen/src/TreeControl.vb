@@ -243,7 +243,7 @@ Public Class TreeControl
         If treeView Is Nothing Then Return ""
         ' Focus goes to the tree's first child window (GW_CHILD) rather than to the control's own
         ' handle. If there is no child window, "" is returned.
-        Dim handle As IntPtr = ixrefen.guixt.GetWindow(CType(treeView.hWnd, IntPtr), 5) ' GW_CHILD
+        Dim handle As IntPtr = ixrefen.guixt.GetWindow(CType(treeView.hWnd, IntPtr), ixrefen.guixt.GW_CHILD)
         If handle = Nothing Then Return ""
         guixt.SetFocus(handle)
         Return "X"
@@ -504,7 +504,7 @@ Public Class TreeControl
     ''' <returns></returns>
     Public Function Enter(treeView As SAPTableTree.SAPTableTree, ByVal Optional keyCode As UInt32 = 13, ByVal Optional modeSend As Boolean = True, Optional nodeKey As String = "") As String
         If treeView Is Nothing Then Return ""
-        Dim handle As IntPtr = ixrefen.guixt.GetWindow(CType(treeView.hWnd, IntPtr), 5) ' GW_CHILD
+        Dim handle As IntPtr = ixrefen.guixt.GetWindow(CType(treeView.hWnd, IntPtr), ixrefen.guixt.GW_CHILD)
         If handle = Nothing Then Return ""
         guixt.Enter(handle, keyCode, modeSend)
         ' breathe give time for SAP GUI to build the child subtree
