@@ -1468,13 +1468,13 @@ Public Class GridControl
         guixt.NoInputscriptProcessing(False)
 
         Dim i As Integer = 0
-        ' A canonical positive number picks by position: "2" sends &H28 twice, then &HD.
+        ' A canonical positive number picks by position: "2" sends VK_DOWN twice, then VK_ENTER.
         If Integer.TryParse(nameTokens(1), i) AndAlso i > 0 AndAlso i.ToString = nameTokens(1) Then
             While i > 0
-                guixt.Enter(gridWindow, &H28)
+                guixt.Enter(gridWindow, ixrefen.guixt.VirtualKey.VK_DOWN)
                 i -= 1
             End While
-            guixt.Enter(gridWindow, &HD)
+            guixt.Enter(gridWindow, ixrefen.guixt.VirtualKey.VK_ENTER)
         Else
             ' Otherwise the item is chosen by ID. Then WM_LBUTTONDOWN and WM_LBUTTONUP are posted
             ' at client point 0,0 with MK_LBUTTON set.
@@ -1495,7 +1495,7 @@ Public Class GridControl
         If g = 0 Then Return ""
         ' Focus goes to the "SAPALVGrid" child window, which must exist, before Enter is sent.
         guixt.SetFocus(g)
-        guixt.Enter(g, &HD, wait)
+        guixt.Enter(g, ixrefen.guixt.VirtualKey.VK_ENTER, wait)
         Application.DoEvents()
 
         Return "X"

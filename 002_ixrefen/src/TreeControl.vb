@@ -91,10 +91,10 @@ Public Class TreeControl
         SelNode.EnsureVisible()
         treeView.ABAPSelNodeKey = SelNode.Key
 
-        ' For an unloaded folder the node is expanded with key 39 rather than used directly.
+        ' For an unloaded folder the node is expanded with VK_RIGHT rather than used directly.
         If n < 0 Then
             guixt.Retry(True)
-            Enter(treeView, 39, False, SelNode.Key)
+            Enter(treeView, ixrefen.guixt.VirtualKey.VK_RIGHT, False, SelNode.Key)
             wait_for_subtree(treeView, SelNode.Key)
         End If
 
@@ -121,14 +121,14 @@ Public Class TreeControl
         SelNode.EnsureVisible()
         treeView.ABAPSelNodeKey = SelNode.Key
 
-        ' An unloaded folder is only expanded. The double-click key 113 is sent only when an
+        ' An unloaded folder is only expanded. The double-click key VK_F2 is sent only when an
         ' actual match is found.
         If n < 0 Then
             guixt.Retry(True)
-            Enter(treeView, 39, False, SelNode.Key)
+            Enter(treeView, ixrefen.guixt.VirtualKey.VK_RIGHT, False, SelNode.Key)
             wait_for_subtree(treeView, SelNode.Key)
         Else
-            Enter(treeView, 113, True)
+            Enter(treeView, ixrefen.guixt.VirtualKey.VK_F2, True)
         End If
 
         Return n
@@ -164,7 +164,7 @@ Public Class TreeControl
         SelNode.EnsureVisible()
         treeView.ABAPSelNodeKey = SelNode.Key
 
-        Enter(treeView, 113, True)
+        Enter(treeView, ixrefen.guixt.VirtualKey.VK_F2, True)
 
         Return n
     End Function
@@ -363,7 +363,7 @@ Public Class TreeControl
                     guixt.Retry(True)
                     node.EnsureVisible()
                     treeView.ABAPSelNodeKey = node.Key
-                    Enter(treeView, 39, False, node.Key)
+                    Enter(treeView, ixrefen.guixt.VirtualKey.VK_RIGHT, False, node.Key)
                     wait_for_subtree(treeView, node.Key)
                     Return ""
                 End If
@@ -387,7 +387,7 @@ Public Class TreeControl
                     guixt.Retry(True)
                     nd.EnsureVisible()
                     treeView.ABAPSelNodeKey = nd.Key
-                    Enter(treeView, 39, False, nd.Key)
+                    Enter(treeView, ixrefen.guixt.VirtualKey.VK_RIGHT, False, nd.Key)
                     wait_for_subtree(treeView, nd.Key)
                     Return ""
                 End If
@@ -547,7 +547,7 @@ Public Class TreeControl
             For Each nd As SAPTableTree.ISAPTreeNode In NodeObject.Children
                 Return True
             Next
-            Enter(treeView, 39, True, nodeKey)
+            Enter(treeView, ixrefen.guixt.VirtualKey.VK_RIGHT, True, nodeKey)
 
         Next
         Return True
