@@ -891,9 +891,9 @@ Public Class GridControl
                     Dim rowValue As String = ""
                     For Each col As Integer In colList
                         If rowValue = "" Then
-                            rowValue = gridView.GetCellText(CInt(rowText), col)
+                            rowValue = gridView.GetCellText(row, col)
                         Else
-                            rowValue = rowValue & delimiter & gridView.GetCellText(CInt(rowText), col)
+                            rowValue = rowValue & delimiter & gridView.GetCellText(row, col)
                         End If
                     Next
                     If rowTexts = "" Then

@@ -61,7 +61,7 @@ Public Class TreeControl
 
         ' "0" means no key in the list exists in the tree.
         If nodeKey = "" Then
-            Return CStr(0)
+            Return "0"
         End If
 
         Dim SelNode As SAPTableTree.ISAPTreeNode
@@ -156,7 +156,7 @@ Public Class TreeControl
         Next
 
         If nodeKey = "" Then
-            Return CInt("0")
+            Return 0
         End If
 
         Dim SelNode As SAPTableTree.ISAPTreeNode
