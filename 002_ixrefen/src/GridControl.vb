@@ -871,16 +871,16 @@ Public Class GridControl
             ' The raw text is replaced by the first 1-based row below, so the return value is
             ' always the 1-based list.
             rowListText = gridView.SelectedRowsColl.ToString
-            For Each rowRanges As String In gridView.SelectedRowsColl.ToString.Split(","c)
+            For Each rowRange As String In gridView.SelectedRowsColl.ToString.Split(","c)
                 Dim rowFrom As Integer = 0
                 Dim rowTill As Integer = 0
-                If rowRanges.Contains("-") Then
+                If rowRange.Contains("-") Then
                     ' Range parts are converted to Integer implicitly, so a non-numeric part
                     ' throws.
-                    rowFrom = rowRanges.Split("-"c)(0)
-                    rowTill = rowRanges.Split("-"c)(1)
+                    rowFrom = rowRange.Split("-"c)(0)
+                    rowTill = rowRange.Split("-"c)(1)
                 Else
-                    rowFrom = rowRanges
+                    rowFrom = rowRange
                     rowTill = rowFrom
                 End If
                 ' Ranges are neither merged nor sorted; rows come out in the order
@@ -1055,14 +1055,14 @@ Public Class GridControl
         'set inputscriptprocessing to manual after a control name has been checked
         guixt.NoInputscriptProcessing(True)
 
-        Dim firstvisiblecol As Integer = gridView.FirstVisibleRow
+        Dim savedFirstVisibleRow As Integer = gridView.FirstVisibleRow
 
         For i As Integer = 1 To rowCount
             If Not traceoutput Is Nothing Then traceoutput.AppendLine("Load row Nr. " & i.ToString)
             LoadRow(gridView, i, False, traceoutput)
         Next
 
-        gridView.FirstVisibleRow = firstvisiblecol
+        gridView.FirstVisibleRow = savedFirstVisibleRow
         guixt.NoInputscriptProcessing(False)
 
         If Not traceoutput Is Nothing Then
@@ -1129,7 +1129,7 @@ Public Class GridControl
         'set inputscriptprocessing to manual after a control name has been checked
         guixt.NoInputscriptProcessing(True)
 
-        Dim firstvisiblecol As Integer = gridView.FirstVisibleRow
+        Dim savedFirstVisibleRow As Integer = gridView.FirstVisibleRow
 
         For i As Integer = 1 To gridView.GetRowCount
 
@@ -1150,7 +1150,7 @@ Public Class GridControl
 
         Next
 
-        gridView.FirstVisibleRow = firstvisiblecol
+        gridView.FirstVisibleRow = savedFirstVisibleRow
         guixt.NoInputscriptProcessing(False)
 
         If textName <> "" Then
@@ -1250,7 +1250,7 @@ Public Class GridControl
         End If
 
         ' The scroll position is saved because LoadRow scrolls; it is restored after the loop.
-        Dim firstvisiblecol As Integer = gridView.FirstVisibleRow
+        Dim savedFirstVisibleRow As Integer = gridView.FirstVisibleRow
         Dim governingRowCount As Integer = gridView.GetRowCount()
 
         If Not traceoutput Is Nothing Then
@@ -1304,7 +1304,7 @@ Public Class GridControl
 
         Next
 
-        gridView.FirstVisibleRow = firstvisiblecol
+        gridView.FirstVisibleRow = savedFirstVisibleRow
         guixt.NoInputscriptProcessing(False)
 
         If Not traceoutput Is Nothing Then
