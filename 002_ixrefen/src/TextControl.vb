@@ -69,8 +69,8 @@ Public Class TextControl
     '---------------------------------------------
     ' Sets a textcontrol text content (replacing it)
     ' Usage:
-    '   SetText(text) -> sets as the textcontrol content the value of variable named t1 -- textControl
-    ' Returns the text set of "" if not set
+    '   SetText("t1") -> sets as the textcontrol content the value of variable named t1 -- textControl
+    ' Returns the text set or "" if not set
     '---------------------------------------------
     Public Function SetText(ByVal textName As String, Optional ByVal textNo As Integer = 1, Optional ByVal tc As TEXTEDITLib.ITextEditCtrl = Nothing) As String
 

@@ -215,7 +215,7 @@ Public Class ToolbarControl
         Dim containerHwnd As IntPtr = Nothing
 
 
-        ' Extracts button name and menuItem id or number)
+        ' Extracts button name and menuItem id (or number)
         Dim itemNames As String() = itemName.Split(".")
         ' itemName must be exactly "button.item" with both parts non-empty; a name with extra dots
         ' returns "".
@@ -254,7 +254,7 @@ Public Class ToolbarControl
 
         guixt.InvokeMethod(toolbar, "SelectMenuItem", itemId, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
-        ' Because invoke doesn't work with menus, then post a mouse event to active the menu item
+        ' Because invoke doesn't work with menus, then post a mouse event to activate the menu item
         Dim nullParam As UInteger = guixt.MakeDWord(0, 0)
         ' wParam 1 is MK_LBUTTON, and lParam
         ' 0 places the click at client point (0,0) of the container.
