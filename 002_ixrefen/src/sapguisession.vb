@@ -446,7 +446,7 @@ Public Class sapguisession
     End Sub
     Public Sub New()
     End Sub
-    Private Function isValidWIndowHandle(ByVal hwnd As IntPtr) As Boolean
+    Private Function isValidWindowHandle(ByVal hwnd As IntPtr) As Boolean
         Return IsWindow(hwnd)
     End Function
     ''' <summary>
@@ -1379,18 +1379,18 @@ Public Class sapguisession
                 Dim sendCommand As Boolean = True
                 ' An invalid window handle means the SAP GUI window is gone, so the code goes
                 ' straight to relogon.
-                If isValidWIndowHandle(privActiveWindow.Handle) Then
-                    Dim myOldTransaction As String = cmd.Substring(2).ToUpperInvariant
+                If isValidWindowHandle(privActiveWindow.Handle) Then
+                    Dim requestedTransaction As String = cmd.Substring(2).ToUpperInvariant
                     Dim myTransaction As String = privGuiSession.Info.Transaction.ToUpperInvariant
                     ' Already in the target transaction: EndTransaction first so that "/N" really
                     ' restarts it. For example, "/NVA03" while in VA03 leaves VA03 and then calls
                     ' it again.
-                    If myOldTransaction = myTransaction Then
+                    If requestedTransaction = myTransaction Then
                         privGuiSession.EndTransaction()
                         myTransaction = privGuiSession.Info.Transaction.ToUpperInvariant
                         ' If EndTransaction did not leave the transaction, the command is not sent
                         ' and the session is rebuilt through relogon.
-                        sendCommand = (myOldTransaction <> myTransaction)
+                        sendCommand = (requestedTransaction <> myTransaction)
                     End If
                     If sendCommand Then
                         privGuiSession.SendCommand(cmd)
@@ -1398,7 +1398,7 @@ Public Class sapguisession
                         ' After sending, success means the session now reports the requested
                         ' transaction. If it does not, the code falls through to relogon and sends
                         ' the command again.
-                        sendCommand = (myOldTransaction = myTransaction)
+                        sendCommand = (requestedTransaction = myTransaction)
                     End If
                 Else
                     sendCommand = False
@@ -1794,11 +1794,11 @@ Public Class sapguisession
             Dim i As Integer = 0
             For Each dc As DataColumn In dt.Columns
                 Dim n As String = dc.ColumnName.ToUpper
-                Dim e As Boolean = False
+                Dim text As Boolean = False
                 ' A dt column ending in "_TEXT" reads the display text of a combo box. For
                 ' example, "werks_text" reads the WERKS cell with text set to True.
                 If n.EndsWith("_TEXT") Then
-                    e = True
+                    text = True
                     n = n.Substring(0, n.Length - 5)
                 End If
                 For colindex As Integer = 0 To cols.Count - 1
@@ -1808,7 +1808,7 @@ Public Class sapguisession
                         Try
                             ' Converts the absolute row to a row on the visible page. For example,
                             ' scroll position 20 and l = 23 read visible row 3.
-                            myrow(i) = fget_component(t.GetCell(l - sb.Position, colindex), e)
+                            myrow(i) = fget_component(t.GetCell(l - sb.Position, colindex), text)
                         Catch ex As Exception
                         End Try
                         Exit For
@@ -2508,15 +2508,15 @@ Public Class sapguisession
                 Dim slot As S10Net.Slot = myrow.ic.SlotByIndex(i)
                 If slot Is Nothing Then Exit Do
                 Dim n As String = slot.Name.ToUpper
-                Dim e As Boolean = False
+                Dim text As Boolean = False
                 If n.EndsWith("_TEXT") Then
-                    e = True
+                    text = True
                     n = n.Substring(0, n.Length - 5)
                 End If
                 For colindex As Integer = 0 To cols.Count - 1
                     If a(colindex) = n OrElse a(colindex).EndsWith("-" & n) Then
                         Try
-                            slot.Value = fget_component(tc.GetCell(l - sb.Position, colindex), e)
+                            slot.Value = fget_component(tc.GetCell(l - sb.Position, colindex), text)
                         Catch ex As Exception
                         End Try
                         Exit For
