@@ -847,7 +847,6 @@ Public Class sapguisession
         privGuiSession = Nothing
         privActiveWindow = Nothing
         privGuiConnection = Nothing
-        privActiveWindow = Nothing
 
         GC.Collect()
     End Function
@@ -1666,7 +1665,6 @@ Public Class sapguisession
                 Dim myrow As DataRow = dt.NewRow
                 dt.Rows.Add(myrow)
                 Dim c As Integer
-                c = 0
                 c = dt.Columns.IndexOf("nodekey")
                 If c > -1 Then myrow.Item(c) = nodeKey
                 c = dt.Columns.IndexOf("nodepath")
@@ -1752,7 +1750,6 @@ Public Class sapguisession
         Dim cols As SAPFEWSELib.GuiComponentCollection = t.Columns
 
         Dim a As New List(Of String)
-        Dim msg As String
 
         ' Runs from 0 to sb.Maximum inclusive. Rows past the visible page are reached by setting
         ' the scroll position to that row.
