@@ -1973,9 +1973,9 @@ Public Class guixt
     End Function
 
     Public Function GetWindowClass(hwnd As IntPtr) As String
-        ' WM_MOUSEMOVE is &H200, so the buffer holds 512 characters, while at most 256 are
+        ' The buffer holds 512 characters, while at most 256 are
         ' requested.
-        Dim buf As String = Space(WM_MOUSEMOVE)
+        Dim buf As String = Space(512)
         Dim r As Integer = GetClassName(hwnd, buf, 256)
         If r <= 0 Then Return ""
         Return buf.Substring(0, r)
