@@ -301,8 +301,7 @@ Public Class guixt
 
             ' ODataException messages are passed on unchanged; all others get a prefix.
             If TypeOf ex Is ODataException Then
-                Dim oex As ODataException = ex
-                errormessage = oex.Message
+                errormessage = ex.Message
             Else
                 errormessage = "VB.NET Exception. \n" & ex.Message
             End If
@@ -822,10 +821,9 @@ Public Class guixt
         ' repeated until non-zero, again for at most about 60 seconds. It uses the same dwData
         ' value as S10Msg.
         Dim GuiXTCds As New COPYDATASTRUCT
-        Dim GuiXTCds_inputscript As String = user
         GuiXTCds.dwData = New IntPtr(20230627)
-        GuiXTCds.cbData = GuiXTCds_inputscript.Length * 2
-        GuiXTCds.lpData = Marshal.StringToHGlobalUni(GuiXTCds_inputscript)
+        GuiXTCds.cbData = user.Length * 2
+        GuiXTCds.lpData = Marshal.StringToHGlobalUni(user)
 
         loopCount = 0
         Do While (guixtservicehwnd = Nothing) And (loopCount < 6000)
@@ -1146,11 +1144,10 @@ Public Class guixt
     Public Function S10Msg(content As String) As Integer
 
         Dim cds As New COPYDATASTRUCT
-        Dim cds_inputscript As String = content
         cds.dwData = New IntPtr(20230627)
         ' Byte count without the terminator. With a two-byte char size, "1\0X\0" gives 8 bytes.
-        cds.cbData = cds_inputscript.Length * 2
-        cds.lpData = Marshal.StringToHGlobalUni(cds_inputscript)
+        cds.cbData = content.Length * 2
+        cds.lpData = Marshal.StringToHGlobalUni(content)
 
         ' SendMessage blocks until the service has handled the message, so lpData may be freed
         ' right after.
@@ -1754,15 +1751,13 @@ Public Class guixt
     ''' For the key-up, state_up sets bits 30 and 31 (previous state down, key being released).
     ''' </summary>
     Public Function [Enter](ByVal hwnd As IntPtr, Optional keyCode As UInteger = 13, Optional modeSend As Boolean = False) As String
-        Dim keyCode_ As UInteger
-        keyCode_ = keyCode
 
         If modeSend Then
-            SendMessage(hwnd, WM_KEYDOWN, keyCode_, &H1)
-            SendMessage(hwnd, WM_KEYUP, keyCode_, state_up Or 1UI)
+            SendMessage(hwnd, WM_KEYDOWN, keyCode, &H1)
+            SendMessage(hwnd, WM_KEYUP, keyCode, state_up Or 1UI)
         Else
-            PostMessage(hwnd, WM_KEYDOWN, keyCode_, &H1)
-            PostMessage(hwnd, WM_KEYUP, keyCode_, state_up Or 1UI)
+            PostMessage(hwnd, WM_KEYDOWN, keyCode, &H1)
+            PostMessage(hwnd, WM_KEYUP, keyCode, state_up Or 1UI)
         End If
 
         [Enter] = "X"
