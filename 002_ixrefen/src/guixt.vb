@@ -838,8 +838,6 @@ Public Class guixt
 
         If guixtservicepath = "" Then guixtservicepath = IO.Path.GetTempPath()
 
-        Dim guixttempfilepath As String = guixtservicepath & "\guixt_s10_msg." & guixtservicehwnd.ToString & ".txt"
-
         If projectFolder = "" Then
             ' Derives the project folder from the location of this dll, e.g.
             ' "C:\proj\programs\ixrefen.dll" gives "C:\proj". If the dll lies elsewhere the path is
