@@ -13,12 +13,12 @@ Public Class htmlviewercontrol
 
     Public Function SetFocus(Optional ByVal htmlViewerNo As Integer = 1) As String
 
-        Dim HtmlControl As IntPtr = guixt.getcontrolwindow("htmlviewer", htmlViewerNo)
+        Dim HtmlWindow As IntPtr = guixt.getcontrolwindow("htmlviewer", htmlViewerNo)
         ' Comparing IntPtr with Nothing tests for IntPtr.Zero, so a missing window returns ""
         ' instead of the "X" success flag.
-        If HtmlControl = Nothing Then Return ""
+        If HtmlWindow = Nothing Then Return ""
 
-        guixt.SetFocus(HtmlControl)
+        guixt.SetFocus(HtmlWindow)
 
         Return "X"
 

@@ -4,14 +4,14 @@ Public Class imagecontrol
 
     Public Function GetURL() As String
         Dim urlpic As SAPIMAGELib.SAPImageCtrl
-        Dim funcrcode As String
+        Dim url As String
         urlpic = CType(guixt.getcontrol("picture", 1), SAPIMAGELib.SAPImageCtrl)
         ' Returns an empty string, never Nothing, when no picture control is found.
         If urlpic Is Nothing Then
-            funcrcode = ""
+            url = ""
         Else
-            funcrcode = urlpic.GetURL
+            url = urlpic.GetURL
         End If
-        Return funcrcode
+        Return url
     End Function
 End Class
