@@ -314,9 +314,9 @@ Partial Public Class odata
             ' The body hash is part of the cache key, so two calls with the same URL but
             ' different JSON or file content are cached separately. Example: "<url>#body=<hash
             ' of json>". Without a body, the key is the URL alone.
-            cacheKey &= "#body=" & ComputeShortHash(bytecontent)
+            cacheKey &= "#body=" & ComputeSha256Hex(bytecontent)
         ElseIf json <> "" Then
-            cacheKey &= "#body=" & ComputeShortHash(json)
+            cacheKey &= "#body=" & ComputeSha256Hex(json)
         End If
 
         ' On a hit, jsontext receives the cached body and no request is sent, even in batch

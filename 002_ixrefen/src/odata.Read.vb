@@ -173,7 +173,7 @@ Partial Public Class odata
                 sb.Append("Content-Type: multipart/mixed; boundary=").Append(changesetBoundary).Append(vbCrLf)
                 sb.Append(vbCrLf)
                 For i As Integer = 0 To ops.Count - 1
-                    AppRequestBatchPart(sb, changesetBoundary, ops(i), i + 1, isChangeset, isV2)
+                    AppendRequestBatchPart(sb, changesetBoundary, ops(i), i + 1, isChangeset, isV2)
                 Next
                 ' The changeset's closing marker must come before the closing batch boundary at
                 ' 197.
@@ -188,14 +188,14 @@ Partial Public Class odata
                     sb.Append("--").Append(batchBoundary).Append(vbCrLf)
                     sb.Append("Content-Type: multipart/mixed; boundary=").Append(changesetBound).Append(vbCrLf)
                     sb.Append(vbCrLf)
-                    AppRequestBatchPart(sb, changesetBound, ops(i), i + 1, isChangeset, isV2)
+                    AppendRequestBatchPart(sb, changesetBound, ops(i), i + 1, isChangeset, isV2)
                     sb.Append("--").Append(changesetBound).Append("--").Append(vbCrLf)
                 Next
             End If
         Else
             ' Read-only batch: no changesets
             For i As Integer = 0 To ops.Count - 1
-                AppRequestBatchPart(sb, batchBoundary, ops(i), i + 1, isChangeset, isV2)
+                AppendRequestBatchPart(sb, batchBoundary, ops(i), i + 1, isChangeset, isV2)
             Next
         End If
 
@@ -206,7 +206,7 @@ Partial Public Class odata
 
 
     ' Append request batch part with headers and body to the StringBuilder
-    Private Sub AppRequestBatchPart(sb As System.Text.StringBuilder, boundary As String, op As BatchOperation, contentId As Integer, isChangeset As Boolean, isV2 As Boolean)
+    Private Sub AppendRequestBatchPart(sb As System.Text.StringBuilder, boundary As String, op As BatchOperation, contentId As Integer, isChangeset As Boolean, isV2 As Boolean)
         sb.Append("--").Append(boundary).Append(vbCrLf)
         sb.Append("Content-Type: application/http").Append(vbCrLf)
         sb.Append("Content-Transfer-Encoding: binary").Append(vbCrLf)

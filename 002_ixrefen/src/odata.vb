@@ -90,14 +90,14 @@ Partial Public Class odata
     ''' Returns the full SHA-256 as 64 lowercase hex characters. The text is hashed as UTF-8, so
     ''' this agrees with the byte overload given the UTF-8 bytes.
     ''' </summary>
-    Private Shared Function ComputeShortHash(s As String) As String
+    Private Shared Function ComputeSha256Hex(s As String) As String
         Using sha As SHA256 = SHA256.Create()
             Dim hash = sha.ComputeHash(Encoding.UTF8.GetBytes(s))
             Return BitConverter.ToString(hash).Replace("-", "").ToLowerInvariant()
         End Using
     End Function
 
-    Private Shared Function ComputeShortHash(data() As Byte) As String
+    Private Shared Function ComputeSha256Hex(data() As Byte) As String
         Using sha As SHA256 = SHA256.Create()
             Dim hash = sha.ComputeHash(data)
             Return BitConverter.ToString(hash).Replace("-", "").ToLowerInvariant()
