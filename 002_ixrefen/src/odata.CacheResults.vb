@@ -319,18 +319,18 @@ Partial Public Class odata
                            check_option(options, "-" & resultArray(index) & ".expanddistinct") OrElse
                            check_option(options, "-" & resultArray(index) & ".expanddistinctignorecase")
                     If check_option(options, "-expandordered") OrElse distinct Then
-                        Dim expandcolumlist() As String
+                        Dim expandcolumnlist() As String
                         Dim ignorecase As Boolean
                         ' If the column list is empty, CompareByKeys returns 0 for every pair, and
                         ' distinct then keeps only the first row.
-                        expandcolumlist = columnlistarray(index).Split({","c}, StringSplitOptions.RemoveEmptyEntries).ToArray()
+                        expandcolumnlist = columnlistarray(index).Split({","c}, StringSplitOptions.RemoveEmptyEntries).ToArray()
                         ignorecase = check_option(options, "-expanddistinctignorecase") OrElse check_option(options, "-" & resultArray(index) & ".expanddistinctignorecase")
                         ' MakeDistinctTable only drops rows equal to their direct predecessor, so
                         ' the list must first be sorted with the same key columns and the same
                         ' ignorecase setting.
-                        values.Sort(Function(a, b) CompareByKeys(a, b, expandcolumlist, ignorecase))
+                        values.Sort(Function(a, b) CompareByKeys(a, b, expandcolumnlist, ignorecase))
                         If distinct Then
-                            values = MakeDistinctTable(values, expandcolumlist, ignorecase)
+                            values = MakeDistinctTable(values, expandcolumnlist, ignorecase)
                         End If
                     End If
                 End If

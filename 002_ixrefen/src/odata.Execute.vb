@@ -624,10 +624,10 @@ Partial Public Class odata
                 ' An empty body clears the result variable instead of leaving an old value.
                 guixt.SetVariable(result, "")
             Else
-                Dim count As Integer = 0
-                Dim totalpages As Integer = 0
-                ' The count and page totals are not used here.
-                Dim newresult = ExtractResults(jsontext, count, totalpages, Nothing, Nothing)
+                Dim totalcount As Integer = 0
+                Dim deliveredcount As Integer = 0
+                ' The total and delivered counts are not used here.
+                Dim newresult = ExtractResults(jsontext, totalcount, deliveredcount, Nothing, Nothing)
                 ' V2 wraps a function import's complex or primitive result in a property named after it
                 Dim functionimport = service.Substring(service.LastIndexOf("/"c) + 1)
                 If isV2 AndAlso TypeOf newresult Is IDictionary(Of String, Object) AndAlso newresult.Count = 1 AndAlso newresult.ContainsKey(functionimport) Then newresult = newresult(functionimport)

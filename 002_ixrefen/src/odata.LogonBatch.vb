@@ -139,9 +139,9 @@ Partial Public Class odata
 
                 Case = "ticket"
                     ' Prepare MYSAPSSO2 cookie for SAP authentication via CookieContainer
-                    Dim sapssum2 As New System.Net.Cookie("MYSAPSSO2", ticket) With {
+                    Dim mysapsso2Cookie As New System.Net.Cookie("MYSAPSSO2", ticket) With {
                         .Domain = New Uri(sessionhttpserver).Host}
-                    sessionhttphandler.CookieContainer.Add(New Uri(sessionhttpserver), sapssum2)
+                    sessionhttphandler.CookieContainer.Add(New Uri(sessionhttpserver), mysapsso2Cookie)
 
             End Select
             ' Fetch csrf token at logon only
@@ -553,9 +553,9 @@ Partial Public Class odata
             If Not success OrElse String.IsNullOrEmpty(responseBody) Then
                 app.SetVariable(resultvariable, "")
             Else
-                Dim extractpos = 0
-                Dim resultcount = 0
-                Dim results = ExtractResults(responseBody, extractpos, resultcount, Nothing, Nothing)
+                Dim totalcount = 0
+                Dim deliveredcount = 0
+                Dim results = ExtractResults(responseBody, totalcount, deliveredcount, Nothing, Nothing)
                 If results Is Nothing Then
                     app.SetVariable(resultvariable, "")
                 Else
@@ -612,10 +612,10 @@ Partial Public Class odata
             Return ""
         End If
 
-        Dim resetresultindex = 0
-        Do While Me.lastBatchOps IsNot Nothing AndAlso resetresultindex < Me.lastBatchOps.Count
-            resetresultindex += 1
-            FetchBatchResult(resetresultindex)
+        Dim resultindex = 0
+        Do While Me.lastBatchOps IsNot Nothing AndAlso resultindex < Me.lastBatchOps.Count
+            resultindex += 1
+            FetchBatchResult(resultindex)
         Loop
         app.SetVariable("_odatalasturl", "FetchAllBatchResults, count: " & Me.lastBatchOps.Count.ToString)
         Return ""
