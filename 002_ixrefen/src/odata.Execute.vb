@@ -408,8 +408,7 @@ Partial Public Class odata
                 requestmessage.Content = New ByteArrayContent(bytecontent)
             ElseIf json <> "" Then
                 ' Set the Content-Type
-                Dim JsonStringContent As StringContent = New StringContent(json, Encoding.UTF8, "application/json")
-                requestmessage.Content = JsonStringContent
+                requestmessage.Content = New StringContent(json, Encoding.UTF8, "application/json")
             End If
 
             '----- Apply additional headers ------------------------------------------------------------------------------------------
@@ -585,9 +584,7 @@ Partial Public Class odata
                             .message = $"{odae.Message} (OData API)"
                         }
 
-                        Dim serialized As String = ""
-                        serialized = serializer.Serialize(messageinfo)
-                        guixt.SetVariable(message, serialized)
+                        guixt.SetVariable(message, serializer.Serialize(messageinfo))
                     End If
                     Throw
 

@@ -583,8 +583,7 @@ Partial Public Class odata
         guixt.SetVariable("_odatacount", totalCount.ToString)
         guixt.SetVariable("_odatarequests", requestInfo)
 
-        Dim mergeResult As String = MergeAndSetResults(resultArray, expandArray, columnlistarray, options, isV2, guixt, SingleEntityUrl)
-        Return mergeResult
+        Return MergeAndSetResults(resultArray, expandArray, columnlistarray, options, isV2, guixt, SingleEntityUrl)
 
     End Function
 
