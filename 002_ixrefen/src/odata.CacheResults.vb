@@ -171,9 +171,9 @@ Partial Public Class odata
 
         jsonString = response.Content.ReadAsStringAsync.Result
         If isV2 Then
-            'here, the type Edm.DateTimeOffset is replaced by types
-            'Edm.DateTime
-            'System.DateTime with ticks
+            'here, Edm.DateTimeOffset values "/Date(ms+offset)/" are replaced by
+            'ISO 8601 text with the offset; Edm.DateTime values
+            '"/Date(ms)/" without an offset stay as they are
             jsonString = ConvertV2DateTimeOffsets(jsonString)
         End If
 

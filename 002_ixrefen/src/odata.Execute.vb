@@ -601,7 +601,7 @@ Partial Public Class odata
                 Return ""
             End If
 
-            ' The Content must be read befor the dispose is done, therefore an extrac
+            ' The body is read as text for the result, the message and the cache.
             jsontext = httpresponse.Content.ReadAsStringAsync().Result
             ' Only non-download responses reach this point; the raw body text of a successful
             ' response is stored under the key built above.

@@ -58,7 +58,7 @@ Partial Public Class odata
             End If
             ' Security protocol
             Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.Tls12
-            ' Set connection limits (Depending on your your server capacity)
+            ' Set connection limits (Depending on your server capacity)
             Net.ServicePointManager.DefaultConnectionLimit = 10
             Net.ServicePointManager.MaxServicePointIdleTime = 300000
             Try : Net.ServicePointManager.ReusePort = True : Catch ex As NotImplementedException : End Try ' Mono has no ReusePort

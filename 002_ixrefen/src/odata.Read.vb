@@ -44,7 +44,7 @@ Partial Public Class odata
         If op.ExpandArray.Count = 0 Then
             jsonObject = ExtractResults(jsonString, totalResultCount, deliveredResultCount, Nothing, Nothing)
         Else
-            ' One list is created per expand name, so the lookup at 99 finds an entry for every
+            ' One list is created per expand name, so the lookup below finds an entry for every
             ' name. Duplicate names share a single entry.
             For Each key In op.ExpandArray
                 expand(key) = New List(Of Dictionary(Of String, Object))
@@ -175,8 +175,8 @@ Partial Public Class odata
                 For i As Integer = 0 To ops.Count - 1
                     AppendRequestBatchPart(sb, changesetBoundary, ops(i), i + 1, isChangeset, isV2)
                 Next
-                ' The changeset's closing marker must come before the closing batch boundary at
-                ' 197.
+                ' The changeset's closing marker must come before the closing batch boundary
+                ' below.
                 sb.Append("--").Append(changesetBoundary).Append("--").Append(vbCrLf)
             Else
                 ' Non-atomic: each operation in its own changeset (partial success allowed).
@@ -288,7 +288,7 @@ Partial Public Class odata
         ' inside embedded JSON bodies are not treated as separators.
         Dim boundaryPattern As String = "(?m)^--" & System.Text.RegularExpressions.Regex.Escape(boundary)
         ' Splitting removes each "--boundary" prefix. The text after the closing marker starts
-        ' with "--" and is skipped at 280. For example, "--b\r\nX\r\n--b--" splits into "",
+        ' with "--" and is skipped below. For example, "--b\r\nX\r\n--b--" splits into "",
         ' "\r\nX\r\n" and "--".
         Dim rawParts() As String = System.Text.RegularExpressions.Regex.Split(responseBody, boundaryPattern)
 
@@ -432,7 +432,7 @@ Partial Public Class odata
 
         ' Initial detection of v2 or v4 - 
         ' Functions may change the service name (erase /sap/ for v2)
-        ' and need to be detected again in QueueBatchRead()
+        ' and need to be detected again in BuildUrl()
         Dim IsV2 As Boolean = detectV2(service, guixt)
 
         If service.StartsWith("/") Then
@@ -646,7 +646,7 @@ Partial Public Class odata
             .Mode = "GET"
         }
 
-        ' Cache check at QueueBatchRead time: if cached, use it immediately
+        ' Cache check at QueueReadBatch time: if cached, use it immediately
         ' and don't send via batch (cache concept: read once per batch processing).
         If cache <> "" Then
             Dim cachedResult As String = ""
@@ -793,17 +793,17 @@ Partial Public Class odata
     ''' <summary>
     ''' Convert OData JSON encoding backwards to UTC time in JSON string to DateTime in DB format.<br/><br/>
     ''' For example, translate<br/>
-    '''    /Date(1507287478000+120)/<br/> 
+    '''    /Date(1507287478000+0120)/<br/> 
     ''' to<br/>
     '''    an ISO 8601 date string with offset<br/>
     ''' </summary>
     Public Shared Function ConvertV2DateTimeOffsets(json As String) As String
-        ' For example, "/Date(1507287478000+120)/" becomes the instant 1507287478000 ms after the
+        ' For example, "/Date(1507287478000+0120)/" becomes the instant 1507287478000 ms after the
         ' Unix epoch, expressed at offset +02:00. The offset is given in minutes, not in HHMM
         ' form.
         Return RxDateTimeOffset.Replace(json, Function(m)
                                                   ' m.Groups(1): epoch ms (may be negative, signed)
-                                                  ' m.Groups(2): offset in minutes, signed (e.g. 0, -240, 120)
+                                                  ' m.Groups(2): offset in minutes, signed (e.g. +0000, -0240, +0120)
                                                   Dim epochMs As Long
                                                   If Not Long.TryParse(m.Groups(1).Value, NumberStyles.AllowLeadingSign, CultureInfo.InvariantCulture, epochMs) Then
                                                       Return "null"

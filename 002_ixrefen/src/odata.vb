@@ -69,8 +69,8 @@ Partial Public Class odata
         CleanupTempFiles()
     End Sub
     ''' <summary>
-    ''' Matches a quoted "\/Date(ms+hhmm)\/" literal, with or without the escaping backslashes.
-    ''' Group 1 is the signed millisecond count and group 2 is the signed four-digit offset, e.g.
+    ''' Matches a quoted "\/Date(ms+offset)\/" literal, with or without the escaping backslashes.
+    ''' Group 1 is the signed millisecond count and group 2 is the signed four-digit offset in minutes, e.g.
     ''' "\/Date(1700000000000+0100)\/" gives "1700000000000" and "+0100". A value without an offset
     ''' does not match.
     ''' </summary>
