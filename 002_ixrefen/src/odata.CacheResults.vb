@@ -10,11 +10,6 @@ Partial Public Class odata
     '2. sessioncache, active in session and therefore all transactions, saved in Dictionary(Of String, String) sessioncache
     '3 filecache, active in session and therefore all transactions, saved in Dictionary(Of String, String) filecache, class CacheManager
 
-    'web request cache for the dispose time (transaction cache)
-
-    'web request file cache (filecache)
-    'we work with a class CacheManager
-
     Public Function TryGetFromCache(url As String, cache As String, guixt As guixt, ByRef jsonString As String) As Boolean
         Select Case cache.ToLowerInvariant
             ' An empty option means no caching; jsonString is left as the caller passed it.

@@ -6,24 +6,6 @@ Imports System.Web.Script.Serialization
 Partial Public Class odata
     Implements IDisposable
 
-    ' Session Variables
-
-    ' User Settings
-
-
-    ' GuiXT Server Cache
-    ' Network request durations
-
-
-    ' ==================================================
-    ' Batch Variables
-    ' ==================================================
-    ' batch mode started with CreateBatch
-    ' batch mode left in: RequestBatch, DeleteBatch
-    ' Flag whether all batched operations are treated like one UOW (transactional - changeset each) or each request has its own commit (no changeset)
-
-    ' Json serializer
-
 #Region "Connect_disconnect"
 
     Function Logon(
@@ -509,8 +491,6 @@ Partial Public Class odata
         app.SetVariable("_odatarequests", requeststime)
         Return ""
     End Function
-
-    ' Store Last Batch Operations and Results for FetchBatchResult()
 
     Function FetchBatchResult(indexfrom1 As Integer) As String
 

@@ -148,11 +148,7 @@ Partial Public Class odata
         Return ""
     End Function
 
-    ' Constant for "no limit on $top specified by caller" (used by QueueReadBatch)
-
     ' --- Batch collection and execution (generic ChangeSet/Operation engine) ---
-
-    ' Range limits for V2 date values (DateTimeOffset range)
 
 #Region "Batch Request Body Building"
 

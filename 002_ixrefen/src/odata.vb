@@ -30,17 +30,21 @@ Partial Public Class odata
     Private filecache As CacheManager = Nothing
     Private sessionTotalCount As Integer = 0
     Private sessionDeliveredCount As Integer = 0
+    ' Network request durations
     Private sessionRequestMs As List(Of Long)
     Private sessionRequestCount As List(Of Long)
     Private sessionValueObjects As List(Of Object)
     Private sessionExpandObjects As List(Of Dictionary(Of String, List(Of Dictionary(Of String, Object))))
     Private Const BatchDefaultTop As Integer = 999999
+    ' batch mode started with CreateBatch
+    ' batch mode left in: RequestBatch, DeleteBatch
     Private isBatching As Boolean = False
     Private batchQueue As New List(Of BatchOperation)
     Private lastBatchOps As List(Of BatchOperation) = Nothing
     Private lastBatchResults As List(Of BatchOperationResult) = Nothing
     Private batchservice As String = ""
     Private batchhttpmethod As HttpMethod = Nothing
+    ' Flag whether all batched changes are treated like one UOW in one shared changeset (transactional) or each change has its own changeset and commit
     Private batchTransactional As Boolean = True
     ' Track temp files for cleanup
     Private TempFiles As New List(Of String)
@@ -49,6 +53,7 @@ Partial Public Class odata
     ''' </summary>
     Private serializer As New JavaScriptSerializer With {.MaxJsonLength = Integer.MaxValue}
 
+    ' Range limits for V2 date values (DateTimeOffset range)
     Private Const MinUnixMs As Long = -62135596800000L
     Private Const MaxUnixMs As Long = 253402300799999L
 
