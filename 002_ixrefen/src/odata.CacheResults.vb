@@ -318,7 +318,7 @@ Partial Public Class odata
                         Dim ignorecase As Boolean
                         ' If the column list is empty, CompareByKeys returns 0 for every pair, and
                         ' distinct then keeps only the first row.
-                        expandcolumnlist = columnlistarray(index).Split({","c}, StringSplitOptions.RemoveEmptyEntries).ToArray()
+                        expandcolumnlist = columnlistarray(index).Split({","c}, StringSplitOptions.RemoveEmptyEntries)
                         ignorecase = check_option(options, "-expanddistinctignorecase") OrElse check_option(options, "-" & resultArray(index) & ".expanddistinctignorecase")
                         ' MakeDistinctTable only drops rows equal to their direct predecessor, so
                         ' the list must first be sorted with the same key columns and the same

@@ -101,7 +101,7 @@ Partial Public Class odata
                 ' Sorting runs with -expandordered or a global or per-variable distinct option.
                 Dim distinct As Boolean = check_option(op.Options, "-expanddistinct") OrElse check_option(op.Options, "-expanddistinctignorecase") OrElse check_option(op.Options, "-" & op.ResultArray(i) & ".expanddistinct") OrElse check_option(op.Options, "-" & op.ResultArray(i) & ".expanddistinctignorecase")
                 If check_option(op.Options, "-expandordered") OrElse distinct Then
-                    Dim sortColumns As String() = op.ColumnListArray(i).Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries).ToArray
+                    Dim sortColumns As String() = op.ColumnListArray(i).Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries)
                     Dim ignoreCase As Boolean = check_option(op.Options, "-expanddistinctignorecase") OrElse check_option(op.Options, "-" & op.ResultArray(i) & ".expanddistinctignorecase")
                     ' Missing or Nothing values sort before any value. If either side is a String,
                     ' both sides are compared as text. Otherwise the default comparer is used,
