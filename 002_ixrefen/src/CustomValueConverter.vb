@@ -399,13 +399,13 @@ NEXT_KEY:
     ''' "12".
     ''' </summary>
     Public Function FormatDecimalOutput(v As Decimal) As String
-        Dim isLogical As Boolean = (v = Math.Truncate(v))
+        Dim isWholeNumber As Boolean = (v = Math.Truncate(v))
 
         Dim numberFormatInfo As New NumberFormatInfo()
         numberFormatInfo.NumberGroupSeparator = groupSeparatorOutput
         numberFormatInfo.NumberDecimalSeparator = decimalSeparatorOutput
 
-        If isLogical Then
+        If isWholeNumber Then
             Return v.ToString("#,##0", numberFormatInfo)
         Else
             Return v.ToString("#,##0.00############", numberFormatInfo)
@@ -502,10 +502,10 @@ NEXT_KEY:
         If isV2 AndAlso s.StartsWith("PT") AndAlso s.Length = 11 AndAlso s.EndsWith("S") Then
 
             ' Regex prüft PT21H13M57S oder auch einzelne Angaben wie PT2H ...
-            Dim ISO8601Timofinasch = Regex.Match(s, "^PT(?:(\d+)H)?(?:(\d+)M)?(?:(\d+(?:\.\d+)?)S)?$")
-            Dim hh As Integer = If(ISO8601Timofinasch.Groups(1).Success, Integer.Parse(ISO8601Timofinasch.Groups(1).Value), -1)
-            Dim mm As Integer = If(ISO8601Timofinasch.Groups(2).Success, Integer.Parse(ISO8601Timofinasch.Groups(2).Value), -1)
-            Dim ss As Integer = If(ISO8601Timofinasch.Groups(3).Success, Integer.Parse(ISO8601Timofinasch.Groups(3).Value), -1)
+            Dim durationMatch = Regex.Match(s, "^PT(?:(\d+)H)?(?:(\d+)M)?(?:(\d+(?:\.\d+)?)S)?$")
+            Dim hh As Integer = If(durationMatch.Groups(1).Success, Integer.Parse(durationMatch.Groups(1).Value), -1)
+            Dim mm As Integer = If(durationMatch.Groups(2).Success, Integer.Parse(durationMatch.Groups(2).Value), -1)
+            Dim ss As Integer = If(durationMatch.Groups(3).Success, Integer.Parse(durationMatch.Groups(3).Value), -1)
 
             ' Hours 0–24 and minutes and seconds 0–59 are accepted. Anything else keeps the
             ' original text.
@@ -713,8 +713,8 @@ NEXT_PROPERTY:
                     ' The parsed wall-clock time is relabelled as UTC, not shifted, so the
                     ' calendar day does not move with the machine's time zone. One day after the
                     ' epoch at 00:00 gives "/Date(86400000)/".
-                    Dim untc As New DateTimeOffset(If(dt.Kind = DateTimeKind.Utc, dt, DateTime.SpecifyKind(dt, DateTimeKind.Utc)))
-                    Dim ms As Long = untc.ToUnixTimeMilliseconds()
+                    Dim utcValue As New DateTimeOffset(If(dt.Kind = DateTimeKind.Utc, dt, DateTime.SpecifyKind(dt, DateTimeKind.Utc)))
+                    Dim ms As Long = utcValue.ToUnixTimeMilliseconds()
                     Return $"/Date({ms})/"
 
                 Else
@@ -1315,13 +1315,13 @@ NEXT_PROPERTY:
         End If
 
         ' ab hier Datenbank-Ausgabe-Konvertierung
-        Dim candidateCopy = candidate.TrimStart("0"c)
-        If candidateCopy = "" Then candidateCopy = "0"
+        Dim normalized = candidate.TrimStart("0"c)
+        If normalized = "" Then normalized = "0"
 
         ' Falls kein Parameter vorhanden, nur normalisierte Version der Eingabe ausgeben
         Dim length As Integer
         If param = "" Then
-            Return candidateCopy
+            Return normalized
         End If
 
         If Not Integer.TryParse(param, length) Then
@@ -1329,10 +1329,10 @@ NEXT_PROPERTY:
         End If
 
         ' Falls Parameter vorhanden, Konvertierung durchführen
-        If candidateCopy.Length <= length Then
-            Return candidateCopy.PadLeft(length, "0"c)
+        If normalized.Length <= length Then
+            Return normalized.PadLeft(length, "0"c)
         Else
-            Return candidateCopy
+            Return normalized
         End If
     End Function
 
