@@ -627,9 +627,9 @@ Public Class ODataDateConverter
                                                     If isV2 Then
                                                         ' The V2 components are not zero-padded: 13:05:07.25
                                                         ' becomes time'PT13H5M7.25S'. V4 gets "13:05:07.25".
-                                                        Return String.Format("time'PT{0}H{1}M{2}{3}S'", CInt(ts.Hours), CInt(ts.Minutes), CInt(ts.Seconds), fracPart)
+                                                        Return String.Format("time'PT{0}H{1}M{2}{3}S'", ts.Hours, ts.Minutes, ts.Seconds, fracPart)
                                                     Else
-                                                        Return String.Format(Globalization.CultureInfo.InvariantCulture, "{0:00}:{1:00}:{2:00}{3}", CInt(ts.Hours), CInt(ts.Minutes), CInt(ts.Seconds), fracPart)
+                                                        Return String.Format(Globalization.CultureInfo.InvariantCulture, "{0:00}:{1:00}:{2:00}{3}", ts.Hours, ts.Minutes, ts.Seconds, fracPart)
                                                     End If
                                                 End Function)
     End Function

@@ -322,7 +322,7 @@ Public Class CustomValueConverter
 
                             ' Rekursive Behandlung verschachtelter Strukturen
                         ElseIf TypeOf v Is IDictionary(Of String, Object) Then
-                            ConvertDataTypesOutput(CType(v, IDictionary(Of String, Object)))
+                            ConvertDataTypesOutput(v)
                         ElseIf TypeOf v Is IEnumerable AndAlso Not TypeOf v Is String Then
                             ProcessIterableOutput(v)
                         End If
@@ -543,7 +543,7 @@ NEXT_KEY:
 
                 ' Verschachtelte Strukturen rekursiv behandeln
                 If TypeOf v Is IDictionary(Of String, Object) Then
-                    ConvertDataTypesInput(CType(v, IDictionary(Of String, Object)))
+                    ConvertDataTypesInput(v)
                 ElseIf TypeOf v Is IEnumerable AndAlso Not TypeOf v Is String Then
                     ProcessIterableInput(v)
                 ElseIf conversionExitsToOData.ContainsKey(key) Then

@@ -630,7 +630,7 @@ Partial Class odata
             Dim serializer As New JavaScriptSerializer
             'Return the result of the deserialized response (contains results array)
             Dim result As Dictionary(Of String, Object) =
-                DirectCast(serializer.Deserialize(Of Dictionary(Of String, Object))(responseText), Dictionary(Of String, Object))
+                serializer.Deserialize(Of Dictionary(Of String, Object))(responseText)
             ' A reply without "d" or "results" throws here, and the catch returns Nothing.
             Dim d As Dictionary(Of String, Object) = TryCast(result("d"), Dictionary(Of String, Object))
             Dim results As Collections.IEnumerable = TryCast(d("results"), Collections.IEnumerable)
