@@ -85,8 +85,6 @@ Public Class CustomValueConverter
         timeShortFormatOutput = format.TimeShortFormat
         timeHoursFrom0 = format.TimeHoursFrom0
         timeFormatInfo = format.timeFormatInfo
-        dateFormatOutput = format.DateFormat
-        dateFormatInput = format.DateFormat
         decimalSeparatorOutput = format.DecimalSeparator
         decimalSeparatorInput = format.DecimalSeparator
         groupSeparatorOutput = format.GroupSeparator
