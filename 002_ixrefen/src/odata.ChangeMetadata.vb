@@ -40,19 +40,19 @@ Partial Public Class odata
         Dim conv1 As New CustomValueConverter(sessionuserformatsettings, isV2, options, Nothing)
 
         ' convert result and navigation to list
-        Dim values_list As List(Of String) = result.Trim().Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries).ToList()
+        Dim result_list As List(Of String) = result.Trim().Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries).ToList()
         Dim navigation_list As List(Of String) = navigation.Trim().Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries).ToList()
 
         ' This check only applies when result is given. For example, result "a,b" needs exactly
         ' one navigation entry.
-        If values_list.Count > 0 AndAlso values_list.Count <> navigation_list.Count + 1 Then
+        If result_list.Count > 0 AndAlso result_list.Count <> navigation_list.Count + 1 Then
             Throw New ODataException("The 'result:=' list must have one more element than the 'navigation:=' list")
         End If
 
         ' create a list of columns to be used for the request
         Dim columns_list As New List(Of String)
 
-        For Each v As String In values_list
+        For Each v As String In result_list
             columns_list.Add(determineColumns(guixt, v))
         Next
 
@@ -278,17 +278,17 @@ Partial Public Class odata
                             Else
                                 ' The result variable's own column list narrows the returned
                                 ' fields.
-                                Dim list_c As List(Of String) = determineColumns(guixt, values_list(0)).Trim().Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries).ToList()
+                                Dim list_c As List(Of String) = determineColumns(guixt, result_list(0)).Trim().Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries).ToList()
                                 ReduceColumns(extractedData, list_c)
                                 Dim tmp_result As String
-                                Dim dict_fi = determineFieldInfos(guixt, values_list(0))
+                                Dim dict_fi = determineFieldInfos(guixt, result_list(0))
                                 tmp_result = ConvertAndSerializeOutput(extractedData, isV2, options, dict_fi)
-                                guixt.SetVariable(values_list(0), tmp_result)
+                                guixt.SetVariable(result_list(0), tmp_result)
                                 ' Each further result variable gets the rows of its navigation
-                                For i = 1 To values_list.Count - 1
+                                For i = 1 To result_list.Count - 1
                                     Dim rows As List(Of Dictionary(Of String, Object)) = Nothing
                                     expanded.TryGetValue(navigation_list(i - 1), rows)
-                                    guixt.SetVariable(values_list(i), ConvertAndSerializeOutput(rows, isV2, options, determineFieldInfos(guixt, values_list(i))))
+                                    guixt.SetVariable(result_list(i), ConvertAndSerializeOutput(rows, isV2, options, determineFieldInfos(guixt, result_list(i))))
                                 Next
                             End If
                         End If
@@ -449,7 +449,7 @@ Partial Public Class odata
             End If
 
             ' build list of json strings introduced from the values list
-            Dim designation_list As New List(Of String)
+            Dim json_list As New List(Of String)
             For Each v In values_list
                 Dim json_s As String = guixt.GetVariable(v)
                 ' Only the first character is checked here; malformed JSON fails later in
@@ -457,26 +457,26 @@ Partial Public Class odata
                 If String.IsNullOrEmpty(json_s) OrElse Not (json_s.StartsWith("[") Or json_s.StartsWith("{")) Then
                     Throw New ODataException(String.Format("GuiXT variable '{0}' is neither a table nor a structure variable", v))
                 End If
-                designation_list.Add(json_s)
+                json_list.Add(json_s)
 
             Next
 
             ' deserialize the first json string into a dictionary
-            Dim arr = serializer.Deserialize(Of Dictionary(Of String, Object))(designation_list(0))
+            Dim root = serializer.Deserialize(Of Dictionary(Of String, Object))(json_list(0))
 
-            ' add fieldinfo dictionary to the array
+            ' field infos of the first variable
             Dim values_fi = determineFieldInfos(guixt, values_list(0))
 
             ' convert input values in the first table
             Dim ciext As New CustomValueConverter(sessionuserformatsettings, isV2, options, values_fi)
-            ciext.ConvertDataTypesInput(arr)
+            ciext.ConvertDataTypesInput(root)
 
             For i = 0 To navigation_list.Count - 1
                 ' set variables
                 Dim navigation_item = navigation_list(i)
 
                 'json.value item of the json string
-                Dim table_arr_json_string = designation_list(i + 1)
+                Dim table_arr_json_string = json_list(i + 1)
 
                 ' get object list from the json string of current row
                 Dim t = serializer.Deserialize(Of Object())(table_arr_json_string)
@@ -490,12 +490,12 @@ Partial Public Class odata
 
                 ' Assigning the navigation key replaces any field of that name already in the
                 ' structure.
-                arr(navigation_item) = t
+                root(navigation_item) = t
 
             Next
 
-            ' Serialize the arr into a json string
-            BuildNestedJson = serializer.Serialize(arr)
+            ' Serialize the root into a json string
+            BuildNestedJson = serializer.Serialize(root)
 
         End If
 
