@@ -89,9 +89,7 @@ Partial Public Class odata
                 ' set the target variable to empty string to avoid null value
                 If ex1.PropertyName Is Nothing Then mess.target = ""
 
-                Dim x As String = ""
-                x = serializer.Serialize(mess)
-                guixt.SetVariable(message, x)
+                guixt.SetVariable(message, serializer.Serialize(mess))
             End If
 
             ' The message variable is filled first, then the exception still propagates, so
