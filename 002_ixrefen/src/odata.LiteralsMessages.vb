@@ -351,12 +351,12 @@ Partial Class odata
         End If
         ' Versuche, einen XML-Parse-Versuch durchzuführen
         Try
-            Dim xmlData As XNamespace = XNamespace.Get("http://schemas.microsoft.com/ado/2007/08/dataservices/metadata")
+            Dim metadataNs As XNamespace = XNamespace.Get("http://schemas.microsoft.com/ado/2007/08/dataservices/metadata")
             Dim doc As XDocument = XDocument.Parse(jsonOrXmlString)
             ' Only direct children of the root in the dataservices metadata namespace are read.
             ' Well-formed XML without them yields "".
-            Dim messageNode As XElement = doc.Root.Element(xmlData + "message")
-            Dim innerErrorNode As XElement = doc.Root.Element(xmlData + "innererror")
+            Dim messageNode As XElement = doc.Root.Element(metadataNs + "message")
+            Dim innerErrorNode As XElement = doc.Root.Element(metadataNs + "innererror")
             If messageNode IsNot Nothing Then
                 ExtractMessage = messageNode.Value
             Else

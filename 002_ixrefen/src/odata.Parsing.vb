@@ -249,14 +249,14 @@ Partial Public Class odata
         Dim helperheader = id
         ' Only response.Headers is searched, not content headers, and only the first value is
         ' returned, unlike the two-argument overload.
-        Dim getetagHead = Function(h As KeyValuePair(Of String, IEnumerable(Of String))) h.Key = helperheader
+        Dim matchesId = Function(h As KeyValuePair(Of String, IEnumerable(Of String))) h.Key = helperheader
         'iterate through response.Headers
         If Not response Is Nothing Then
-            Dim etag = response.Headers.FirstOrDefault(getetagHead)
+            Dim header = response.Headers.FirstOrDefault(matchesId)
 
 
-            If Not etag.Value Is Nothing Then
-                Return etag.Value.FirstOrDefault
+            If Not header.Value Is Nothing Then
+                Return header.Value.FirstOrDefault
             End If
 
         End If
@@ -320,11 +320,11 @@ Partial Public Class odata
     Public Function detectV2(service As String, Optional guixt As guixt = Nothing) As Boolean
         ' Lowercased, so matching ignores case. "/odata4/" does not contain "/odata/", so the
         ' second test only matters when both segments appear. Anything else counts as V4.
-        Dim bool = service.ToLower.Contains("/odata/") And Not service.ToLower.Contains("/odata4/")
+        Dim isV2 = service.ToLower.Contains("/odata/") And Not service.ToLower.Contains("/odata4/")
         If Not guixt Is Nothing Then
-            guixt.SetVariable("_odataversion", If(bool, "v2", "v4"))
+            guixt.SetVariable("_odataversion", If(isV2, "v2", "v4"))
         End If
-        Return bool
+        Return isV2
     End Function
 
     ''' <summary>
