@@ -852,7 +852,7 @@ NEXT_PROPERTY:
         ' Intergralteil in Teile aufteilen
         Dim groups = intPart.Split(groupSep)
 
-        'Ganzzahlteil nicht leer mehr als drei Ziffern
+        'Ganzzahlteil nicht leer und nicht mehr als drei Ziffern
         If groups(0).Length = 0 OrElse groups(0).Length > 3 Then Return False
 
         ' Rest muss aus Dreiergruppen bestehen

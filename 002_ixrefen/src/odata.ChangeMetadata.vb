@@ -61,7 +61,7 @@ Partial Public Class odata
         ' POST creates one entity, so it is handled like a single-entity URL and uses top 1
         ' instead of BatchDefaultTop.
         If mode = "POST" Then uniqueresult = True
-        ' also convalue has no columns require beause each result set is returned
+        ' a V2 POST requires no columns either, because each result set is returned
         If isV2 AndAlso mode = "POST" Then
             columns_list.Clear()
         End If
@@ -536,7 +536,7 @@ Partial Public Class odata
         Dim selkey As String = determineColumns(guixt, result)
         Dim serv_qop = sessionhttpserver & "/" & service & "/$metadata"
 
-        ' add client, language and urloptions to the serfice_qoptions
+        ' add client, language and urloptions to serv_qop
         serv_qop &= "?sap-language=" & sessionlanguage & "&sap-client=" & sessionclient
         If urloptions <> "" Then
             serv_qop &= "&" & urloptions

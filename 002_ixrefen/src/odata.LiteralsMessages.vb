@@ -252,7 +252,7 @@ Partial Class odata
 
             ' Now select only the distinct ones using the comparer
             Dim uniqueRows = newDictionaryList.Distinct(comparer)
-            'New: sort by values of the dictionaries
+            ' sort by values of the dictionaries
             newDictionaryList = uniqueRows.OrderBy(Function(r) String.Join(vbNullChar, r.Values.Select(Function(v) If(v Is Nothing, Nothing, v.ToString())))).ToList()
             jsonString = serializer.Serialize(newDictionaryList)
         End If
