@@ -1,7 +1,6 @@
 Imports System.Web
 Imports System.Net.Http
 Imports System.Net.Http.Headers
-Imports Newtonsoft.Json
 Imports System.ComponentModel
 Imports System.Globalization
 Imports System.Windows.Forms
