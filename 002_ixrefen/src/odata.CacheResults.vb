@@ -3,7 +3,6 @@ Imports System.Web.Script.Serialization
 Imports System.Numerics
 
 Partial Public Class odata
-    Implements IDisposable
 
     'We have the following caching solutions:
     '1. transactioncache, with active in transaction

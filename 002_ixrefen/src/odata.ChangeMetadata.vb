@@ -10,7 +10,6 @@ Imports System.Windows.Forms
 Imports System.Xml
 Imports System.Xml.Linq
 Partial Public Class odata
-    Implements IDisposable
 
     ' the http client is stored in the session
 

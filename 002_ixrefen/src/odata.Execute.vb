@@ -14,7 +14,6 @@ Imports System.Xml.Linq
 Imports System.Xml.XPath
 
 Partial Public Class odata
-    Implements IDisposable
 
     '''----------------------------------------------------------------------------------------------------------------------------------
     ''' <command>GuiXT: OData</command>
@@ -466,7 +465,7 @@ Partial Public Class odata
 
                 End If
 
-            Catch odate As ODataException
+            Catch odataex As ODataException
                 ' ODataExceptions, including those thrown for error responses above, pass
                 ' through unchanged; only other exceptions are wrapped below.
                 Throw

@@ -8,7 +8,6 @@ Imports System.Xml.Linq
 Imports S10Net
 
 Partial Class odata
-    Implements IDisposable
 
     ''' <summary>
     ''' Builds the OData parameter string (name=literal&amp;...) from a GuiXT table or structure variable.

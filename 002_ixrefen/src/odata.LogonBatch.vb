@@ -4,7 +4,6 @@ Imports System.Text.RegularExpressions
 Imports System.Web.Script.Serialization
 
 Partial Public Class odata
-    Implements IDisposable
 
 #Region "Connect_disconnect"
 
@@ -555,13 +554,13 @@ Partial Public Class odata
 
         ' Save result to GuiXT output variable (message)
         If messagevariable <> "" Then
-            Dim saptable As String = ""
+            Dim messagejson As String = ""
             If Not success Then
                 ' Parse errors and consider ErrorDetails in message text
                 Dim serror = ParseODataErrorBody(responseBody)
-                saptable = serializer.Serialize(serror)
+                messagejson = serializer.Serialize(serror)
             End If
-            app.SetVariable(messagevariable, saptable)
+            app.SetVariable(messagevariable, messagejson)
         End If
 
         ' -----------------------

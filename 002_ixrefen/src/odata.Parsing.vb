@@ -14,7 +14,6 @@ Imports System.Xml
 
 
 Partial Public Class odata
-    Implements IDisposable
 
 
     ''' <summary>

@@ -9,7 +9,6 @@ Imports System.Text
 Imports System.Web.Script.Serialization
 
 Partial Public Class odata
-    Implements IDisposable
 
     ''' <summary>
     ''' Writes one queued read part into its result variables and always returns "". The message
@@ -520,8 +519,8 @@ Partial Public Class odata
         End If
 
         ' Send Odata request, receive data in Json format (cached or live)
-        Dim session_columnlist As String = String.Join(",", columnlistarray)
-        Dim result As String = FetchJson(requesturl, cache, guixt, service, session_columnlist, filter, top, skip, orderby, expand, options, headervariables, message, etag, reconnect, SingleEntityUrl, isV2)
+        Dim columns As String = String.Join(",", columnlistarray)
+        Dim result As String = FetchJson(requesturl, cache, guixt, service, columns, filter, top, skip, orderby, expand, options, headervariables, message, etag, reconnect, SingleEntityUrl, isV2)
 
         ' Store paged data in session objects (Key column list = first element = main entity columns)
         Dim sessionKeyCols As List(Of String) = columnlistarray(0).Trim.Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries).ToList()

@@ -11,7 +11,6 @@ Imports System.Runtime.Serialization
 Imports System.Web.Script.Serialization
 
 Partial Public Class odata
-    Implements IDisposable
 
 
     Public Function DecodeDateFormat(ByVal code As String, ByVal language As String) As String 'decode dateformat code to .net format
