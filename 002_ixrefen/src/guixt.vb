@@ -1004,7 +1004,7 @@ Public Class guixt
 
         Dim guixttempfilepath As String = guixtservicepath & "\guixt_s10_msg." & guixtservicehwnd.ToString & ".txt"
 
-        ' msg = Command number & chr(0) & s10Content & chr(0) & filename & chr(0)
+        ' msg = Command number & chr(0) & valueString & chr(0) & filename & chr(0)
         Dim cmdcontent As String = ""
         cmdcontent &= "5" & Chr(0)
         cmdcontent &= valueString & Chr(0)
@@ -1361,7 +1361,7 @@ Public Class guixt
     End Function
 
     Public Function GuiWindow() As System.Windows.Forms.NativeWindow
-        ' Returns the VB.NET NativeWindow from the sap sesion hwnd.
+        ' Returns the VB.NET NativeWindow from the SAP session hwnd.
         ' Calling the GuiWindow.ReleaseHandle() is recommended when it will not be used further.
         Dim nw As System.Windows.Forms.NativeWindow
 
@@ -1999,7 +1999,7 @@ Public Class guixt
         ' window handle of a window having a specified
         ' class and title. In this case the class
         ' must be "#32768" and the title must be Nothing
-        ' since this is a poup menu Window. 
+        ' since this is a popup menu Window. 
         ' It is not necessary to provide the title since
         ' the class name #32768 is used exclusively for
         ' popup window classes.
@@ -2026,7 +2026,7 @@ Public Class guixt
     ' <summary>
     ' Dispose(bool disposing) executes in two distinct scenarios.
     ' If disposing equals true, the method has been called directly
-    ' Or indirectly by a user's code. Managed and unmanaged resources
+    ' or indirectly by a user's code. Managed and unmanaged resources
     ' can be disposed.
     ' If disposing equals false, the method has been called by the 
     ' runtime from inside the finalizer and you should not reference 
@@ -2037,7 +2037,7 @@ Public Class guixt
         ' Check to see if Dispose has already been called.
         If Not Me.disposed Then
             ' If disposing equals true, dispose all managed
-            ' And unmanaged resources.
+            ' and unmanaged resources.
             If disposing Then
                 ' Note disposing has been done.
                 disposed = True
