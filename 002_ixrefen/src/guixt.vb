@@ -595,9 +595,8 @@ Public Class guixt
             Dim varNamePtr As IntPtr = Marshal.StringToBSTR(varName)
             Dim varvaluePtr As IntPtr = guixtinter_getvariable(privhwndsession, varNamePtr)
             Marshal.FreeBSTR(varNamePtr)
-            Dim varValue As String = Marshal.PtrToStringBSTR(varvaluePtr)
+            GetVariable = Marshal.PtrToStringBSTR(varvaluePtr)
             Marshal.FreeBSTR(varvaluePtr)
-            GetVariable = varValue
         End If
     End Function
 
@@ -653,9 +652,8 @@ Public Class guixt
         Dim resultPtr As IntPtr = guixtinter_enc(privhwndsession, strPtr, keyPtr)
         Marshal.FreeBSTR(strPtr)
         Marshal.FreeBSTR(keyPtr)
-        Dim strEnc As String = Marshal.PtrToStringBSTR(resultPtr)
+        Enc = Marshal.PtrToStringBSTR(resultPtr)
         Marshal.FreeBSTR(resultPtr)
-        Enc = strEnc
     End Function
 
     Public Function GetText(varName As String) As String
@@ -665,9 +663,8 @@ Public Class guixt
             Dim varNamePtr As IntPtr = Marshal.StringToBSTR(varName)
             Dim varvaluePtr As IntPtr = guixtinter_gettext(privhwndsession, varNamePtr)
             Marshal.FreeBSTR(varNamePtr)
-            Dim varValue As String = Marshal.PtrToStringBSTR(varvaluePtr)
+            GetText = Marshal.PtrToStringBSTR(varvaluePtr)
             Marshal.FreeBSTR(varvaluePtr)
-            GetText = varValue
         End If
     End Function
 
@@ -690,9 +687,8 @@ Public Class guixt
             Dim contentPtr As IntPtr = Marshal.StringToBSTR(content)
             Dim resultPtr As IntPtr = guixtinter_value(privhwndsession, contentPtr)
             Marshal.FreeBSTR(contentPtr)
-            Dim s10content As String = Marshal.PtrToStringBSTR(resultPtr)
+            Value = Marshal.PtrToStringBSTR(resultPtr)
             Marshal.FreeBSTR(resultPtr)
-            Value = s10content
         End If
     End Function
 
@@ -703,9 +699,8 @@ Public Class guixt
             Dim pathPtr As IntPtr = Marshal.StringToBSTR(path)
             Dim resultPtr As IntPtr = guixtinter_filepath(privhwndsession, pathPtr, cache)
             Marshal.FreeBSTR(pathPtr)
-            Dim resultString As String = Marshal.PtrToStringBSTR(resultPtr)
+            FilePath = Marshal.PtrToStringBSTR(resultPtr)
             Marshal.FreeBSTR(resultPtr)
-            FilePath = resultString
         End If
     End Function
 
