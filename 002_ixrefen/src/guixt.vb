@@ -1388,10 +1388,10 @@ Public Class guixt
         f.FormBorderStyle = System.Windows.Forms.FormBorderStyle.None
         f.StartPosition = System.Windows.Forms.FormStartPosition.Manual
         f.Location = New System.Drawing.Point(x, y)
-        Dim f_pointer As Integer = f.Handle.ToInt32
+        Dim formHwnd As Integer = f.Handle.ToInt32
 
         ' Needs EnsureBound to have run; this is a shared method and does not bind on its own.
-        guixtinter_embedform(f_pointer, hwnd)
+        guixtinter_embedform(formHwnd, hwnd)
         f.Show()
         Return True
     End Function
@@ -1482,8 +1482,8 @@ Public Class guixt
     ''' </summary>
     Public Function GetProperty(control As Object, propertyName As String, Optional p1 As Object = Nothing) As String
         Dim mode As Integer = 1
-        Dim vntPtr As IntPtr = Nothing
-        vntPtr = Marshal.GetIDispatchForObject(control)
+        Dim controlPtr As IntPtr = Nothing
+        controlPtr = Marshal.GetIDispatchForObject(control)
 
         Dim propertyNamePtr As IntPtr = Marshal.StringToBSTR(propertyName)
 
@@ -1501,11 +1501,11 @@ Public Class guixt
             Marshal.GetNativeVariantForObject(p1, p1Ptr)
         End If
 
-        Dim resultPtr As IntPtr = guixtinter_invokecontrolmethod(privhwndsession, vntPtr, propertyNamePtr, mode, p1Ptr, p2Ptr, p3Ptr, p4Ptr, p5Ptr, p6Ptr, p7Ptr, p8Ptr)
+        Dim resultPtr As IntPtr = guixtinter_invokecontrolmethod(privhwndsession, controlPtr, propertyNamePtr, mode, p1Ptr, p2Ptr, p3Ptr, p4Ptr, p5Ptr, p6Ptr, p7Ptr, p8Ptr)
 
         ' GetIDispatchForObject added a reference, released here. FreeCoTaskMem does nothing for a
         ' zero pointer, so unused slots need no check.
-        Marshal.Release(vntPtr)
+        Marshal.Release(controlPtr)
         Marshal.FreeBSTR(propertyNamePtr)
         Marshal.FreeCoTaskMem(p1Ptr)
 
@@ -1518,8 +1518,8 @@ Public Class guixt
 
     Public Function SetProperty(control As Object, propertyName As String, Optional p1 As Object = Nothing) As Object
         Dim mode As Integer = 2
-        Dim vntPtr As IntPtr = Nothing
-        vntPtr = Marshal.GetIDispatchForObject(control)
+        Dim controlPtr As IntPtr = Nothing
+        controlPtr = Marshal.GetIDispatchForObject(control)
 
         Dim propertyNamePtr As IntPtr = Marshal.StringToBSTR(propertyName)
 
@@ -1537,9 +1537,9 @@ Public Class guixt
             Marshal.GetNativeVariantForObject(p1, p1Ptr)
         End If
 
-        Dim resultPtr As IntPtr = guixtinter_invokecontrolmethod(privhwndsession, vntPtr, propertyNamePtr, mode, p1Ptr, p2Ptr, p3Ptr, p4Ptr, p5Ptr, p6Ptr, p7Ptr, p8Ptr)
+        Dim resultPtr As IntPtr = guixtinter_invokecontrolmethod(privhwndsession, controlPtr, propertyNamePtr, mode, p1Ptr, p2Ptr, p3Ptr, p4Ptr, p5Ptr, p6Ptr, p7Ptr, p8Ptr)
 
-        Marshal.Release(vntPtr)
+        Marshal.Release(controlPtr)
         Marshal.FreeBSTR(propertyNamePtr)
         Marshal.FreeCoTaskMem(p1Ptr)
 
@@ -1552,8 +1552,8 @@ Public Class guixt
     Public Function InvokeMethod(control As Object, method As String, Optional p1 As Object = Nothing, Optional p2 As Object = Nothing, Optional p3 As Object = Nothing, Optional p4 As Object = Nothing, Optional p5 As Object = Nothing, Optional p6 As Object = Nothing, Optional p7 As Object = Nothing, Optional p8 As Object = Nothing) As Object
 
         Dim mode As Integer = 3
-        Dim vntPtr As IntPtr = Nothing
-        vntPtr = Marshal.GetIDispatchForObject(control)
+        Dim controlPtr As IntPtr = Nothing
+        controlPtr = Marshal.GetIDispatchForObject(control)
 
         Dim methodPtr As IntPtr = Marshal.StringToBSTR(method)
 
@@ -1599,9 +1599,9 @@ Public Class guixt
             Marshal.GetNativeVariantForObject(p8, p8Ptr)
         End If
 
-        Dim resultPtr As IntPtr = guixtinter_invokecontrolmethod(privhwndsession, vntPtr, methodPtr, mode, p1Ptr, p2Ptr, p3Ptr, p4Ptr, p5Ptr, p6Ptr, p7Ptr, p8Ptr)
+        Dim resultPtr As IntPtr = guixtinter_invokecontrolmethod(privhwndsession, controlPtr, methodPtr, mode, p1Ptr, p2Ptr, p3Ptr, p4Ptr, p5Ptr, p6Ptr, p7Ptr, p8Ptr)
 
-        Marshal.Release(vntPtr)
+        Marshal.Release(controlPtr)
         Marshal.FreeBSTR(methodPtr)
         Marshal.FreeCoTaskMem(p1Ptr)
         Marshal.FreeCoTaskMem(p2Ptr)
@@ -1700,9 +1700,9 @@ Public Class guixt
         Dim result As String = "S" & par.Count.ToString
 
         For Each p As System.Reflection.ParameterInfo In m.GetParameters
-            Dim t1 As String = p.ParameterType.ToString
+            Dim typeName As String = p.ParameterType.ToString
             ' "System.Int32" becomes "Int32"; types from other namespaces keep their full name.
-            If t1.StartsWith("System.") Then t1 = t1.Substring(7)
+            If typeName.StartsWith("System.") Then typeName = typeName.Substring(7)
 
             Dim optional_required As String
             If p.IsOptional Then optional_required = "Optional" Else optional_required = "Required"
@@ -1711,7 +1711,7 @@ Public Class guixt
             ' For a required parameter DefaultValue is DBNull, whose text is "", so the last
             ' column stays empty.
             If p.DefaultValue IsNot Nothing Then def = p.DefaultValue.ToString()
-            result &= vbCrLf & (p.Position + 1).ToString & ChrW(9) & p.Name & ChrW(9) & t1 & ChrW(9) & optional_required & ChrW(9) & def
+            result &= vbCrLf & (p.Position + 1).ToString & ChrW(9) & p.Name & ChrW(9) & typeName & ChrW(9) & optional_required & ChrW(9) & def
         Next
 
         Return result
