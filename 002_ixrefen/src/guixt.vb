@@ -1743,7 +1743,7 @@ Public Class guixt
     ''' Posts or sends a key-down and key-up pair for one key. lParam 1 is a repeat count of one.
     ''' For the key-up, state_up sets bits 30 and 31 (previous state down, key being released).
     ''' </summary>
-    Public Function [Enter](ByVal hwnd As IntPtr, Optional keyCode As UInteger = 13, Optional modeSend As Boolean = False) As String
+    Public Function [Enter](ByVal hwnd As IntPtr, Optional keyCode As UInteger = VirtualKey.VK_ENTER, Optional modeSend As Boolean = False) As String
 
         If modeSend Then
             SendMessage(hwnd, WM_KEYDOWN, keyCode, &H1)

@@ -261,8 +261,8 @@ Namespace GuiXTHost
                                                         Return old
                                                     End Function))
             Register("mouse_event", New D_Mouse(Sub(f, x, y, b, e)
-                                                    If (f And 2) <> 0 Then Windows.Deliver(Windows.Foreground, &H201, 1, IntPtr.Zero)
-                                                    If (f And 4) <> 0 Then Windows.Deliver(Windows.Foreground, &H202, 0, IntPtr.Zero)
+                                                    If (f And ixrefen.guixt.MOUSEEVENTF_LEFTDOWN) <> 0 Then Windows.Deliver(Windows.Foreground, &H201, 1, IntPtr.Zero)
+                                                    If (f And ixrefen.guixt.MOUSEEVENTF_LEFTUP) <> 0 Then Windows.Deliver(Windows.Foreground, &H202, 0, IntPtr.Zero)
                                                 End Sub))
             ixrefen.guixt.EnsureBound()
         End Sub
