@@ -1613,20 +1613,20 @@ Public Class sapguisession
         If g Is Nothing Then Return False
         If g.TypeAsNumber <> SAPFEWSELib.GuiComponentType.GuiComboBox Then Return False
 
-        Dim cb As Object = CObj(g).Entries
-        For l As Integer = 0 To cb.Count - 1
+        Dim entries As Object = CObj(g).Entries
+        For l As Integer = 0 To entries.Count - 1
             Dim myrow As DataRow = dt.NewRow
             dt.Rows.Add(myrow)
 
             If dt.Columns(0).ColumnName = "" Then
             Else
-                myrow(0) = cb(l).Key
+                myrow(0) = entries(l).Key
             End If
 
 
             If dt.Columns(1).ColumnName = "" Then
             Else
-                myrow(1) = cb(l).Value
+                myrow(1) = entries(l).Value
             End If
         Next
         Return True
@@ -2225,9 +2225,9 @@ Public Class sapguisession
     ''' table control. Otherwise the control name must end with tabname, with underscores removed on
     ''' both sides, so "TC_ITEMS" matches a control named "XYZTCITEMS".
     ''' </summary>
-    Private Function find_table(ByVal shell As SAPFEWSELib.GuiVContainer, ByVal tabname As String) As SAPFEWSELib.GuiComponent
+    Private Function find_table(ByVal cont As SAPFEWSELib.GuiVContainer, ByVal tabname As String) As SAPFEWSELib.GuiComponent
         Try
-            For Each c As SAPFEWSELib.GuiComponent In shell.Children
+            For Each c As SAPFEWSELib.GuiComponent In cont.Children
                 If c.TypeAsNumber = SAPFEWSELib.GuiComponentType.GuiTableControl Then
                     Dim t As SAPFEWSELib.GuiTableControl = c
                     If tabname = "" OrElse c.Name.Replace("_", "").EndsWith(tabname.Replace("_", "")) Then
@@ -2371,10 +2371,10 @@ Public Class sapguisession
     ''' <summary>
     ''' Only children with a height above 0 are searched. Exceptions end the search in this branch.
     ''' </summary>
-    Private Function ToolbarControlDrilldown(ByVal shell As SAPFEWSELib.GuiComponent) As SAPFEWSELib.GuiToolbarControl
+    Private Function ToolbarControlDrilldown(ByVal cont As SAPFEWSELib.GuiComponent) As SAPFEWSELib.GuiToolbarControl
         Try
-            If shell.ContainerType Then
-                For Each c As SAPFEWSELib.GuiComponent In CObj(shell).children
+            If cont.ContainerType Then
+                For Each c As SAPFEWSELib.GuiComponent In CObj(cont).children
                     If CObj(c).Height > 0 Then
                         Dim tb As SAPFEWSELib.GuiToolbarControl = ToolbarControlEvalContainer(c)
                         If tb IsNot Nothing Then Return tb
@@ -2595,17 +2595,17 @@ Public Class sapguisession
         If g Is Nothing Then Return False
         If g.TypeAsNumber <> SAPFEWSELib.GuiComponentType.GuiComboBox Then Return False
 
-        Dim cb As Object = CObj(g).Entries
-        For l As Integer = 0 To cb.Count - 1
+        Dim entries As Object = CObj(g).Entries
+        For l As Integer = 0 To entries.Count - 1
             Dim myrow As S10Net.Any = t.AddNew()
             Dim slot As S10Net.Slot = Nothing
             slot = myrow.ic.SlotByIndex(1)
             If slot IsNot Nothing Then
-                slot.Value = cb(l).Key
+                slot.Value = entries(l).Key
             End If
             slot = myrow.ic.SlotByIndex(2)
             If slot IsNot Nothing Then
-                slot.Value = cb(l).Value
+                slot.Value = entries(l).Value
             End If
         Next
         Return True
