@@ -2598,8 +2598,7 @@ Public Class sapguisession
         Dim entries As Object = CObj(g).Entries
         For l As Integer = 0 To entries.Count - 1
             Dim myrow As S10Net.Any = t.AddNew()
-            Dim slot As S10Net.Slot = Nothing
-            slot = myrow.ic.SlotByIndex(1)
+            Dim slot As S10Net.Slot = myrow.ic.SlotByIndex(1)
             If slot IsNot Nothing Then
                 slot.Value = entries(l).Key
             End If
