@@ -2441,7 +2441,7 @@ Public Class sapguisession
                 End If
                 Try
                     ' There is one file per day, user and process id. Write errors are ignored.
-                    Using sw As IO.StreamWriter = IO.File.AppendText(TraceFolder & "\Trace." & logtime.ToString("yyyy-MM-dd") & "." & UserSession.User.ToLowerInvariant & "." & CStr(Process.GetCurrentProcess().Id) & ".txt")
+                    Using sw As IO.StreamWriter = IO.File.AppendText(TraceFolder & "\Trace." & logtime.ToString("yyyy-MM-dd") & "." & UserSession.User.ToLowerInvariant & "." & Process.GetCurrentProcess().Id & ".txt")
                         sw.WriteLine(logtime.ToString("yyyy-MM-dd HH:mm:ss") & vbTab & "PID=" & pid & vbTab & UserSession.User & vbTab & transaction & vbTab & ScreenId & vbTab & msg)
                     End Using
                 Catch ex As Exception
