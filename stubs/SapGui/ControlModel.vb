@@ -169,10 +169,10 @@ Namespace StandIn
                 Choose()
             ElseIf msg = HostedControl.WM_KEYDOWN AndAlso Items.Count > 0 Then
                 Select Case wParam
-                    Case &H28UI : Current = (Current + 1) Mod Items.Count
-                    Case &H26UI : Current = If(Current <= 0, Items.Count - 1, Current - 1)
-                    Case &HDUI : Choose()
-                    Case &H1BUI : Close()
+                    Case System.Windows.Forms.Keys.Down : Current = (Current + 1) Mod Items.Count
+                    Case System.Windows.Forms.Keys.Up : Current = If(Current <= 0, Items.Count - 1, Current - 1)
+                    Case System.Windows.Forms.Keys.Enter : Choose()
+                    Case System.Windows.Forms.Keys.Escape : Close()
                 End Select
             End If
             Return IntPtr.Zero

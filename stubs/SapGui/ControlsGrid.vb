@@ -312,10 +312,10 @@ Namespace StandIn
         ''' <summary>Enter ends typing into a cell, F2 double-clicks the current cell.</summary>
         Protected Overrides Sub OnKey(key As Integer)
             Select Case key
-                Case &HD
+                Case System.Windows.Forms.Keys.Enter
                     editing = False
                     Raise("Enter")
-                Case &H71
+                Case System.Windows.Forms.Keys.F2
                     If curRow >= 1 Then DoubleClickCell(curRow, GetColIDFromPos(curCol))
             End Select
         End Sub

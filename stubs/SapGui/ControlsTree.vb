@@ -229,10 +229,10 @@ Namespace StandIn
         Protected Overrides Sub OnKey(key As Integer)
             If selectedNode Is Nothing Then Return
             Select Case key
-                Case &H27
+                Case System.Windows.Forms.Keys.Right
                     selectedNode.Expand()
                     Raise("Expand " & selectedNode.Key)
-                Case &H71
+                Case System.Windows.Forms.Keys.F2
                     Raise("DoubleClick " & selectedNode.Key)
             End Select
         End Sub
