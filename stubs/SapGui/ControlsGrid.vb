@@ -327,7 +327,7 @@ Namespace StandIn
             Dim id = Columns(curCol - 1).Id
             Dim t = If(editing, cells(id), "")
             editing = True
-            cells(id) = If(ch = ChrW(8), If(t = "", t, t.Substring(0, t.Length - 1)), t & ch)
+            cells(id) = If(ch = ControlChars.Back, If(t = "", t, t.Substring(0, t.Length - 1)), t & ch)
         End Sub
 #End Region
 
