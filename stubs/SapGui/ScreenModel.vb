@@ -28,7 +28,7 @@ Namespace StandIn
             Dim d = ControlModel.Obj(New Web.Script.Serialization.JavaScriptSerializer With {.MaxJsonLength = Integer.MaxValue}.DeserializeObject(IO.File.ReadAllText(jsonPath)))
             If d.ContainsKey("controls") Then ControlModel.Load(d("controls"), sessionWindow)
             If Not d.ContainsKey("screens") Then Return
-            For Each c As GuiConnection In app.Connections
+            For Each c As GuiConnection In App.Connections
                 c.CloseConnection()
             Next
             ' SAP GUI keeps its scripting options in the user's registry
@@ -52,7 +52,7 @@ Namespace StandIn
                     n += 1
                 Loop
                 con.IdPart = "con[" & n & "]"
-                con.Parent = app
+                con.Parent = App
                 GuiApplication.Running.Add(con)
             End SyncLock
             Return con
