@@ -13,7 +13,7 @@ Namespace StandIn
         Public Enabled As Boolean = True
         ''' <summary>The object behind the window (a control stand-in, a session, a form).</summary>
         Public Control As Object
-        ''' <summary>Every message the window got, e.g. "KEYDOWN 13", "CHAR a", "CLICK".</summary>
+        ''' <summary>The messages the window got, key and button releases left out, e.g. "KEYDOWN 13", "CHAR a", "CLICK".</summary>
         Public ReadOnly Log As New List(Of String)
         ''' <summary>Called for each message: msg, wParam, lParam; returns the message result.</summary>
         Public Handler As Func(Of Integer, UInteger, IntPtr, IntPtr)
