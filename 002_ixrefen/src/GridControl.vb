@@ -130,7 +130,7 @@ Public Class GridControl
                 Dim colName As String = ixrefen.guixt.OCXUTF8(grid.GetColText(colNo))
                 If i > 1 Then colName &= " (Grid " & i.ToString & ")"
                 Dim colid As String = grid.GetColIDFromPos(colNo)
-                Return grid.GetColDataType(colid) & Chr(9) & colid & Chr(9) & colName
+                Return grid.GetColDataType(colid) & vbTab & colid & vbTab & colName
             Else
                 colNo -= grid.GetColCount
             End If

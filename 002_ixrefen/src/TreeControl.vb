@@ -502,7 +502,7 @@ Public Class TreeControl
     ''' <param name="keyCode"></param>
     ''' <param name="modeSend"></param>
     ''' <returns></returns>
-    Public Function Enter(treeView As SAPTableTree.SAPTableTree, ByVal Optional keyCode As UInt32 = 13, ByVal Optional modeSend As Boolean = True, Optional nodeKey As String = "") As String
+    Public Function Enter(treeView As SAPTableTree.SAPTableTree, ByVal Optional keyCode As UInt32 = ixrefen.guixt.VirtualKey.VK_ENTER, ByVal Optional modeSend As Boolean = True, Optional nodeKey As String = "") As String
         If treeView Is Nothing Then Return ""
         Dim handle As IntPtr = ixrefen.guixt.GetWindow(CType(treeView.hWnd, IntPtr), ixrefen.guixt.GW_CHILD)
         If handle = Nothing Then Return ""
