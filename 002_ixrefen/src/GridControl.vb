@@ -183,20 +183,20 @@ Public Class GridControl
         colId = colId.ToUpper
 
         Try
-            Dim m As Integer = 0
+            Dim col As Integer = 0
             ' A column is given by 1-based position or by ID. Only a canonical positive integer
             ' counts as a position: "3" is position 3, while "03", "+3" or "0" are looked up as
             ' IDs. An ID that isn't found yields a position <= 0, and the call returns "".
-            If Integer.TryParse(colId, m) AndAlso m > 0 AndAlso m.ToString = colId Then
-                colId = gridView.GetColIDFromPos(m)
+            If Integer.TryParse(colId, col) AndAlso col > 0 AndAlso col.ToString = colId Then
+                colId = gridView.GetColIDFromPos(col)
             Else
-                m = gridView.GetColPosFromID(colId)
-                If m <= 0 Then
+                col = gridView.GetColPosFromID(colId)
+                If col <= 0 Then
                     Return ""
                 End If
             End If
 
-            gridView.SetColWidth(m, width)
+            gridView.SetColWidth(col, width)
 
             Return "X"
 
@@ -216,12 +216,12 @@ Public Class GridControl
         colId = colId.ToUpper
 
         Try
-            Dim m As Integer = 0
-            If Integer.TryParse(colId, m) AndAlso m > 0 AndAlso m.ToString = colId Then
-                colId = gridView.GetColIDFromPos(m)
+            Dim col As Integer = 0
+            If Integer.TryParse(colId, col) AndAlso col > 0 AndAlso col.ToString = colId Then
+                colId = gridView.GetColIDFromPos(col)
             Else
-                m = gridView.GetColPosFromID(colId)
-                If m <= 0 Then
+                col = gridView.GetColPosFromID(colId)
+                If col <= 0 Then
                     Return ""
                 End If
             End If
@@ -229,7 +229,7 @@ Public Class GridControl
             ' SetColInfo rewrites the whole column, so the current width, style and type are read
             ' back and passed in; only title and tooltip change. An empty tooltip is written as
             ' well.
-            gridView.SetColInfo(m, colId, title, gridView.GetColWidth(m), True, gridView.GetColStyle(colId), gridView.GetColType(m), tooltip, m, 0)
+            gridView.SetColInfo(col, colId, title, gridView.GetColWidth(col), True, gridView.GetColStyle(colId), gridView.GetColType(col), tooltip, col, 0)
 
             Return "X"
 
@@ -317,12 +317,12 @@ Public Class GridControl
         colId = colId.ToUpper
 
         Try
-            Dim m As Integer = 0
-            If Integer.TryParse(colId, m) AndAlso m > 0 AndAlso m.ToString = colId Then
-                colId = gridView.GetColIDFromPos(m)
+            Dim col As Integer = 0
+            If Integer.TryParse(colId, col) AndAlso col > 0 AndAlso col.ToString = colId Then
+                colId = gridView.GetColIDFromPos(col)
             Else
-                m = gridView.GetColPosFromID(colId)
-                If m <= 0 Then
+                col = gridView.GetColPosFromID(colId)
+                If col <= 0 Then
                     Return ""
                 End If
             End If
