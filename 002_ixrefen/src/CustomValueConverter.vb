@@ -1182,8 +1182,6 @@ NEXT_PROPERTY:
 
         If s = "" OrElse template = "" Then Return s
 
-        Dim digitCount As Integer = template.Count(Function(c) c = "#"c)
-
         Dim sb As New StringBuilder()
         ' Masked input has exactly the template's length and literals. "001.234.567" with
         ' "###.###.###" gives the digits "001234567".
@@ -1196,8 +1194,7 @@ NEXT_PROPERTY:
             Next
         Else
             ' Der Input ist NICHT maskiert: Alle Ziffern nacheinander entnehmen
-            Dim allowedTemplate = template.Where(Function(c) c <> "#"c)
-            Dim allowedCharsInTemplate() As Char = allowedTemplate.ToArray()
+            Dim allowedCharsInTemplate() As Char = template.Where(Function(c) c <> "#"c).ToArray()
 
             ' PRÜFUNG: Enthält das Template selbst Ziffern, ist die Entnahme nicht eindeutig
             If allowedCharsInTemplate.Any(AddressOf IsAsciiDigit) Then
