@@ -843,13 +843,13 @@ NEXT_PROPERTY:
         Dim separators = intPart.Where(Function(c) Not Char.IsDigit(c)).Distinct().ToList()
         If separators.Count = 0 Then Return True 'no separators is valid
 
-        ' Es darf nur maximal ein Zahlensystem verwendet werden
+        ' Es darf nur ein Gruppierungszeichen verwendet werden
         If separators.Count > 1 Then Return False
 
         ' Bestimme das verwendete Gruppierungszeichen
         Dim groupSep As Char = separators(0)
 
-        ' Intergralteil in Teile aufteilen
+        ' Ganzzahlteil in Gruppen aufteilen
         Dim groups = intPart.Split(groupSep)
 
         'Ganzzahlteil nicht leer und nicht mehr als drei Ziffern
@@ -1008,7 +1008,7 @@ NEXT_PROPERTY:
             Next
         End If
 
-        ' for none standard conversions we have Columns
+        ' for non-standard conversions there are the column sets
         If isDateColumns.Contains(key) Then
             If TypeOf value Is DateTime Then Return value
             Dim d As DateTime
@@ -1486,7 +1486,7 @@ NEXT_PROPERTY:
             Try
                 Dim ts = XmlConvert.ToTimeSpan(s)
                 If ts >= TimeSpan.Zero AndAlso ts < TimeSpan.FromDays(1) Then
-                    ' rein zeitlich Wert, keine lokale Anpassung
+                    ' rein zeitlicher Wert, keine lokale Anpassung
                     result = DateTime.Today.Add(ts)
                     Return True
                 End If

@@ -955,7 +955,7 @@ Public Class GridControl
     ''' </summary>
     Private Function LoadRow(gridview As GridView, nRow As Integer, Optional ByVal switchInputScriptProcessing As Boolean = True, Optional ByVal traceoutput As StringBuilder = Nothing) As Boolean
 
-        'returns true if both gridrow and so the following row are loaded
+        'returns true if both the grid row and the following row are loaded
 
         Dim nRow2 As Integer = Math.Min(nRow + 1, gridview.GetRowCount)
 

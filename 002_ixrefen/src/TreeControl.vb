@@ -507,7 +507,7 @@ Public Class TreeControl
         Dim handle As IntPtr = ixrefen.guixt.GetWindow(CType(treeView.hWnd, IntPtr), ixrefen.guixt.GW_CHILD)
         If handle = Nothing Then Return ""
         guixt.Enter(handle, keyCode, modeSend)
-        ' breathe give time for SAP GUI to build the child subtree
+        ' give SAP GUI time to build the child subtree
         guixt.DoEvents()
 
         If nodeKey <> "" Then
@@ -521,7 +521,7 @@ Public Class TreeControl
                     Exit For
                 Next
                 If count > 0 Then
-                    ' breathe give time for SAP GUI to build the child subtree
+                    ' give SAP GUI time to build the child subtree
                     guixt.DoEvents()
                 End If
             Next
