@@ -5,7 +5,7 @@ Imports System.Numerics
 Partial Public Class odata
 
     'We have the following caching solutions:
-    '1. transactioncache, with active in transaction
+    '1. transactioncache, active within one transaction
     '2. sessioncache, active in session and therefore all transactions, saved in Dictionary(Of String, String) sessioncache
     '3 filecache, active in session and therefore all transactions, saved in Dictionary(Of String, String) filecache, class CacheManager
 
@@ -305,7 +305,7 @@ Partial Public Class odata
                 ' Throws if resultArray has more entries than there are expand names.
                 Dim values = expandresult_list(expandname)
 
-                'make distinct different for each expand
+                'distinct may be set differently for each expand
                 If values.Count > 1 Then
                     ' Per-result options such as -name.expanddistinct apply to that result alone.
                     Dim distinct As Boolean = check_option(options, "-expanddistinct") OrElse

@@ -197,11 +197,11 @@ Partial Public Class odata
             If mode = "PATCH" OrElse mode = "DELETE" Then
                 ' set ETag of the row to be replaced 
                 httprequest.Headers.Add("If-Match", etag)
-                ' set also correct hhtp method
+                ' set also correct http method
                 httprequest.Headers.Add("X-HTTP-Method", mode)
             End If
 
-            ' In case of PACTH we also submit a "Prefer" header, asking for the 
+            ' In case of PATCH we also submit a "Prefer" header, asking for the 
             ' object to be returned as a result of the call.
             ' We do this to receive the new ETag of the post result and to be able 
             ' to make a further post without reading in between thus reducing the 
@@ -350,7 +350,7 @@ Partial Public Class odata
                             tmp_message = serializer.Serialize(mess)
                         End If
                     Else
-                        ' on insert and update set success messsage (maybe empty result)
+                        ' on insert and update set success message (maybe empty result)
                         mess = New SapMessageInfo With {
                             .code = "200",
                             .message = "Done",
@@ -360,7 +360,7 @@ Partial Public Class odata
                 End If
                 guixt.SetVariable(message, tmp_message)
             Else
-                ' raise an error when no e-exception but an error message is given
+                ' without a message variable an error message is raised as an exception
                 If mess IsNot Nothing AndAlso mess.severity = "error" Then
                     Throw New ODataException(mess.message)
                 End If
@@ -433,7 +433,7 @@ Partial Public Class odata
             ' build values list
             Dim values_list = values.Split(New Char() {","c}).Select(Function(s) s.Trim()).ToList()
 
-            ' build service navitions list
+            ' build navigation list
             Dim navigation_list As List(Of String)
             If Not String.IsNullOrEmpty(navigation) Then
                 navigation_list = navigation.Split(New Char() {","c}).Select(Function(s) s.Trim()).ToList()
@@ -472,10 +472,10 @@ Partial Public Class odata
                 ' set variables
                 Dim navigation_item = navigation_list(i)
 
-                'json.value item of the json string
+                'json string of the navigation table variable
                 Dim table_arr_json_string = json_list(i + 1)
 
-                ' get object list from the json string of current row
+                ' get object list from the json string of the current navigation table
                 Dim t = serializer.Deserialize(Of Object())(table_arr_json_string)
 
                 ' get fieldinfos for the table

@@ -205,7 +205,7 @@ Partial Public Class odata
         '----- Language and client -----------------------------------------------------------------------------------------------------
         requesturl &= "?sap-language=" & sessionlanguage & "&sap-client=" & sessionclient
 
-        '----- Remove empty lines and check parameter ----------------------------------------------------------------------------------
+        '----- Add the parameters from the parameters variable -------------------------------------------------------------------------
         If parameters <> "" Then
 
             ' Fill Fieldinfo dictionary
@@ -216,7 +216,7 @@ Partial Public Class odata
             ' An empty parameter string adds nothing to the URL.
             Dim requestparameters As String = BuildODataParameters(guixt, parameters, ParameterValueConverter, isV2)
 
-            '----- Add the paramter to the url ----------------------------------------------------------------------------------------
+            '----- Add the parameters to the url --------------------------------------------------------------------------------------
             If requestparameters <> "" Then requesturl &= "&" & requestparameters
 
         End If
@@ -346,7 +346,7 @@ Partial Public Class odata
 
                 End If
 
-                '----- All batches must within the same service name ---------------------------------------------------------------------
+                '----- All batches must be within the same service name ------------------------------------------------------------------
                 If Not service.StartsWith(batchservice, StringComparison.OrdinalIgnoreCase) Then
                     Throw New ODataException($"URL does not match batch service '{batchservice}': {service}")
                 End If
@@ -605,7 +605,7 @@ Partial Public Class odata
 
         '----- Result to a variable ----------------------------------------------------------------------------------------------------
         If result <> "" Then
-            '----- Convert from JSON to XML, Get XName out of namespace, parentelement, elementname -------------------------------------
+            '----- Extract the result rows from the JSON, keep the result's columns and convert them to the output format ---------------
             '----- The _metadata- part of the result may be missing in case of service = filename -----------------------------------
 
             If String.IsNullOrEmpty(jsontext) Then
@@ -631,8 +631,6 @@ Partial Public Class odata
                     ' keeps two columns.
                     If columns <> "" Then
 
-                        '=====  Parse Ergebnis =========================================================================================
-
                         ' Spalten aus Metadaten extrahieren (z. B. Name, Material, Chargennummer, QM im Prüfbestand)
                         Dim metadataColumns As List(Of String) = columns.Trim().Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries).ToList()
 
@@ -645,7 +643,7 @@ Partial Public Class odata
 
                     Dim FieldInfos As Dictionary(Of String, String) = determineFieldInfos(guixt, result)
 
-                    '----- Get the settings from user settings and options vor V2 /V4 ---------------------------------------------------
+                    '----- Get the settings from user settings and options for V2 /V4 ---------------------------------------------------
                     elementtext = ConvertAndSerializeOutput(newresult, isV2, options, FieldInfos)
 
                     guixt.SetVariable(result, elementtext)

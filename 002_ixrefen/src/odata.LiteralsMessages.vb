@@ -262,7 +262,7 @@ Partial Class odata
 
     ''' <summary>
     ''' reduces rows to the specified columns by removing all other columns
-    ''' used, when odata.Gettable should deliver only specified columns
+    ''' used when a result variable defines columns, so that only those are delivered
     ''' </summary>
     ''' <param name="node">deserialized JSON node</param>
     ''' <param name="columnlist">list of columns which should remain</param>

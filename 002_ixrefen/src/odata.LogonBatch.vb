@@ -527,7 +527,7 @@ Partial Public Class odata
             Return FetchReadBatchResult(op, success, responseBody)
         End If
 
-        ' Save result to GuiXT output varible (Output fields)
+        ' Save result to GuiXT output variable (Output fields)
         If resultvariable <> "" Then
             If Not success OrElse String.IsNullOrEmpty(responseBody) Then
                 app.SetVariable(resultvariable, "")
@@ -540,7 +540,7 @@ Partial Public Class odata
                 Else
                     Dim cols As String = determineColumns(app, resultvariable)
                     If cols <> "" Then
-                        ' Convert options string to List(Of String) for ReduceColumns
+                        ' Convert the column list string to List(Of String) for ReduceColumns
                         Dim listcolumns = cols.Trim.Split({","c}, StringSplitOptions.RemoveEmptyEntries).ToList
                         ReduceColumns(results, listcolumns)
                     End If
@@ -584,7 +584,7 @@ Partial Public Class odata
 
     ' FetchAllBatchResults()
     Function FetchAllBatchResults() As String
-        ' Save All batch results to underlaying GuiXT variables
+        ' Save All batch results to underlying GuiXT variables
         Dim app As New guixt
         If Me.lastBatchOps Is Nothing Then
             app.SetVariable("_odatalasturl", "FetchAllBatchResults, no results")

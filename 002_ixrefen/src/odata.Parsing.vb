@@ -327,7 +327,7 @@ Partial Public Class odata
     End Function
 
     ''' <summary>
-    ''' Takes a URL and something like myservice and returns odata/V2/some_name?$filter....&bla=12...
+    ''' Takes a URL and its root service, e.g. Z_SRV, and returns the rest, e.g. SalesOrderSet?$filter=..., without sap-language and sap-client
     ''' </summary>
     ''' <param name="url"></param>
     ''' <param name="rootservice"></param>

@@ -725,7 +725,7 @@ Partial Public Class odata
             If clientPagingSize > 0 AndAlso (top = "" OrElse CInt(top) > clientPagingSize) Then
                 serviceAndParams = serviceAndParams & "&$top=" & clientPagingSize.ToString
             Else
-                ' $top specified explicitely by caller (no client paging, or caller's limit lower)
+                ' $top specified explicitly by caller (no client paging, or caller's limit lower)
                 If top <> "" Then
                     serviceAndParams = serviceAndParams & "&$top=" & top
                 End If
@@ -786,7 +786,7 @@ Partial Public Class odata
 
 
     ''' <summary>
-    ''' Convert OData JSON encoding backwards to UTC time in JSON string to DateTime in DB format.<br/><br/>
+    ''' Convert the V2 JSON dates with an offset in a JSON string to ISO 8601 strings with that offset.<br/><br/>
     ''' For example, translate<br/>
     '''    /Date(1507287478000+0120)/<br/> 
     ''' to<br/>
