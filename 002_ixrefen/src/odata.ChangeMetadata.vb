@@ -277,10 +277,8 @@ Partial Public Class odata
                                 ' fields.
                                 Dim list_c As List(Of String) = determineColumns(guixt, result_list(0)).Trim().Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries).ToList()
                                 ReduceColumns(extractedData, list_c)
-                                Dim tmp_result As String
                                 Dim dict_fi = determineFieldInfos(guixt, result_list(0))
-                                tmp_result = ConvertAndSerializeOutput(extractedData, isV2, options, dict_fi)
-                                guixt.SetVariable(result_list(0), tmp_result)
+                                guixt.SetVariable(result_list(0), ConvertAndSerializeOutput(extractedData, isV2, options, dict_fi))
                                 ' Each further result variable gets the rows of its navigation
                                 For i = 1 To result_list.Count - 1
                                     Dim rows As List(Of Dictionary(Of String, Object)) = Nothing
@@ -416,8 +414,7 @@ Partial Public Class odata
             conv.ConvertDataTypesOutput(obj)
         End If
 
-        Dim tmp_result As String = serializer.Serialize(obj)
-        guixt.SetVariable(result, tmp_result)
+        guixt.SetVariable(result, serializer.Serialize(obj))
     End Sub
 
     ''' <summary>

@@ -245,10 +245,9 @@ Partial Public Class odata
     ''' <returns></returns>
     ''' <remarks>if the response does not contain the header value, it will return the value from the jsonString.</remarks>
     Public Function getHeaderValue(response As HttpResponseMessage, jsonString As String, id As String) As String
-        Dim helperheader = id
         ' Only response.Headers is searched, not content headers, and only the first value is
         ' returned, unlike the two-argument overload.
-        Dim matchesId = Function(h As KeyValuePair(Of String, IEnumerable(Of String))) h.Key = helperheader
+        Dim matchesId = Function(h As KeyValuePair(Of String, IEnumerable(Of String))) h.Key = id
         'iterate through response.Headers
         If Not response Is Nothing Then
             Dim header = response.Headers.FirstOrDefault(matchesId)
@@ -281,8 +280,8 @@ Partial Public Class odata
             Dim returnElement = ""
             ' V4 form: id "ETag" is looked up as "@odata.etag". The "d" lookups below use id in
             ' its original case.
-            If data.ContainsKey("@odata." & helperheader.ToLower) Then
-                returnElement = data("@odata." & helperheader.ToLower).ToString
+            If data.ContainsKey("@odata." & id.ToLower) Then
+                returnElement = data("@odata." & id.ToLower).ToString
             End If
             If returnElement <> "" Then
                 Return returnElement
@@ -292,15 +291,15 @@ Partial Public Class odata
                 If data.ContainsKey("d") Then
                     Dim d = TryCast(data("d"), Dictionary(Of String, Object))
 
-                    If d IsNot Nothing AndAlso d.ContainsKey(helperheader) Then
-                        strHeaderValue = d(helperheader).ToString
+                    If d IsNot Nothing AndAlso d.ContainsKey(id) Then
+                        strHeaderValue = d(id).ToString
                     End If
                     'alternatively the header values might be in the __metadata object
                     If d IsNot Nothing AndAlso d.ContainsKey("__metadata") Then
                         Dim metadata = TryCast(d("__metadata"), Dictionary(Of String, Object))
-                        If metadata IsNot Nothing AndAlso metadata.ContainsKey(helperheader) Then
+                        If metadata IsNot Nothing AndAlso metadata.ContainsKey(id) Then
                             'if the metadata contains the header, use it
-                            strHeaderValue = metadata(helperheader).ToString()
+                            strHeaderValue = metadata(id).ToString()
                         End If
                     End If
 

@@ -553,10 +553,9 @@ Partial Public Class odata
                 ' ... and there are rows left to be read
                 If requestedtop > 0 Then
                     ' Recursive call to read additional records
-                    Dim additionalresult As String = readInternal(guixt, service, filter, requestedtop.ToString, requestedskip.ToString, fetchsize, orderby, expand, options, urloptions, headervariables, cache, message, etag, True, clientFetchSize, resultArray, expandArray, columnlistarray, isV2)
                     ' Only the innermost call merges and sets the result variables; every outer
                     ' call returns that call's result unchanged.
-                    Return additionalresult
+                    Return readInternal(guixt, service, filter, requestedtop.ToString, requestedskip.ToString, fetchsize, orderby, expand, options, urloptions, headervariables, cache, message, etag, True, clientFetchSize, resultArray, expandArray, columnlistarray, isV2)
                 End If
 
             End If
