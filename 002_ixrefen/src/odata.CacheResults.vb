@@ -246,7 +246,7 @@ Partial Public Class odata
             Me.sessionExpandObjects.Add(dict)
         End If
 
-        sessionRequestCount.Add(Me.sessionDeliveredCount)
+        sessionRequestRows.Add(Me.sessionDeliveredCount)
 
     End Sub
 
@@ -286,16 +286,16 @@ Partial Public Class odata
     Private Sub MergeAndSetExpandResults(expandArray As List(Of String), columnlistarray As List(Of String), resultArray As List(Of String), options As String, isV2 As Boolean, guixt As guixt)
         If Not Me.sessionExpandObjects.Count = 0 Then
             'make a list of results per expand
-            Dim expandresult_list As New Dictionary(Of String, List(Of Dictionary(Of String, Object)))
+            Dim expandresults As New Dictionary(Of String, List(Of Dictionary(Of String, Object)))
             ' The key set is taken from the first page; all pages share it because
             ' StorePageResults builds it from the same expandArray.
             For Each expandelement In Me.sessionExpandObjects(0)
-                expandresult_list(expandelement.Key) = New List(Of Dictionary(Of String, Object))
+                expandresults(expandelement.Key) = New List(Of Dictionary(Of String, Object))
             Next
 
             For Each resultpage In Me.sessionExpandObjects
                 For Each expandelementlist In resultpage
-                    expandresult_list(expandelementlist.Key).AddRange(expandelementlist.Value)
+                    expandresults(expandelementlist.Key).AddRange(expandelementlist.Value)
                 Next
             Next
             'run through all expand statements
@@ -303,7 +303,7 @@ Partial Public Class odata
                 'we leave at this point the result dictionary and we concentrate now on a specific expand
                 Dim expandname As String = expandArray(index - 1)
                 ' Throws if resultArray has more entries than there are expand names.
-                Dim values = expandresult_list(expandname)
+                Dim values = expandresults(expandname)
 
                 'distinct may be set differently for each expand
                 If values.Count > 1 Then

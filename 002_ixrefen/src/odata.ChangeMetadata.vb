@@ -36,7 +36,7 @@ Partial Public Class odata
         End If
         Dim isV2 As Boolean = detectV2(service, guixt)
 
-        Dim conv1 As New CustomValueConverter(sessionuserformatsettings, isV2, options, Nothing)
+        Dim valueconverter As New CustomValueConverter(sessionuserformatsettings, isV2, options, Nothing)
 
         ' convert result and navigation to list
         Dim result_list As List(Of String) = result.Trim().Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries).ToList()
@@ -132,17 +132,17 @@ Partial Public Class odata
                 Throw New ODataException(String.Format("URL does not match batch service '{0}': {1}", batchservice, service))
             End If
 
-            Dim header As List(Of (String, String)) = ResolveHeaderVariables(guixt, headervariables, conv1)
+            Dim headers As List(Of (String, String)) = ResolveHeaderVariables(guixt, headervariables, valueconverter)
             ' add basic headers
-            header.Add(("Accept", "application/json"))
+            headers.Add(("Accept", "application/json"))
 
             ' headers for modify operations
             If mode = "PATCH" OrElse mode = "DELETE" Then
-                header.Add(("If-Match", etag))
+                headers.Add(("If-Match", etag))
             End If
 
             If mode = "PATCH" AndAlso Not isV2 Then
-                header.Add(("Prefer", "return=representation"))
+                headers.Add(("Prefer", "return=representation"))
             End If
 
             ' save input variables
@@ -154,7 +154,7 @@ Partial Public Class odata
             Dim bo As New BatchOperation With {
                 .RelativeUrl = RelativePath(urlkey, batchservice),
                 .Body = json,
-                .Headers = header,
+                .Headers = headers,
                 .ResultVariable = result,
                 .MessageVariable = message,
                 .NewEtagVariable = newetag,
@@ -214,7 +214,7 @@ Partial Public Class odata
             httprequest.Headers.Add("X-CSRF-Token", sessioncsrfToken)
 
             ' add headers variable values
-            ApplyHeaderVariables(httprequest, guixt, headervariables, conv1)
+            ApplyHeaderVariables(httprequest, guixt, headervariables, valueconverter)
 
             Try
 
@@ -462,8 +462,8 @@ Partial Public Class odata
             Dim values_fi = determineFieldInfos(guixt, values_list(0))
 
             ' convert input values in the first table
-            Dim ciext As New CustomValueConverter(sessionuserformatsettings, isV2, options, values_fi)
-            ciext.ConvertDataTypesInput(root)
+            Dim rootconverter As New CustomValueConverter(sessionuserformatsettings, isV2, options, values_fi)
+            rootconverter.ConvertDataTypesInput(root)
 
             For i = 0 To navigation_list.Count - 1
                 ' set variables
@@ -479,8 +479,8 @@ Partial Public Class odata
                 Dim values_fi_t = determineFieldInfos(guixt, values_list(i + 1))
 
                 ' convert input values in the navigation table
-                Dim ciext2 As New CustomValueConverter(sessionuserformatsettings, isV2, options, values_fi_t)
-                ciext2.ConvertDataTypesInput(t)
+                Dim tableconverter As New CustomValueConverter(sessionuserformatsettings, isV2, options, values_fi_t)
+                tableconverter.ConvertDataTypesInput(t)
 
                 ' Assigning the navigation key replaces any field of that name already in the
                 ' structure.

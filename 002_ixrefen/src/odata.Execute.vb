@@ -258,7 +258,7 @@ Partial Public Class odata
                 Dim errorString = $"GuiXT: Could not read contentfile '{fromFile}' - {ex.Message}"
 
                 If message <> "" Then
-                    Dim messageinfo1 As New SapMessageInfo With {
+                    Dim errorinfo As New SapMessageInfo With {
                         .code = "GuiXT",
                         .severity = "error",
                         .message = errorString,
@@ -266,7 +266,7 @@ Partial Public Class odata
                     }
                     ' The error is written to the message variable before throwing, so scripts
                     ' that catch the failure still see the reason.
-                    guixt.SetVariable(message, serializer.Serialize(messageinfo1))
+                    guixt.SetVariable(message, serializer.Serialize(errorinfo))
                 End If
 
                 Throw New ODataException(errorString)
@@ -281,13 +281,13 @@ Partial Public Class odata
             Catch exop As ODataException
 
                 If message <> "" Then
-                    Dim messageinfo1 As New SapMessageInfo With {
+                    Dim errorinfo As New SapMessageInfo With {
                         .code = "GuiXT",
                         .severity = "error",
                         .message = $"{exop.Message} (OData API)",
                         .target = If(exop.PropertyName, "")
                     }
-                    guixt.SetVariable(message, serializer.Serialize(messageinfo1))
+                    guixt.SetVariable(message, serializer.Serialize(errorinfo))
                 End If
 
                 ' A bare Throw rethrows the original exception unchanged.

@@ -40,8 +40,8 @@ Partial Public Class odata
                 For Each assoc In doc.Descendants(edmxNs + "Association")
                     Dim assocName As String = GetAttrValue(assoc.Attribute("Name"), "")
                     ' The label is matched by local name in any namespace.
-                    Dim assoclabel_ = assoc.Attributes().FirstOrDefault(Function(a) a.Name.LocalName = "label")
-                    Dim associationLabel As String = GetAttrValue(assoclabel_, "")
+                    Dim assocLabelAttr = assoc.Attributes().FirstOrDefault(Function(a) a.Name.LocalName = "label")
+                    Dim associationLabel As String = GetAttrValue(assocLabelAttr, "")
 
                     For Each ends In assoc.Descendants(edmxNs + "End")
 
@@ -90,8 +90,8 @@ Partial Public Class odata
                 For Each entityType In doc.Descendants(edmxNs + "EntityType")
 
                     Dim entityTypeName = GetAttrValue(entityType.Attribute("Name"), "")
-                    Dim etlabel_ = entityType.Attributes().FirstOrDefault(Function(a) a.Name.LocalName = "label")
-                    Dim entityLabel = GetAttrValue(etlabel_, "")
+                    Dim entityLabelAttr = entityType.Attributes().FirstOrDefault(Function(a) a.Name.LocalName = "label")
+                    Dim entityLabel = GetAttrValue(entityLabelAttr, "")
                     'If entity type no is specified, use all of them, otherwise process only if this matches the specified entity type filter
                     If entityTypeFilter = "" OrElse entityTypeName = entityTypeFilter Then
                         Dim entityName As String = ""
@@ -678,23 +678,23 @@ Partial Public Class odata
                 Dim strval As String
                 If TypeOf kvp.Value Is String Then
                     ' Try guid conversion for OAPI / GUID keys
-                    Dim guidval = converter.ConvertInputValue(kvp.Key, CStr(kvp.Value))
-                    Dim guidstr = guidval.ToString()
+                    Dim convertedValue = converter.ConvertInputValue(kvp.Key, CStr(kvp.Value))
+                    Dim convertedText = convertedValue.ToString()
                     ' Only a Guid result gets the guid'' prefix, and only for V2; Guid text needs
                     ' no percent-encoding.
-                    If TypeOf guidval Is Guid Then
+                    If TypeOf convertedValue Is Guid Then
                         ' guid parsed successfully — use version-appropriate format
                         If converter.IsV2Service() Then
-                            pairs.Add(kvp.Key & "=guid'" & EscapeODataStringLiteral(guidstr) & "'")
+                            pairs.Add(kvp.Key & "=guid'" & EscapeODataStringLiteral(convertedText) & "'")
                         Else
-                            pairs.Add(kvp.Key & "='" & EscapeODataStringLiteral(guidstr) & "'")
+                            pairs.Add(kvp.Key & "='" & EscapeODataStringLiteral(convertedText) & "'")
                         End If
-                    ElseIf TypeOf guidval Is Int32 Then
+                    ElseIf TypeOf convertedValue Is Int32 Then
                         ' numeric strings: 000000000054, 000000000000000003
-                        pairs.Add(kvp.Key & "=" & guidstr)
+                        pairs.Add(kvp.Key & "=" & convertedText)
                     Else
                         ' stringvalue: escape quotes for single-quoted OData literal
-                        pairs.Add(kvp.Key & "='" & Uri.EscapeDataString(EscapeODataStringLiteral(guidstr)) & "'")
+                        pairs.Add(kvp.Key & "='" & Uri.EscapeDataString(EscapeODataStringLiteral(convertedText)) & "'")
                     End If
                 Else
                     ' Numeric or other literals — only quote if conversion actually changes the value

@@ -563,13 +563,13 @@ Partial Public Class odata
 
         ' Merge paged data from session objects and set the result variables
         ' Final output: row count and REST call statistics
-        Dim totalCount As Long = sessionRequestCount.Sum
+        Dim totalCount As Long = sessionRequestRows.Sum
         Dim totalMs As Long = sessionRequestMs.Sum
         Dim requestInfo As String = $"{totalCount} rows in {totalMs} ms"
         ' A per-request breakdown is added only when paging made more than one request, as in
         ' "25000 rows in 900 ms (10000 rows in 400 ms, …)".
         If sessionRequestMs.Count > 1 Then
-            Dim info = sessionRequestCount.Zip(sessionRequestMs, Function(c, m) $"{c} rows in {m} ms")
+            Dim info = sessionRequestRows.Zip(sessionRequestMs, Function(c, m) $"{c} rows in {m} ms")
             Dim infotext = String.Join(", ", info)
             requestInfo = requestInfo & " (" & infotext & ")"
         End If
@@ -674,7 +674,7 @@ Partial Public Class odata
         sessionTotalCount = 0
         sessionDeliveredCount = 0
         sessionRequestMs = New List(Of Long)
-        sessionRequestCount = New List(Of Long)
+        sessionRequestRows = New List(Of Long)
         sessionValueObjects = New List(Of Object)
         sessionExpandObjects = New List(Of Dictionary(Of String, List(Of Dictionary(Of String, Object))))
     End Sub
@@ -766,12 +766,12 @@ Partial Public Class odata
             Else
                 ' OData v4
                 serviceAndParams = serviceAndParams & "&$select=" & columnlistarray(0)
-                Dim expandSelectBuilder As New List(Of String)
+                Dim expandSelects As New List(Of String)
                 For idxexpand As Integer = 0 To expandArray.Count - 1
                     ' V4 nests the select inside the expand, as in "Items($select=A,B)".
-                    expandSelectBuilder.Add(expandArray(idxexpand) & "($select=" & columnlistarray(idxexpand + 1) & ")")
+                    expandSelects.Add(expandArray(idxexpand) & "($select=" & columnlistarray(idxexpand + 1) & ")")
                 Next
-                serviceAndParams = serviceAndParams & "&$expand=" & String.Join(",", expandSelectBuilder)
+                serviceAndParams = serviceAndParams & "&$expand=" & String.Join(",", expandSelects)
             End If
         Else
             ' Set up $select for the main entity columns

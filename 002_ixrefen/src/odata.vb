@@ -30,9 +30,9 @@ Partial Public Class odata
     Private filecache As CacheManager = Nothing
     Private sessionTotalCount As Integer = 0
     Private sessionDeliveredCount As Integer = 0
-    ' Network request durations
+    ' Network request durations and the rows each request delivered
     Private sessionRequestMs As List(Of Long)
-    Private sessionRequestCount As List(Of Long)
+    Private sessionRequestRows As List(Of Long)
     Private sessionValueObjects As List(Of Object)
     Private sessionExpandObjects As List(Of Dictionary(Of String, List(Of Dictionary(Of String, Object))))
     Private Const BatchDefaultTop As Integer = 999999
