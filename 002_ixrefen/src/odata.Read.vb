@@ -522,11 +522,11 @@ Partial Public Class odata
         Dim columns As String = String.Join(",", columnlistarray)
         Dim result As String = FetchJson(requesturl, cache, guixt, service, columns, filter, top, skip, orderby, expand, options, headervariables, message, etag, reconnect, SingleEntityUrl, isV2)
 
-        ' Store paged data in session objects (Key column list = first element = main entity columns)
-        Dim sessionKeyCols As List(Of String) = columnlistarray(0).Trim.Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries).ToList()
+        ' Store paged data in session objects (first element = column list of the main entity)
+        Dim mainColumnList As List(Of String) = columnlistarray(0).Trim.Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries).ToList()
         ' The paging check below reads sessionDeliveredCount and sessionTotalCount after this
         ' call.
-        StorePageResults(result, expandArray, sessionKeyCols)
+        StorePageResults(result, expandArray, mainColumnList)
 
         If SingleEntityUrl = False Then
             ' backend retrieved less entities than requested ?
