@@ -225,7 +225,7 @@ Partial Public Class odata
 
     ''' <summary>
     ''' Called once per page. Each call appends one value list and, with expands, one dictionary per
-    ''' page, and records the running delivered count.
+    ''' page, and records the rows this page delivered.
     ''' </summary>
     Private Sub StorePageResults(jsonString As String, expandArray As List(Of String), mainColumnList As List(Of String))
 

@@ -11,8 +11,6 @@ Imports System.Xml
 Imports System.Xml.Linq
 Partial Public Class odata
 
-    ' the http client is stored in the session
-
     Public Function UpdateCreateDeleteData(mode As String, service As String, _
         Optional values As String = "", Optional headervariables As String = "", Optional etag As String = "", _
         Optional navigation As String = "", Optional message As String = "", Optional options As String = "", Optional result As String = "", Optional newetag As String = "", Optional reconnect As Boolean = True) As String
