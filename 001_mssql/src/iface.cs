@@ -118,14 +118,14 @@ namespace mssql
 				
 				var i = 0;
 				var j = 0;
-				var rowstmp = string.Empty;
+				var rowkey = string.Empty;
 				
 				var sbErr = new StringBuilder();
 				
 				foreach (DataRow r in dt.Rows)
 				{
 					i++;
-					rowstmp = string.Empty;
+					rowkey = string.Empty;
 					foreach (DataColumn dc in dtSchema.Columns)
 					{
 						if (r[dc.ColumnName].ToString().Trim().Length == 0)
@@ -135,11 +135,11 @@ namespace mssql
 						
 						if (dtSchema.PrimaryKey.Contains(dc))
 						{
-							if (rowstmp.Length == 0){
-								rowstmp = string.Format("{0} = {1}", dc.ColumnName, r[dc.ColumnName].ToString());
+							if (rowkey.Length == 0){
+								rowkey = string.Format("{0} = {1}", dc.ColumnName, r[dc.ColumnName].ToString());
 							}
 							else {
-								rowstmp += " AND " + string.Format("{0} = {1}", dc.ColumnName, r[dc.ColumnName].ToString());
+								rowkey += " AND " + string.Format("{0} = {1}", dc.ColumnName, r[dc.ColumnName].ToString());
 							}
 						}
 	                    
@@ -151,8 +151,8 @@ namespace mssql
 					}
 					catch (Exception ex)
 					{
-						rowstmp += " ERROR: " + ex.Message.Replace("\r\n", " ");
-						sbErr.AppendLine(string.Format("{0,3}|{1,6}|{2}", i, j, rowstmp));
+						rowkey += " ERROR: " + ex.Message.Replace("\r\n", " ");
+						sbErr.AppendLine(string.Format("{0,3}|{1,6}|{2}", i, j, rowkey));
 					}
 				}
 
@@ -207,14 +207,14 @@ namespace mssql
 				
 				var i = 0;
 				var j = 0;
-				var rowstmp = string.Empty;
+				var rowkey = string.Empty;
 				
 				var sbErr = new StringBuilder();
 				
 				foreach (DataRow r in dt.Rows)
 				{
 					i++;
-					rowstmp = string.Empty;
+					rowkey = string.Empty;
 					foreach (DataColumn dc in dtSchema.Columns)
 					{
 						if (!columns.Contains(dc.ColumnName)) continue;
@@ -225,11 +225,11 @@ namespace mssql
                         
 						if (dtSchema.PrimaryKey.Contains(dc))
 						{
-							if (rowstmp.Length == 0){
-								rowstmp = string.Format("{0} = {1}", dc.ColumnName, r[dc.ColumnName].ToString());
+							if (rowkey.Length == 0){
+								rowkey = string.Format("{0} = {1}", dc.ColumnName, r[dc.ColumnName].ToString());
 							}
 							else {
-								rowstmp += " AND " + string.Format("{0} = {1}", dc.ColumnName, r[dc.ColumnName].ToString());
+								rowkey += " AND " + string.Format("{0} = {1}", dc.ColumnName, r[dc.ColumnName].ToString());
 							}
 						}
 					}
@@ -240,8 +240,8 @@ namespace mssql
 					}
 					catch (Exception ex)
 					{
-						rowstmp += " ERROR: " + ex.Message.Replace("\r\n", " ");
-						sbErr.AppendLine(string.Format("{0,3}|{1,6}|{2}", i, j, rowstmp));
+						rowkey += " ERROR: " + ex.Message.Replace("\r\n", " ");
+						sbErr.AppendLine(string.Format("{0,3}|{1,6}|{2}", i, j, rowkey));
 					}
 				}
 
@@ -304,7 +304,7 @@ namespace mssql
 				
 				var i = 0;
 				var j = 0;
-				var rowstmp = string.Empty;
+				var rowkey = string.Empty;
 				
 				
 				var sbErr = new StringBuilder();
@@ -312,7 +312,7 @@ namespace mssql
 				foreach (DataRow r in dt.Rows)
 				{
 					i++;
-					rowstmp = string.Empty;
+					rowkey = string.Empty;
 					
 					foreach (DataColumn dc in dtSchema.PrimaryKey)
 					{
@@ -321,11 +321,11 @@ namespace mssql
 						else
 						{	cmd.Parameters["@" + dc.ColumnName].Value = r[dc.ColumnName]; }
 
-						if (rowstmp.Length == 0){
-							rowstmp = string.Format("{0} = {1}", dc.ColumnName, r[dc.ColumnName].ToString());
+						if (rowkey.Length == 0){
+							rowkey = string.Format("{0} = {1}", dc.ColumnName, r[dc.ColumnName].ToString());
 						}
 						else {
-							rowstmp += " AND " + string.Format("{0} = {1}", dc.ColumnName, r[dc.ColumnName].ToString());
+							rowkey += " AND " + string.Format("{0} = {1}", dc.ColumnName, r[dc.ColumnName].ToString());
 						}
 						
 					}
@@ -336,8 +336,8 @@ namespace mssql
 					}
 					catch (Exception ex)
 					{
-						rowstmp += " ERROR: " + ex.Message.Replace("\r\n", " ");
-						sbErr.AppendLine(string.Format("{0,3}|{1,6}|{2}", i, j, rowstmp));
+						rowkey += " ERROR: " + ex.Message.Replace("\r\n", " ");
+						sbErr.AppendLine(string.Format("{0,3}|{1,6}|{2}", i, j, rowkey));
 					}
 				}
 
