@@ -164,7 +164,7 @@ Partial Public Class odata
         Catch ex As Exception
             ' Failures come back as an object instead of an array, so callers must check the
             ' shape.
-            Return "{""error"":  " & New Web.Script.Serialization.JavaScriptSerializer().Serialize(ex.Message) & "}"
+            Return "{""error"":  " & serializer.Serialize(ex.Message) & "}"
         End Try
 
     End Function
