@@ -114,9 +114,8 @@ Public Class SalesOrderForm
     End Sub
 
     Private Sub matbuttons_CellClick(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewCellEventArgs) Handles matbuttons.CellClick
-        Dim matnr As String = ""
         If e.RowIndex < 0 Then Exit Sub
-        matnr = Me.matbuttons.Rows(e.RowIndex).Cells("prodnumber").Value
+        Dim matnr As String = Me.matbuttons.Rows(e.RowIndex).Cells("prodnumber").Value
         Me.GenerateSalesChart(matnr)
     End Sub
 
